@@ -65,7 +65,7 @@ Public Class clsLayer
     '/// <param name="sLayerIn">full path and filename of the input vector layer</param>
     '/// <param name="sValueField">name of the field in the attribute table that contains the information used as raster specific values</param>
     '/// <param name="sPriorityField">name of the field in the attribute table that contains the information about the priority, when point data should be rasterized into a grid</param>
-    Public Sub New(ByVal sLayerIn As String, ByVal sValueField As String, ByVal sPriorityField As String)
+    Public Sub New(ByVal sLayerIn As String, Optional ByVal sValueField As String = "", Optional ByVal sPriorityField As String = "")
 
         Dim hDSPoints As OSGeo.OGR.DataSource
         Dim hLayerPoints As OSGeo.OGR.Layer

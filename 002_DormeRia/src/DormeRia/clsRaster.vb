@@ -1411,10 +1411,10 @@ Public Class clsRaster
     End Function
 
     ''' <summary>
-    ''' x and y of each SamplePoint are used directly as column and row indices, not as map
+    ''' x and y of each clsXYZ are used directly as column and row indices, not as map
     ''' coordinates. Only band 1 is read and written.
     ''' </summary>
-    Friend Function RasterizePoints(ByRef peRanges() As SamplePoint, ByVal bNodata As Boolean, ByVal bZeroData As Boolean, _
+    Friend Function RasterizePoints(ByRef peRanges() As clsXYZ, ByVal bNodata As Boolean, ByVal bZeroData As Boolean, _
                                     ByRef frmR As frmRun) As Boolean
         Dim bResult As Boolean
         Dim iStart, numCompl, percN As Integer

@@ -6,7 +6,7 @@ Imports System.Reflection     'AssemblyInfo
 Imports System.Text.RegularExpressions   'Regular expressions
 Imports System.Math           'math functions--like Pi
 Namespace DormeRia
-Partial Friend Class frmRun
+Partial Public Class frmRun
     Inherits System.Windows.Forms.Form
     ''' <summary>
     ''' A Boolean field, so it reads False until assigned.

@@ -43,10 +43,22 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("False")>  _
+        Public Property ACOption() As Boolean
+            Get
+                Return CType(Me("ACOption"),Boolean)
+            End Get
+            Set
+                Me("ACOption") = value
+            End Set
+        End Property
     End Class
 End Namespace
 
-Namespace App.Rasters
+Namespace My
     
     <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _

@@ -197,9 +197,10 @@ End Module
 Module RasterUtilities
 
     ''' <summary>
-    ''' Only "ASCII Grid" gets a name. Every other output type returns "".
+    ''' An output type that is an extension (".img") gives a name with that extension, any other
+    ''' type (the default "ASCII Grid" included) a ".grd" name. An empty type returns "".
     ''' </summary>
-    Public Function ETR_GetTempRasterName(ByVal sOutputType As String, ByVal sReserved As String) As String
+    Public Function ETR_GetTempRasterName(Optional ByVal sOutputType As String = "ASCII Grid", Optional ByVal sReserved As String = "") As String
         'returns a non-existing raster filename in active working dir or db
         '   sReserved if something else should be protected
 
@@ -209,14 +210,15 @@ Module RasterUtilities
         Dim searchPath As String = ""
 
         Try
-            If sOutputType = "ASCII Grid" Then
+            Dim sExt As String = If(Left(sOutputType, 1) = ".", sOutputType, ".grd")
+            If sOutputType <> String.Empty Then
                 'get path to active project directory
                 pPath = Utilities.ETR_GetProjectDir()
                 pName = "~rst_"
                 qRast = True
                 inSuffix = 0
                 'append the suffix to the name...
-                queryName = pName & CStr(inSuffix) & ".grd"
+                queryName = pName & CStr(inSuffix) & sExt
                 '
                 'loop through grids until we find one that doesn't exist...
                 Do While qRast
@@ -224,7 +226,7 @@ Module RasterUtilities
                     ' "~rst_1.grd". The loop has no upper bound and ends only on a name that is
                     ' free.
                     inSuffix = inSuffix + 1
-                    queryName = pName & CStr(inSuffix) & ".grd"
+                    queryName = pName & CStr(inSuffix) & sExt
                     searchPath = pPath & "\" & queryName
                     ' This compares only the file name, without case, so a name the caller has
                     ' claimed but not yet written is skipped too.
@@ -233,7 +235,7 @@ Module RasterUtilities
                     Else
                         ' The result is the bare file name. The project directory is used only for
                         ' the existence test.
-                        qRast = ETR_DoesRasterExist(searchPath, "ASCII Grid")
+                        qRast = ETR_DoesRasterExist(searchPath, "ASCII Grid") OrElse System.IO.File.Exists(searchPath)
                     End If
                 Loop
                 '

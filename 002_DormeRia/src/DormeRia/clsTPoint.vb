@@ -3,7 +3,7 @@ Namespace DormeRia
 '/// Class that does handle one individual point that is used to store temporally the results of the line to point conversion 
 '/// </summary>
 '/// <remarks></remarks>
-Public Class clsPoint
+Public Class clsTPoint
 
     ''' <summary>
     ''' x and y keep Double precision for coordinates, while z is held as Single, the same 32-bit
