@@ -10,19 +10,6 @@ Public Class GdalWrapperTests
         Return TestData.WriteGeoTiff(IO.Path.Combine(dir, "dem.tif"), Cells, 1000, 4500, 25, -9999)
     End Function
 
-    ''' <summary>
-    ''' Opens the raster the way the tools do: read-write dataset and bands as a create method
-    ''' leaves them (clsRaster's own create methods pick the driver through hidden strings).
-    ''' </summary>
-    Private Shared Function OpenForUpdate(ByVal path As String, ByVal dNoData As Double) As clsRaster
-        Dim r As New clsRaster()
-        r.dataset = OSGeo.GDAL.Gdal.Open(path, OSGeo.GDAL.Access.GA_Update)
-        r.sizeX = r.dataset.RasterXSize
-        r.sizeY = r.dataset.RasterYSize
-        r.bandList.Add(New clsBand(r.dataset.GetRasterBand(1), dNoData))
-        Return r
-    End Function
-
     <Fact>
     Public Sub OpenRaster_ReadsGridNoDataAndCells()
         Dim r As New clsRaster(MakeRaster(TestData.NewTempDir()))
@@ -50,7 +37,9 @@ Public Class GdalWrapperTests
     <Fact>
     Public Sub WriteBlock_SavedRasterReadsBackWithNoDataAndStatistics()
         Dim path As String = MakeRaster(TestData.NewTempDir())
-        Dim r As clsRaster = OpenForUpdate(path, -1)
+        Dim r As clsRaster = TestData.OpenRasterForUpdate(path)
+        ' The two-argument clsBand writes its no-data value into the band.
+        r.bandList(0) = New clsBand(r.dataset.GetRasterBand(1), -1)
 
         Dim block() As Single = {50, 60, -1, 70}
         Assert.True(r.writeBlock(1, 1, 2, 2, block))

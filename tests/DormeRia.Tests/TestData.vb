@@ -215,4 +215,72 @@ Friend Module TestData
         Next
         Return WriteLineBin(path, recs, withZ)
     End Function
+
+    ''' <summary>
+    ''' Binary polygon file as clsTopology.createPolygons writes it: Int32 polygon count, then per
+    ''' polygon Int32 n and n x (Double x, Double y, Int16 type 0), each ring closed and followed by
+    ''' (0, 0, -1), and (0, 0, -1) once more at the end. polys(i) holds the rings (k x 2, unclosed)
+    ''' of polygon i, the outer ring first.
+    ''' </summary>
+    Friend Function WritePolygonBin(ByVal path As String, ByVal polys As IList(Of List(Of Double(,)))) As String
+        Using w As New IO.BinaryWriter(IO.File.Open(path, IO.FileMode.Create))
+            w.Write(polys.Count)
+            For Each rings As List(Of Double(,)) In polys
+                w.Write(rings.Sum(Function(r) r.GetLength(0) + 2) + 1)
+                For Each r As Double(,) In rings
+                    For k As Integer = 0 To r.GetLength(0)
+                        w.Write(r(k Mod r.GetLength(0), 0)) : w.Write(r(k Mod r.GetLength(0), 1)) : w.Write(0S)
+                    Next
+                    w.Write(0.0) : w.Write(0.0) : w.Write(-1S)
+                Next
+                w.Write(0.0) : w.Write(0.0) : w.Write(-1S)
+            Next
+        End Using
+        Return path
+    End Function
+
+    ''' <summary>
+    ''' Reads a polygon file in that layout: per polygon its rings, per ring its points {x, y} as
+    ''' written (closed), without the (0, 0, -1) markers.
+    ''' </summary>
+    Friend Function ReadPolygonBin(ByVal path As String) As List(Of List(Of List(Of Double())))
+        Dim polys As New List(Of List(Of List(Of Double())))
+        Using r As New IO.BinaryReader(IO.File.OpenRead(path))
+            Dim n As Integer = r.ReadInt32()
+            For i As Integer = 1 To n
+                Dim rings As New List(Of List(Of Double()))
+                Dim ring As New List(Of Double())
+                For k As Integer = 1 To r.ReadInt32()
+                    Dim x As Double = r.ReadDouble(), y As Double = r.ReadDouble()
+                    If r.ReadInt16() = -1 Then
+                        If ring.Count > 0 Then rings.Add(ring)
+                        ring = New List(Of Double())
+                    Else
+                        ring.Add(New Double() {x, y})
+                    End If
+                Next
+                polys.Add(rings)
+            Next
+        End Using
+        Return polys
+    End Function
+
+    ''' <summary>
+    ''' Reads a line record file (the WriteLineBin layout): per record its points {x, y[, z]}.
+    ''' </summary>
+    Friend Function ReadLineBin(ByVal path As String, Optional ByVal withZ As Boolean = False) As List(Of List(Of Double()))
+        Dim recs As New List(Of List(Of Double()))
+        Using r As New IO.BinaryReader(IO.File.OpenRead(path))
+            While r.BaseStream.Position < r.BaseStream.Length
+                r.ReadInt32()
+                Dim pts As New List(Of Double())
+                For k As Integer = 1 To r.ReadInt32()
+                    pts.Add(If(withZ, New Double() {r.ReadDouble(), r.ReadDouble(), r.ReadDouble()}, New Double() {r.ReadDouble(), r.ReadDouble()}))
+                    r.ReadInt16()
+                Next
+                recs.Add(pts)
+            End While
+        End Using
+        Return recs
+    End Function
 End Module

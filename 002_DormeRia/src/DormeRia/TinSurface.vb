@@ -1,8 +1,8 @@
 Namespace DormeRia
 ''' <summary>
-''' Triangulated irregular network: a Delaunay triangulation of the input points with the input lines
-''' as hard or soft breaklines (conforming: a breakline that is no Delaunay edge is split at its
-''' midpoint until every piece is one). Points closer than dFuzzy merge into the first one.
+''' Triangulated irregular network: a constrained Delaunay triangulation of the input points with the
+''' input lines as hard or soft breaklines (lines are split where they cross). Points closer than
+''' dFuzzy merge into the first one.
 ''' Build and write methods return -1 on success, 1000001 on cancel, 1000098 for a missing input file
 ''' and 1000099 on error, as clsTopology does.
 ''' Binary inputs and outputs with z (points, lines, triangles) use clsTopology's line record with a
@@ -37,6 +37,10 @@ Public Class TinSurface
     Protected _em As Dictionary(Of Long, Integer)
     Protected _ct As Dictionary(Of Long, Integer)
     Protected _last As Integer
+    ''' <summary>
+    ''' A working triangle at each working vertex.
+    ''' </summary>
+    Protected _vt() As Integer
 
     ' Search grid of the finished triangles.
     Protected _g As Dictionary(Of Long, List(Of clsTriangle))
@@ -506,13 +510,14 @@ Public Class TinSurface
         _sx(1) = (x0 + x1) / 2 + 100 * d : _sy(1) = y0 - 100 * d
         _sx(2) = (x0 + x1) / 2 : _sy(2) = y1 + 100 * d
         _wt = New List(Of Integer()) : _em = New Dictionary(Of Long, Integer) : _ct = New Dictionary(Of Long, Integer)
+        ReDim _vt(_v.Count + 2)
         addT(0, 1, 2)
         For i As Integer = 0 To _v.Count - 1
             If stopped(frmProg, i, _v.Count) Then Return 1000001
             insert(i + 3)
         Next
         For Each c As Integer() In _cons.ToArray()
-            force(c(0) + 3, c(1) + 3, c(2), 0)
+            force(c(0) + 3, c(1) + 3, c(2))
         Next
         mesh()
         Return -1
@@ -529,7 +534,8 @@ Public Class TinSurface
                 Dim a As clsVertex = _v(_cons(i)(0)), b As clsVertex = _v(_cons(i)(1))
                 Dim c As clsVertex = _v(_cons(j)(0)), e As clsVertex = _v(_cons(j)(1))
                 Dim d As Double = (b.x - a.x) * (e.y - c.y) - (b.y - a.y) * (e.x - c.x)
-                If d <> 0 Then
+                ' lines joined at a node do not cross
+                If d <> 0 AndAlso Not (_cons(j).Take(2).Contains(_cons(i)(0)) OrElse _cons(j).Take(2).Contains(_cons(i)(1))) Then
                     Dim r As Double = ((c.x - a.x) * (e.y - c.y) - (c.y - a.y) * (e.x - c.x)) / d
                     Dim s2 As Double = ((c.x - a.x) * (b.y - a.y) - (c.y - a.y) * (b.x - a.x)) / d
                     If r > 0 AndAlso r < 1 AndAlso s2 > 0 AndAlso s2 < 1 Then
@@ -572,13 +578,16 @@ Public Class TinSurface
         _last = _wt.Count
         _wt.Add({a, b, c})
         _em(ek(a, b)) = _last : _em(ek(b, c)) = _last : _em(ek(c, a)) = _last
+        _vt(a) = _last : _vt(b) = _last : _vt(c) = _last
     End Sub
 
-    Private Function inCircle(ByVal k As Integer, ByVal p As Integer) As Boolean
-        Dim t As Integer() = _wt(k)
-        Dim adx As Double = X(t(0)) - X(p), ady As Double = Y(t(0)) - Y(p)
-        Dim bdx As Double = X(t(1)) - X(p), bdy As Double = Y(t(1)) - Y(p)
-        Dim cdx As Double = X(t(2)) - X(p), cdy As Double = Y(t(2)) - Y(p)
+    ''' <summary>
+    ''' True when p lies inside the circumcircle of the anticlockwise triangle a, b, c.
+    ''' </summary>
+    Private Function inCircle(ByVal a As Integer, ByVal b As Integer, ByVal c As Integer, ByVal p As Integer) As Boolean
+        Dim adx As Double = X(a) - X(p), ady As Double = Y(a) - Y(p)
+        Dim bdx As Double = X(b) - X(p), bdy As Double = Y(b) - Y(p)
+        Dim cdx As Double = X(c) - X(p), cdy As Double = Y(c) - Y(p)
         Return (adx * adx + ady * ady) * (bdx * cdy - cdx * bdy) + (bdx * bdx + bdy * bdy) * (cdx * ady - adx * cdy) + _
             (cdx * cdx + cdy * cdy) * (adx * bdy - bdx * ady) > 0
     End Function
@@ -605,8 +614,8 @@ Public Class TinSurface
     End Function
 
     ''' <summary>
-    ''' Bowyer-Watson insertion: the triangles whose circumcircle holds p (not across a breakline,
-    ''' unless p lies on it) are replaced by a fan around p.
+    ''' Bowyer-Watson insertion: the triangles whose circumcircle holds p are replaced by a fan
+    ''' around p.
     ''' </summary>
     Private Sub insert(ByVal p As Integer)
         Dim cav As New HashSet(Of Integer) From {locate(p)}
@@ -614,8 +623,8 @@ Public Class TinSurface
         While stk.Count > 0
             Dim t As Integer() = _wt(stk.Pop())
             For e As Integer = 0 To 2
-                Dim a As Integer = t(e), b As Integer = t((e + 1) Mod 3), nb As Integer
-                If _em.TryGetValue(ek(b, a), nb) AndAlso Not cav.Contains(nb) AndAlso (Not _ct.ContainsKey(uk(a, b)) OrElse orient(a, b, p) = 0) AndAlso inCircle(nb, p) Then
+                Dim nb As Integer
+                If _em.TryGetValue(ek(t((e + 1) Mod 3), t(e)), nb) AndAlso Not cav.Contains(nb) AndAlso inCircle(_wt(nb)(0), _wt(nb)(1), _wt(nb)(2), p) Then
                     cav.Add(nb) : stk.Push(nb)
                 End If
             Next
@@ -624,41 +633,89 @@ Public Class TinSurface
         For Each k As Integer In cav
             Dim t As Integer() = _wt(k)
             For e As Integer = 0 To 2
-                Dim a As Integer = t(e), b As Integer = t((e + 1) Mod 3), nb As Integer
-                If Not _em.TryGetValue(ek(b, a), nb) OrElse Not cav.Contains(nb) Then
-                    bnd.Add({a, b})
-                ElseIf a < b AndAlso _ct.ContainsKey(uk(a, b)) Then
-                    ' p splits this breakline
-                    _ct(uk(a, p)) = _ct(uk(a, b)) : _ct(uk(p, b)) = _ct(uk(a, b)) : _ct.Remove(uk(a, b))
-                End If
+                Dim nb As Integer
+                If Not _em.TryGetValue(ek(t((e + 1) Mod 3), t(e)), nb) OrElse Not cav.Contains(nb) Then bnd.Add({t(e), t((e + 1) Mod 3)})
             Next
         Next
-        For Each k As Integer In cav
-            Dim t As Integer() = _wt(k)
-            _em.Remove(ek(t(0), t(1))) : _em.Remove(ek(t(1), t(2))) : _em.Remove(ek(t(2), t(0)))
-            _wt(k) = Nothing
-        Next
+        removeT(cav)
         For Each e As Integer() In bnd
             addT(e(0), e(1), p)
         Next
     End Sub
 
+    Private Sub removeT(ByVal lst As IEnumerable(Of Integer))
+        For Each k As Integer In lst
+            Dim t As Integer() = _wt(k)
+            _em.Remove(ek(t(0), t(1))) : _em.Remove(ek(t(1), t(2))) : _em.Remove(ek(t(2), t(0)))
+            _wt(k) = Nothing
+        Next
+    End Sub
+
     ''' <summary>
-    ''' Makes a-b an edge of type typ, splitting it at its midpoint while it is none.
+    ''' Makes a-b an edge of type typ: the triangles it crosses are removed and the two holes on
+    ''' either side are triangulated again (constrained Delaunay). A node on the way splits it.
     ''' </summary>
-    Private Sub force(ByVal a As Integer, ByVal b As Integer, ByVal typ As Integer, ByVal depth As Integer)
+    Private Sub force(ByVal a As Integer, ByVal b As Integer, ByVal typ As Integer)
         If _em.ContainsKey(ek(a, b)) OrElse _em.ContainsKey(ek(b, a)) Then
             _ct(uk(a, b)) = typ
             Return
         End If
-        If depth > 20 Then Return
-        Dim va As clsVertex = _v(a - 3), vb As clsVertex = _v(b - 3)
-        Dim cnt As Integer = _v.Count
-        Dim m As Integer = node((va.x + vb.x) / 2, (va.y + vb.y) / 2, (CDbl(va.z) + vb.z) / 2) + 3
-        If m = a OrElse m = b Then Return
-        If _v.Count > cnt Then insert(m)
-        force(a, m, typ, depth + 1)
-        force(m, b, typ, depth + 1)
+        ' the triangle (a, u, v) around a that a-b leaves through its side u-v
+        Dim k As Integer = _vt(a), u, v As Integer
+        Do
+            Dim t As Integer() = _wt(k)
+            Dim i As Integer = Array.IndexOf(t, a)
+            u = t((i + 1) Mod 3) : v = t((i + 2) Mod 3)
+            For Each w As Integer In {u, v}
+                If orient(a, b, w) = 0 AndAlso (X(w) - X(a)) * (X(b) - X(a)) + (Y(w) - Y(a)) * (Y(b) - Y(a)) > 0 Then
+                    _ct(uk(a, w)) = typ
+                    force(w, b, typ)
+                    Return
+                End If
+            Next
+            If orient(a, b, u) < 0 AndAlso orient(a, b, v) > 0 Then Exit Do
+            k = _em(ek(a, v))
+        Loop
+        ' walk along a-b collecting the crossed triangles and the nodes right and left of it
+        Dim gone As New List(Of Integer) From {k}
+        Dim right As New List(Of Integer) From {u}, left As New List(Of Integer) From {v}
+        Dim c As Integer = b
+        Do
+            k = _em(ek(v, u))
+            gone.Add(k)
+            Dim t As Integer() = _wt(k)
+            Dim w As Integer = t((Array.IndexOf(t, v) + 2) Mod 3)
+            If w = b Then Exit Do
+            Dim o As Integer = orient(a, b, w)
+            If o = 0 Then
+                c = w
+                Exit Do
+            ElseIf o < 0 Then
+                right.Add(w) : u = w
+            Else
+                left.Add(w) : v = w
+            End If
+        Loop
+        removeT(gone)
+        fill(a, c, right)
+        left.Reverse()
+        fill(c, a, left)
+        _ct(uk(a, c)) = typ
+        If c <> b Then force(c, b, typ)
+    End Sub
+
+    ''' <summary>
+    ''' Triangulates the hole right of p->q bounded by the chain of nodes from p to q.
+    ''' </summary>
+    Private Sub fill(ByVal p As Integer, ByVal q As Integer, ByVal chain As List(Of Integer))
+        If chain.Count = 0 Then Return
+        Dim ci As Integer = 0
+        For i As Integer = 1 To chain.Count - 1
+            If inCircle(p, chain(ci), q, chain(i)) Then ci = i
+        Next
+        fill(p, chain(ci), chain.GetRange(0, ci))
+        fill(chain(ci), q, chain.GetRange(ci + 1, chain.Count - ci - 1))
+        addT(p, chain(ci), q)
     End Sub
 
     ''' <summary>
@@ -694,7 +751,7 @@ Public Class TinSurface
             End If
             kv.Value.twinHE = tw
         Next
-        _wt = Nothing : _em = Nothing
+        _wt = Nothing : _em = Nothing : _vt = Nothing
         _xMin = _v.Min(Function(v) v.x) : _xMax = _v.Max(Function(v) v.x)
         _yMin = _v.Min(Function(v) v.y) : _yMax = _v.Max(Function(v) v.y)
         For Each t As clsTriangle In _tri

@@ -22,16 +22,19 @@ Partial Module VectorToRasterConverter
                 Call ETR_WriteLogEntry("The grid could not be held in memory." & Utilities.logSubLine(), "<.>ETR_DensityCore", False)
                 Return False
             End If
-            ' The offset table holds one octant; each entry is mirrored into all eight.
+            ' The offset table holds one octant; each entry is mirrored into all eight, and a
+            ' mirror that lands on an offset already taken (on an axis or diagonal) is dropped.
             Dim rCells As Double = dRadius / outRaster.cellSize
+            Dim n As Integer = CInt(Math.Floor(rCells))
+            Dim taken As New HashSet(Of Integer)
             offsets.Add(New Integer() {0, 0})
-            For Each d As DormeRia.clsDist In RasterUtilities.ETR_Distance(CInt(Math.Floor(rCells)))
+            For Each d As DormeRia.clsDist In RasterUtilities.ETR_Distance(n)
                 If d.distance <= rCells Then
                     Dim a As Integer = d.FirstIndex
                     Dim b As Integer = d.SecondIndex
                     For Each xy As Integer() In New Integer()() {New Integer() {a, b}, New Integer() {-a, b}, New Integer() {a, -b}, New Integer() {-a, -b}, _
                                                                 New Integer() {b, a}, New Integer() {-b, a}, New Integer() {b, -a}, New Integer() {-b, -a}}
-                        If Not offsets.Exists(Function(o) o(0) = xy(0) And o(1) = xy(1)) Then offsets.Add(xy)
+                        If taken.Add((xy(0) + n) * (2 * n + 1) + xy(1) + n) Then offsets.Add(xy)
                     Next
                 End If
             Next
