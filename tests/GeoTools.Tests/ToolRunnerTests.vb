@@ -14,7 +14,7 @@ Public Class ToolRunnerTests
     ''' code.
     ''' </summary>
     Private Shared Function RunGeoTools(ParamArray args() As String) As Integer
-        Dim sExe As String = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GeoTools.exe")
+        Dim sExe As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GeoTools.exe")
         Dim psi As New System.Diagnostics.ProcessStartInfo("mono")
         psi.Arguments = """" & sExe & """ " & String.Join(" ", args.Select(Function(a) """" & a & """"))
         psi.UseShellExecute = False
@@ -26,22 +26,24 @@ Public Class ToolRunnerTests
     End Function
 
     <Fact>
+    Public Sub PolygonZTinToolWritesTrianglesAndExitsWithOK()
+        Dim sDir As String = TestData.NewTempDir()
+        Dim sPoints As String = TestData.WritePointBin(IO.Path.Combine(sDir, "pts.bin"), New Double(,) {{100, 100, 1}, {110, 100, 1}, {110, 110, 1}, {100, 110, 1}, {105, 105, 5}}, True)
+        Dim sOut As String = IO.Path.Combine(sDir, "tri.bin")
+        Assert.Equal(ExitStatus(-1), RunGeoTools(CStr(lsp.etEsriPT2ASCII), sPoints & "," & sOut & ",0.0", "False", "0"))
+        Assert.Equal(4, TestData.ReadLineBin(sOut, True).Count)
+    End Sub
+
+    <Fact>
     Public Sub WrongArgumentCountExitsWith1000099()
         Assert.Equal(ExitStatus(1000099), RunGeoTools(CStr(lsp.etEsriPT2ASCII), "a,b,1", "False"))
     End Sub
 
     <Fact>
     Public Sub WrongParameterCountExitsWith1000099()
-        Dim sDir As String = NewFolder()
-        Dim sOut As String = System.IO.Path.Combine(sDir, "out.bin")
+        Dim sOut As String = IO.Path.Combine(TestData.NewTempDir(), "out.bin")
         Assert.Equal(ExitStatus(1000099), RunGeoTools(CStr(lsp.etEsriPT2ASCII), "a.bin," & sOut, "False", "0"))
-        Assert.False(System.IO.File.Exists(sOut))
+        Assert.False(IO.File.Exists(sOut))
     End Sub
-
-    Private Shared Function NewFolder() As String
-        Dim sDir As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "geotools-" & Guid.NewGuid().ToString("N"))
-        System.IO.Directory.CreateDirectory(sDir)
-        Return sDir
-    End Function
 
 End Class

@@ -31,8 +31,7 @@ Partial Module MathFunctions
     End Function
 
     ''' <summary>
-    ''' Evaluates the parser's expression for the current variable values. When the parser fails,
-    ''' or the result is not a finite number (e.g. division by 0, root of a negative value), it
+    ''' Evaluates the parser's expression for the current variable values. When the parser fails, it
     ''' returns fNoData and gives the kind of error in sErrorType and the text in sMessage.
     ''' sFormat and sUnit are left as they are.
     ''' </summary>
@@ -46,12 +45,6 @@ Partial Module MathFunctions
             sMessage = ex.Message
             Return fNoData
         End Try
-
-        If Double.IsNaN(dResult) OrElse Double.IsInfinity(dResult) Then
-            sErrorType = "NaN"
-            sMessage = dResult.ToString()
-            Return fNoData
-        End If
 
         Return dResult
     End Function
