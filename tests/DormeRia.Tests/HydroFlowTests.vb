@@ -6,6 +6,8 @@
 ''' </summary>
 Public Class HydroFlowTests
 
+    Private Const NoInt As Double = Integer.MinValue
+
     ''' <summary>
     ''' A V-shaped valley on 10 m cells draining south to the middle of the bottom row. Its D8
     ''' codes (1 east, 2 south-east, 4 south, 8 south-west, 16 west, 0 no lower neighbour) are
@@ -92,5 +94,16 @@ Public Class HydroFlowTests
 
         Assert.True(DinfFlowTools.ETR_FlowAccDinf(dinf, outR, Nothing))
         Assert.Equal(SurfaceData.Make(3, 3, Function(r, c) c + 1), SurfaceData.Cells(outR))
+    End Sub
+
+    <Fact>
+    Public Sub FlowAccDinf_WithD8Raster_StopsWhereTheTempRasterDriverIsHidden()
+        ' With a D8 raster the job takes ETR_FlowAccDinfM, which always works through a temporary
+        ' raster whose driver comes from a hidden string (README).
+        Dim dir As String = TestData.NewTempDir()
+        Dim dinf As clsRaster = SurfaceData.Grid(dir, "dinf", New Single(,) {{112.5, 0}, {0, 0}})
+        Dim d8r As clsRaster = SurfaceData.Grid(dir, "d8", New Single(,) {{1, 0}, {0, 0}}, 10, NoInt, OSGeo.GDAL.DataType.GDT_Int32)
+
+        Assert.False(DinfFlowTools.ETR_FlowAccDinfM(dinf, SurfaceData.OutGrid(dir, "acc", dinf, Single.MinValue), 1, d8r, Nothing))
     End Sub
 End Class

@@ -40,6 +40,18 @@ Public Class HydroStreamTests
         Return String.Join(" ", l)
     End Function
 
+    ''' <summary>
+    ''' Runs an engine from the valley's D8 raster into an Int32 output that starts all nodata,
+    ''' and returns the cells it filled (Valued).
+    ''' </summary>
+    Private Shared Function OnValley(ByVal engine As Func(Of clsRaster, clsRaster, Boolean)) As String
+        Dim dir As String = TestData.NewTempDir()
+        Dim d8r As clsRaster = D8(dir)
+        Dim outR As clsRaster = IntOut(dir, "out", d8r)
+        Assert.True(engine(d8r, outR))
+        Return Valued(outR)
+    End Function
+
     <Fact>
     Public Sub ExtractOutlets_OnePointAtTheCellWithoutDirection()
         Dim dir As String = TestData.NewTempDir()
@@ -144,11 +156,8 @@ Public Class HydroStreamTests
     Public Sub Watershed_PourPointValueFillsItsUpstreamCells()
         Dim dir As String = TestData.NewTempDir()
         Dim pts As String = TestData.WritePointShapefile(IO.Path.Combine(dir, "pp.shp"), New Double(,) {{15, 15}}, "BASIN:I", New Double(,) {{7}})
-        Dim d8r As clsRaster = D8(dir)
-        Dim outR As clsRaster = IntOut(dir, "ws", d8r)
 
-        Assert.True(RasterHydrology.ETR_Watershed(d8r, outR, SurfaceData.Layer(pts, "BASIN"), Nothing))
-        Assert.Equal("0,0=7 1,0=7 2,0=7 1,1=7", Valued(outR))
+        Assert.Equal("0,0=7 1,0=7 2,0=7 1,1=7", OnValley(Function(d, o) RasterHydrology.ETR_Watershed(d, o, SurfaceData.Layer(pts, "BASIN"), Nothing)))
     End Sub
 
     <Fact>
@@ -163,22 +172,12 @@ Public Class HydroStreamTests
 
     <Fact>
     Public Sub PointWatershed_CellsDrainingThroughThePoint()
-        Dim dir As String = TestData.NewTempDir()
-        Dim d8r As clsRaster = D8(dir)
-        Dim outR As clsRaster = IntOut(dir, "ws", d8r)
-
-        Assert.True(RasterHydrology.ETR_PointWatershed(d8r, outR, 15, 15, Nothing))
-        Assert.Equal("0,0=1 1,0=1 2,0=1 1,1=1", Valued(outR))
+        Assert.Equal("0,0=1 1,0=1 2,0=1 1,1=1", OnValley(Function(d, o) RasterHydrology.ETR_PointWatershed(d, o, 15, 15, Nothing)))
     End Sub
 
     <Fact>
     Public Sub FlowTrace_PathFromThePointToTheOutlet()
-        Dim dir As String = TestData.NewTempDir()
-        Dim d8r As clsRaster = D8(dir)
-        Dim outR As clsRaster = IntOut(dir, "tr", d8r)
-
-        Assert.True(RasterHydrology.ETR_FlowTrace(d8r, outR, 5, 25, Nothing))
-        Assert.Equal("0,0=1 1,1=1 1,2=1", Valued(outR))
+        Assert.Equal("0,0=1 1,1=1 1,2=1", OnValley(Function(d, o) RasterHydrology.ETR_FlowTrace(d, o, 5, 25, Nothing)))
     End Sub
 
     <Fact>

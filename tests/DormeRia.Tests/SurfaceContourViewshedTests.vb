@@ -140,6 +140,25 @@ Public Class SurfaceContourViewshedTests
     End Sub
 
     <Fact>
+    Public Sub Contours_SmoothingMovesTheInnerVerticesToTheMeanOfTheirNeighbours()
+        Dim dir As String = TestData.NewTempDir()
+        ' A peak of 10 in the middle of zeros: level 5 is the diamond (10 15), (15 20), (20 15),
+        ' (15 10) around the centre (15 15), traced as one closed line.
+        Dim dem As clsRaster = SurfaceData.Grid(dir, "dem", SurfaceData.Make(3, 3, Function(r, c) If(r = 1 And c = 1, 10, 0)))
+        Dim path As String = ContourLayer(dir)
+        Dim lyr As clsLayer = SurfaceData.Layer(path)
+
+        Assert.True(ContourGenerator.ETR_RasterToContours(dem, lyr, 5, 100, 1, False, Nothing))
+        lyr.finalise()
+
+        ' With iSmooth 1 each inner vertex is the mean of itself and its two neighbours, 5 / 3
+        ' from the centre; the line's end (its start again) stays 5 away.
+        Dim pts = SurfaceData.Features(path).Single().Item1.Split("|"c, ","c).Distinct()
+        Dim dist = pts.Select(Function(p) Math.Round(Math.Sqrt(p.Split(" "c).Sum(Function(v) (CDbl(v) - 15) ^ 2)), 4)).OrderBy(Function(d) d)
+        Assert.Equal(New Double() {1.6667, 1.6667, 1.6667, 5}, dist.ToArray())
+    End Sub
+
+    <Fact>
     Public Sub Contours_IntervalNotPositiveOrNoLevelInRange_ReturnsFalse()
         Dim dir As String = TestData.NewTempDir()
         Dim dem As clsRaster = SurfaceData.Grid(dir, "dem", SurfaceData.Make(3, 4, Function(r, c) 10 * c))

@@ -70,6 +70,9 @@ Public Class SurfaceTerrainTests
 
         Assert.True(RasterTools2.ETR_RasterInvert(inR, outR, Nothing))
         Assert.Equal(New Single(,) {{50, 40}, {-1, 10}}, SurfaceData.Cells(outR))
+        ' A band whose range is 0..0 counts as having no statistics.
+        Dim zeros As clsRaster = SurfaceData.Grid(dir, "zero", New Single(,) {{0, 0}, {0, 0}})
+        Assert.False(RasterTools2.ETR_RasterInvert(zeros, SurfaceData.OutGrid(dir, "out0", zeros, -1), Nothing))
     End Sub
 
     <Fact>

@@ -95,12 +95,72 @@ Partial Module ContourGenerator
 
     ''' <summary>
     ''' Writes the segments of one block to the layer, one feature per level
-    ''' (ETR_WriteContourSegments). iSmooth and dCellSize are not used here: the segments come
-    ''' straight from the cell values.
+    ''' (ETR_WriteContourSegments). With iSmooth above 0 the segments of each level are first
+    ''' joined into lines whose inner vertices are moved to the mean of the iSmooth vertices on
+    ''' either side (at most 4, a 9-vertex window); the ends of each line stay where they are.
     ''' </summary>
     Public Function writeSegments(ByVal outLayer As DormeRia.clsLayer, ByVal segs As List(Of DormeRia.clsSegment), ByVal iSmooth As Integer, _
                                   ByVal bZ As Boolean, ByVal dCellSize As Double) As Boolean
+        If iSmooth > 0 Then segs = smoothSegments(segs, Math.Min(iSmooth, 4))
         Return ETR_WriteContourSegments(outLayer, segs, bZ)
+    End Function
+
+    Private Function smoothSegments(ByVal segs As List(Of DormeRia.clsSegment), ByVal k As Integer) As List(Of DormeRia.clsSegment)
+        Dim result As New List(Of DormeRia.clsSegment)
+        ' segments of one level meet at exactly equal end points (buildSegments)
+        Dim atPoint As New Dictionary(Of Tuple(Of Double, Double, Double), List(Of Integer))
+        For i As Integer = 0 To segs.Count - 1
+            For Each key In {Tuple.Create(segs(i).level, segs(i).x1, segs(i).y1), Tuple.Create(segs(i).level, segs(i).x2, segs(i).y2)}
+                If Not atPoint.ContainsKey(key) Then atPoint.Add(key, New List(Of Integer))
+                atPoint(key).Add(i)
+            Next
+        Next
+        Dim used(segs.Count - 1) As Boolean
+        For i As Integer = 0 To segs.Count - 1
+            If used(i) Then Continue For
+            used(i) = True
+            Dim lev As Double = segs(i).level
+            Dim pts As New List(Of Double()) From {New Double() {segs(i).x1, segs(i).y1}, New Double() {segs(i).x2, segs(i).y2}}
+            For pass As Integer = 1 To 2
+                ' extend from the last point, then turn the line round and extend the other end
+                Dim bMore As Boolean = True
+                Do While bMore
+                    bMore = False
+                    Dim last As Double() = pts(pts.Count - 1)
+                    For Each j As Integer In atPoint(Tuple.Create(lev, last(0), last(1)))
+                        If used(j) Then Continue For
+                        used(j) = True
+                        If segs(j).x1 = last(0) And segs(j).y1 = last(1) Then
+                            pts.Add(New Double() {segs(j).x2, segs(j).y2})
+                        Else
+                            pts.Add(New Double() {segs(j).x1, segs(j).y1})
+                        End If
+                        bMore = True
+                        Exit For
+                    Next
+                Loop
+                pts.Reverse()
+            Next
+            Dim n As Integer = pts.Count
+            Dim sm(n - 1)() As Double
+            For v As Integer = 0 To n - 1
+                If v = 0 Or v = n - 1 Then
+                    sm(v) = pts(v)
+                Else
+                    Dim lo As Integer = Math.Max(0, v - k), hi As Integer = Math.Min(n - 1, v + k)
+                    Dim sx As Double = 0, sy As Double = 0
+                    For w As Integer = lo To hi
+                        sx += pts(w)(0)
+                        sy += pts(w)(1)
+                    Next
+                    sm(v) = New Double() {sx / (hi - lo + 1), sy / (hi - lo + 1)}
+                End If
+            Next
+            For v As Integer = 0 To n - 2
+                result.Add(New DormeRia.clsSegment(sm(v)(0), sm(v)(1), sm(v + 1)(0), sm(v + 1)(1), lev))
+            Next
+        Next
+        Return result
     End Function
 End Module
 End Namespace
