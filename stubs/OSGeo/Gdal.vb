@@ -80,9 +80,7 @@ Public NotInheritable Class Gdal
     End Sub
 
     Public Shared Sub AllRegister()
-        GdalApi.Reset()
-        GdalApi.GDALAllRegister()
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.GDALAllRegister())
     End Sub
 
     ''' <summary>
@@ -98,9 +96,7 @@ Public NotInheritable Class Gdal
     ''' Nothing when no driver has that short name.
     ''' </summary>
     Public Shared Function GetDriverByName(ByVal name As String) As Driver
-        GdalApi.Reset()
-        Dim h As IntPtr = GdalApi.GDALGetDriverByName(name)
-        GdalApi.Check()
+        Dim h As IntPtr = GdalApi.Run(Function() GdalApi.GDALGetDriverByName(name))
         If h = IntPtr.Zero Then Return Nothing
         Return New Driver(h)
     End Function
@@ -123,10 +119,7 @@ Public Class Driver
     End Function
 
     Public Function Delete(ByVal utf8_path As String) As Integer
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.GDALDeleteDataset(_h, utf8_path)
-        GdalApi.Check()
-        Return r
+        Return GdalApi.Run(Function() GdalApi.GDALDeleteDataset(_h, utf8_path))
     End Function
 
     ''' <summary>
@@ -145,21 +138,12 @@ End Class
 ''' GDALClose, which flushes written data.
 ''' </summary>
 Public Class Dataset
-    Implements IDisposable, INativeCloser
-
-    Private _h As IntPtr
+    Inherits NativeHandleOwner
 
     Friend Sub New(ByVal h As IntPtr)
+        MyBase.New(True)
         _h = h
-        GdalApi.Track(Me)
     End Sub
-
-    Friend ReadOnly Property Handle As IntPtr
-        Get
-            If _h = IntPtr.Zero Then Throw New ApplicationException("Dataset is closed")
-            Return _h
-        End Get
-    End Property
 
     Public ReadOnly Property RasterXSize As Integer
         Get
@@ -186,39 +170,27 @@ Public Class Dataset
     End Function
 
     Public Function GetProjectionRef() As String
-        GdalApi.Reset()
-        Dim s As String = GdalApi.PtrToText(GdalApi.GDALGetProjectionRef(Handle))
-        GdalApi.Check()
+        Dim s As String = GdalApi.Run(Function() GdalApi.PtrToText(GdalApi.GDALGetProjectionRef(Handle)))
         Return If(s, String.Empty)
     End Function
 
     Public Function SetProjection(ByVal prj As String) As CPLErr
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.GDALSetProjection(Handle, prj)
-        GdalApi.Check()
-        Return CType(r, CPLErr)
+        Return CType(GdalApi.Run(Function() GdalApi.GDALSetProjection(Handle, prj)), CPLErr)
     End Function
 
     ''' <summary>
     ''' Fills the caller's 6-element array.
     ''' </summary>
     Public Sub GetGeoTransform(ByVal argout As Double())
-        GdalApi.Reset()
-        GdalApi.GDALGetGeoTransform(Handle, argout)
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.GDALGetGeoTransform(Handle, argout))
     End Sub
 
     Public Function SetGeoTransform(ByVal argin As Double()) As CPLErr
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.GDALSetGeoTransform(Handle, argin)
-        GdalApi.Check()
-        Return CType(r, CPLErr)
+        Return CType(GdalApi.Run(Function() GdalApi.GDALSetGeoTransform(Handle, argin)), CPLErr)
     End Function
 
     Public Sub FlushCache()
-        GdalApi.Reset()
-        GdalApi.GDALFlushCache(Handle)
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.GDALFlushCache(Handle))
     End Sub
 
     Public Function WriteRaster(ByVal xOff As Integer, ByVal yOff As Integer, ByVal xSize As Integer, ByVal ySize As Integer, ByVal buffer As Single(), ByVal buf_xSize As Integer, ByVal buf_ySize As Integer, ByVal bandCount As Integer, ByVal bandMap As Integer(), ByVal pixelSpace As Integer, ByVal lineSpace As Integer, ByVal bandSpace As Integer) As CPLErr
@@ -241,30 +213,14 @@ Public Class Dataset
         Dim h As IntPtr = Handle
         Dim pin As GCHandle = GdalApi.Pin(buffer, CLng(bufX) * bufY * Math.Max(bandCount, 1))
         Try
-            GdalApi.Reset()
-            Dim r As Integer = GdalApi.GDALDatasetRasterIO(h, 1, xOff, yOff, xSize, ySize, pin.AddrOfPinnedObject(), bufX, bufY, CInt(bufType), bandCount, bandMap, pixelSpace, lineSpace, bandSpace)
-            GdalApi.Check()
-            Return CType(r, CPLErr)
+            Return CType(GdalApi.Run(Function() GdalApi.GDALDatasetRasterIO(h, 1, xOff, yOff, xSize, ySize, pin.AddrOfPinnedObject(), bufX, bufY, CInt(bufType), bandCount, bandMap, pixelSpace, lineSpace, bandSpace)), CPLErr)
         Finally
             pin.Free()
         End Try
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        CloseNative()
-        GC.SuppressFinalize(Me)
-    End Sub
-
-    Protected Overrides Sub Finalize()
-        CloseNative()
-    End Sub
-
-    Friend Sub CloseNative() Implements INativeCloser.CloseNative
-        SyncLock GdalApi.CloseLock
-            Dim h As IntPtr = _h
-            _h = IntPtr.Zero
-            If h <> IntPtr.Zero Then GdalApi.GDALClose(h)
-        End SyncLock
+    Protected Overrides Sub Free(ByVal h As IntPtr)
+        GdalApi.GDALClose(h)
     End Sub
 End Class
 
@@ -295,10 +251,7 @@ Public Class Band
     End Sub
 
     Public Function SetNoDataValue(ByVal d As Double) As CPLErr
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.GDALSetRasterNoDataValue(Handle, d)
-        GdalApi.Check()
-        Return CType(r, CPLErr)
+        Return CType(GdalApi.Run(Function() GdalApi.GDALSetRasterNoDataValue(Handle, d)), CPLErr)
     End Function
 
     Public Function ComputeStatistics(ByVal approx_ok As Boolean, ByRef min As Double, ByRef max As Double, ByRef mean As Double, ByRef stddev As Double, ByVal callback As GDALProgressFuncDelegate, ByVal callback_data As String) As CPLErr
@@ -310,10 +263,7 @@ Public Class Band
     End Function
 
     Public Function SetStatistics(ByVal min As Double, ByVal max As Double, ByVal mean As Double, ByVal stddev As Double) As CPLErr
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.GDALSetRasterStatistics(Handle, min, max, mean, stddev)
-        GdalApi.Check()
-        Return CType(r, CPLErr)
+        Return CType(GdalApi.Run(Function() GdalApi.GDALSetRasterStatistics(Handle, min, max, mean, stddev)), CPLErr)
     End Function
 
     Public Sub GetMinimum(ByRef val As Double, ByRef hasval As Integer)
@@ -352,10 +302,7 @@ Public Class Band
         Dim h As IntPtr = Handle
         Dim pin As GCHandle = GdalApi.Pin(buffer, CLng(bufX) * bufY)
         Try
-            GdalApi.Reset()
-            Dim r As Integer = GdalApi.GDALRasterIO(h, rw, xOff, yOff, xSize, ySize, pin.AddrOfPinnedObject(), bufX, bufY, CInt(bufType), pixelSpace, lineSpace)
-            GdalApi.Check()
-            Return CType(r, CPLErr)
+            Return CType(GdalApi.Run(Function() GdalApi.GDALRasterIO(h, rw, xOff, yOff, xSize, ySize, pin.AddrOfPinnedObject(), bufX, bufY, CInt(bufType), pixelSpace, lineSpace)), CPLErr)
         Finally
             pin.Free()
         End Try
@@ -373,10 +320,7 @@ Public Class Band
     End Function
 
     Friend Function NativeDataType() As DataType
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.GDALGetRasterDataType(Handle)
-        GdalApi.Check()
-        Return CType(r, DataType)
+        Return CType(GdalApi.Run(Function() GdalApi.GDALGetRasterDataType(Handle)), DataType)
     End Function
 End Class
 
@@ -395,72 +339,40 @@ End Module
 ''' A raster attribute table built in memory (owned; destroyed by Dispose or the finalizer).
 ''' </summary>
 Public Class RasterAttributeTable
-    Implements IDisposable
-
-    Private _h As IntPtr
+    Inherits NativeHandleOwner
 
     Public Sub New()
+        MyBase.New(False)
         GdalApi.Reset()
         _h = GdalApi.CheckHandle(GdalApi.GDALCreateRasterAttributeTable(), "RasterAttributeTable")
     End Sub
 
-    Friend ReadOnly Property Handle As IntPtr
-        Get
-            If _h = IntPtr.Zero Then Throw New ApplicationException("RasterAttributeTable is disposed")
-            Return _h
-        End Get
-    End Property
-
     Public Function CreateColumn(ByVal pszName As String, ByVal eType As RATFieldType, ByVal eUsage As RATFieldUsage) As Integer
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.GDALRATCreateColumn(Handle, pszName, CInt(eType), CInt(eUsage))
-        GdalApi.Check()
-        Return r
+        Return GdalApi.Run(Function() GdalApi.GDALRATCreateColumn(Handle, pszName, CInt(eType), CInt(eUsage)))
     End Function
 
     Public Sub SetRowCount(ByVal nCount As Integer)
-        GdalApi.Reset()
-        GdalApi.GDALRATSetRowCount(Handle, nCount)
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.GDALRATSetRowCount(Handle, nCount))
     End Sub
 
     Public Function GetRowCount() As Integer
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.GDALRATGetRowCount(Handle)
-        GdalApi.Check()
-        Return r
+        Return GdalApi.Run(Function() GdalApi.GDALRATGetRowCount(Handle))
     End Function
 
     Public Sub SetValueAsInt(ByVal iRow As Integer, ByVal iField As Integer, ByVal nValue As Integer)
-        GdalApi.Reset()
-        GdalApi.GDALRATSetValueAsInt(Handle, iRow, iField, nValue)
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.GDALRATSetValueAsInt(Handle, iRow, iField, nValue))
     End Sub
 
     Public Sub SetValueAsDouble(ByVal iRow As Integer, ByVal iField As Integer, ByVal dfValue As Double)
-        GdalApi.Reset()
-        GdalApi.GDALRATSetValueAsDouble(Handle, iRow, iField, dfValue)
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.GDALRATSetValueAsDouble(Handle, iRow, iField, dfValue))
     End Sub
 
     Public Sub SetValueAsString(ByVal iRow As Integer, ByVal iField As Integer, ByVal pszValue As String)
-        GdalApi.Reset()
-        GdalApi.GDALRATSetValueAsString(Handle, iRow, iField, pszValue)
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.GDALRATSetValueAsString(Handle, iRow, iField, pszValue))
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Destroy()
-        GC.SuppressFinalize(Me)
-    End Sub
-
-    Protected Overrides Sub Finalize()
-        Destroy()
-    End Sub
-
-    Private Sub Destroy()
-        Dim h As IntPtr = System.Threading.Interlocked.Exchange(_h, IntPtr.Zero)
-        If h <> IntPtr.Zero Then GdalApi.GDALDestroyRasterAttributeTable(h)
+    Protected Overrides Sub Free(ByVal h As IntPtr)
+        GdalApi.GDALDestroyRasterAttributeTable(h)
     End Sub
 End Class
 

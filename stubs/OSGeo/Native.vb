@@ -4,11 +4,58 @@
 Namespace OSGeo
 
 ''' <summary>
-''' Anything that owns a native handle that must be released at process exit.
+''' Base of the classes that own a native handle: Dispose, the finalizer and (for tracked datasets
+''' and data sources) process exit release it once. Not for use outside this assembly.
 ''' </summary>
-Friend Interface INativeCloser
-    Sub CloseNative()
-End Interface
+Public MustInherit Class NativeHandleOwner
+    Implements IDisposable
+
+    Protected _h As IntPtr
+    Private ReadOnly _tracked As Boolean
+
+    ''' <summary>
+    ''' A tracked owner is closed at process exit if nobody closed it; it is released under
+    ''' GdalApi.CloseLock.
+    ''' </summary>
+    Friend Sub New(ByVal tracked As Boolean)
+        _tracked = tracked
+        If tracked Then GdalApi.Track(Me)
+    End Sub
+
+    ''' <summary>
+    ''' The live handle; raises ApplicationException once released.
+    ''' </summary>
+    Friend Overridable ReadOnly Property Handle As IntPtr
+        Get
+            If _h = IntPtr.Zero Then Throw New ApplicationException(Me.GetType().Name & If(_tracked, " is closed", " is disposed"))
+            Return _h
+        End Get
+    End Property
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Release()
+        GC.SuppressFinalize(Me)
+    End Sub
+
+    Protected Overrides Sub Finalize()
+        Release()
+    End Sub
+
+    Friend Sub Release()
+        If _tracked Then System.Threading.Monitor.Enter(GdalApi.CloseLock)
+        Try
+            Dim h As IntPtr = System.Threading.Interlocked.Exchange(_h, IntPtr.Zero)
+            If h <> IntPtr.Zero Then Free(h)
+        Finally
+            If _tracked Then System.Threading.Monitor.Exit(GdalApi.CloseLock)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Frees the (nonzero) native handle.
+    ''' </summary>
+    Protected MustOverride Sub Free(ByVal h As IntPtr)
+End Class
 
 ''' <summary>
 ''' Native GDAL 3.6 C API (libgdal.so.32). Strings go in as UTF-8 (Ansi on Mono); returned
@@ -160,6 +207,25 @@ Friend Module GdalApi
     End Sub
 
     ''' <summary>
+    ''' The frame of a wrapped call that returns a value: Reset, the call, Check.
+    ''' </summary>
+    Friend Function Run(Of T)(ByVal f As Func(Of T)) As T
+        Reset()
+        Dim r As T = f()
+        Check()
+        Return r
+    End Function
+
+    ''' <summary>
+    ''' The same frame for a call without a result.
+    ''' </summary>
+    Friend Sub RunSub(ByVal f As Action)
+        Reset()
+        f()
+        Check()
+    End Sub
+
+    ''' <summary>
     ''' Check, then also fail on a null handle from a call that must return one.
     ''' </summary>
     Friend Function CheckHandle(ByVal h As IntPtr, ByVal what As String) As IntPtr
@@ -218,7 +284,7 @@ Friend Module GdalApi
     ''' Remembers an open dataset or data source (long weak reference, so the GC can still
     ''' finalize it) so that it is flushed and closed at process exit if nobody closed it.
     ''' </summary>
-    Friend Sub Track(ByVal o As INativeCloser)
+    Friend Sub Track(ByVal o As NativeHandleOwner)
         SyncLock _open
             If Not _hooked Then
                 AddHandler AppDomain.CurrentDomain.ProcessExit, AddressOf CloseAll
@@ -239,8 +305,8 @@ Friend Module GdalApi
         ' Latest first, so that later outputs built from earlier ones close before them.
         For i As Integer = items.Count - 1 To 0 Step -1
             Try
-                Dim c As INativeCloser = TryCast(items(i).Target, INativeCloser)
-                If c IsNot Nothing Then c.CloseNative()
+                Dim c As NativeHandleOwner = TryCast(items(i).Target, NativeHandleOwner)
+                If c IsNot Nothing Then c.Release()
             Catch
             End Try
         Next

@@ -64,9 +64,7 @@ Public NotInheritable Class Ogr
     End Sub
 
     Public Shared Sub RegisterAll()
-        GdalApi.Reset()
-        GdalApi.OGRRegisterAll()
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.OGRRegisterAll())
     End Sub
 
     ''' <summary>
@@ -83,9 +81,7 @@ Public NotInheritable Class Ogr
     ''' Nothing when no driver has that name.
     ''' </summary>
     Public Shared Function GetDriverByName(ByVal name As String) As Driver
-        GdalApi.Reset()
-        Dim h As IntPtr = GdalApi.OGRGetDriverByName(name)
-        GdalApi.Check()
+        Dim h As IntPtr = GdalApi.Run(Function() GdalApi.OGRGetDriverByName(name))
         If h = IntPtr.Zero Then Return Nothing
         Return New Driver(h)
     End Function
@@ -119,13 +115,11 @@ End Module
 ''' which writes pending changes.
 ''' </summary>
 Public Class DataSource
-    Implements IDisposable, INativeCloser
-
-    Private _h As IntPtr
+    Inherits NativeHandleOwner
 
     Friend Sub New(ByVal h As IntPtr)
+        MyBase.New(True)
         _h = h
-        GdalApi.Track(Me)
     End Sub
 
     Friend ReadOnly Property IsOpen As Boolean
@@ -134,17 +128,8 @@ Public Class DataSource
         End Get
     End Property
 
-    Friend ReadOnly Property Handle As IntPtr
-        Get
-            If _h = IntPtr.Zero Then Throw New ApplicationException("DataSource is closed")
-            Return _h
-        End Get
-    End Property
-
     Public Function GetLayerByIndex(ByVal index As Integer) As Layer
-        GdalApi.Reset()
-        Dim h As IntPtr = GdalApi.OGR_DS_GetLayer(Handle, index)
-        GdalApi.Check()
+        Dim h As IntPtr = GdalApi.Run(Function() GdalApi.OGR_DS_GetLayer(Handle, index))
         If h = IntPtr.Zero Then Return Nothing
         Return New Layer(h, Me, False)
     End Function
@@ -181,21 +166,8 @@ Public Class DataSource
         End SyncLock
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        CloseNative()
-        GC.SuppressFinalize(Me)
-    End Sub
-
-    Protected Overrides Sub Finalize()
-        CloseNative()
-    End Sub
-
-    Friend Sub CloseNative() Implements INativeCloser.CloseNative
-        SyncLock GdalApi.CloseLock
-            Dim h As IntPtr = _h
-            _h = IntPtr.Zero
-            If h <> IntPtr.Zero Then GdalApi.OGR_DS_Destroy(h)
-        End SyncLock
+    Protected Overrides Sub Free(ByVal h As IntPtr)
+        GdalApi.OGR_DS_Destroy(h)
     End Sub
 End Class
 
@@ -228,17 +200,13 @@ Public Class Layer
     ''' Nothing after the last feature. The caller owns the feature.
     ''' </summary>
     Public Function GetNextFeature() As Feature
-        GdalApi.Reset()
-        Dim h As IntPtr = GdalApi.OGR_L_GetNextFeature(Handle)
-        GdalApi.Check()
+        Dim h As IntPtr = GdalApi.Run(Function() GdalApi.OGR_L_GetNextFeature(Handle))
         If h = IntPtr.Zero Then Return Nothing
         Return New Feature(h)
     End Function
 
     Public Sub ResetReading()
-        GdalApi.Reset()
-        GdalApi.OGR_L_ResetReading(Handle)
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.OGR_L_ResetReading(Handle))
     End Sub
 
     Public Function CreateFeature(ByVal feature As Feature) As Integer
@@ -269,26 +237,19 @@ Public Class Layer
     End Function
 
     Public Function GetName() As String
-        GdalApi.Reset()
-        Dim s As String = GdalApi.PtrToText(GdalApi.OGR_L_GetName(Handle))
-        GdalApi.Check()
+        Dim s As String = GdalApi.Run(Function() GdalApi.PtrToText(GdalApi.OGR_L_GetName(Handle)))
         Return s
     End Function
 
     Public Function GetGeomType() As wkbGeometryType
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.OGR_L_GetGeomType(Handle)
-        GdalApi.Check()
-        Return CType(r, wkbGeometryType)
+        Return CType(GdalApi.Run(Function() GdalApi.OGR_L_GetGeomType(Handle)), wkbGeometryType)
     End Function
 
     ''' <summary>
     ''' Nothing when the layer has no spatial reference. Borrowed from the layer.
     ''' </summary>
     Public Function GetSpatialRef() As OSGeo.OSR.SpatialReference
-        GdalApi.Reset()
-        Dim h As IntPtr = GdalApi.OGR_L_GetSpatialRef(Handle)
-        GdalApi.Check()
+        Dim h As IntPtr = GdalApi.Run(Function() GdalApi.OGR_L_GetSpatialRef(Handle))
         If h = IntPtr.Zero Then Return Nothing
         Return New OSGeo.OSR.SpatialReference(h, Me)
     End Function
@@ -303,10 +264,7 @@ Public Class Layer
     End Function
 
     Public Function GetFeatureCount(ByVal force As Integer) As Long
-        GdalApi.Reset()
-        Dim r As Long = GdalApi.OGR_L_GetFeatureCount(Handle, force)
-        GdalApi.Check()
-        Return r
+        Return GdalApi.Run(Function() GdalApi.OGR_L_GetFeatureCount(Handle, force))
     End Function
 
     Public Function SyncToDisk() As Integer
@@ -345,10 +303,7 @@ Public Class FeatureDefn
     End Property
 
     Public Function GetFieldCount() As Integer
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.OGR_FD_GetFieldCount(Handle)
-        GdalApi.Check()
-        Return r
+        Return GdalApi.Run(Function() GdalApi.OGR_FD_GetFieldCount(Handle))
     End Function
 
     Public Function GetFieldDefn(ByVal i As Integer) As FieldDefn
@@ -361,10 +316,7 @@ Public Class FeatureDefn
     ''' -1 when there is no field of that name.
     ''' </summary>
     Public Function GetFieldIndex(ByVal field_name As String) As Integer
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.OGR_FD_GetFieldIndex(Handle, field_name)
-        GdalApi.Check()
-        Return r
+        Return GdalApi.Run(Function() GdalApi.OGR_FD_GetFieldIndex(Handle, field_name))
     End Function
 End Class
 
@@ -372,52 +324,39 @@ End Class
 ''' A field definition: owned when made with New, borrowed from a FeatureDefn otherwise.
 ''' </summary>
 Public Class FieldDefn
-    Implements IDisposable
+    Inherits NativeHandleOwner
 
-    Private _h As IntPtr
     Private ReadOnly _owned As Boolean
     Private ReadOnly _parent As FeatureDefn
 
     Public Sub New(ByVal name As String, ByVal field_type As FieldType)
+        MyBase.New(False)
         GdalApi.Reset()
         _h = GdalApi.CheckHandle(GdalApi.OGR_Fld_Create(name, CInt(field_type)), "FieldDefn " & name)
         _owned = True
     End Sub
 
     Friend Sub New(ByVal h As IntPtr, ByVal parent As FeatureDefn)
+        MyBase.New(False)
         _h = h
         _parent = parent
     End Sub
 
-    Friend ReadOnly Property Handle As IntPtr
+    Friend Overrides ReadOnly Property Handle As IntPtr
         Get
             If _parent IsNot Nothing Then
                 Dim p As IntPtr = _parent.Handle
             End If
-            If _h = IntPtr.Zero Then Throw New ApplicationException("FieldDefn is disposed")
-            Return _h
+            Return MyBase.Handle
         End Get
     End Property
 
     Public Function GetFieldType() As FieldType
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.OGR_Fld_GetType(Handle)
-        GdalApi.Check()
-        Return CType(r, FieldType)
+        Return CType(GdalApi.Run(Function() GdalApi.OGR_Fld_GetType(Handle)), FieldType)
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Destroy()
-        GC.SuppressFinalize(Me)
-    End Sub
-
-    Protected Overrides Sub Finalize()
-        Destroy()
-    End Sub
-
-    Private Sub Destroy()
-        Dim h As IntPtr = System.Threading.Interlocked.Exchange(_h, IntPtr.Zero)
-        If _owned AndAlso h <> IntPtr.Zero Then GdalApi.OGR_Fld_Destroy(h)
+    Protected Overrides Sub Free(ByVal h As IntPtr)
+        If _owned Then GdalApi.OGR_Fld_Destroy(h)
     End Sub
 End Class
 
@@ -426,26 +365,19 @@ End Class
 ''' the layer.
 ''' </summary>
 Public Class Feature
-    Implements IDisposable
-
-    Private _h As IntPtr
+    Inherits NativeHandleOwner
 
     Public Sub New(ByVal feature_def As FeatureDefn)
+        MyBase.New(False)
         GdalApi.Reset()
         _h = GdalApi.CheckHandle(GdalApi.OGR_F_Create(feature_def.Handle), "Feature")
         GC.KeepAlive(feature_def)
     End Sub
 
     Friend Sub New(ByVal h As IntPtr)
+        MyBase.New(False)
         _h = h
     End Sub
-
-    Friend ReadOnly Property Handle As IntPtr
-        Get
-            If _h = IntPtr.Zero Then Throw New ApplicationException("Feature is disposed")
-            Return _h
-        End Get
-    End Property
 
     Public Function Clone() As Feature
         GdalApi.Reset()
@@ -456,9 +388,7 @@ Public Class Feature
     ''' Nothing when the feature has no geometry. Borrowed: edits change the feature's geometry.
     ''' </summary>
     Public Function GetGeometryRef() As Geometry
-        GdalApi.Reset()
-        Dim h As IntPtr = GdalApi.OGR_F_GetGeometryRef(Handle)
-        GdalApi.Check()
+        Dim h As IntPtr = GdalApi.Run(Function() GdalApi.OGR_F_GetGeometryRef(Handle))
         If h = IntPtr.Zero Then Return Nothing
         Return New Geometry(h, Me)
     End Function
@@ -483,41 +413,29 @@ Public Class Feature
 
     Public Sub SetField(ByVal id As Integer, ByVal value As Integer)
         Dim h As IntPtr = CheckIndex(id)
-        GdalApi.Reset()
-        GdalApi.OGR_F_SetFieldInteger(h, id, value)
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.OGR_F_SetFieldInteger(h, id, value))
     End Sub
 
     Public Sub SetField(ByVal id As Integer, ByVal value As Double)
         Dim h As IntPtr = CheckIndex(id)
-        GdalApi.Reset()
-        GdalApi.OGR_F_SetFieldDouble(h, id, value)
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.OGR_F_SetFieldDouble(h, id, value))
     End Sub
 
     Public Function GetFieldAsInteger(ByVal id As Integer) As Integer
         Dim h As IntPtr = CheckIndex(id)
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.OGR_F_GetFieldAsInteger(h, id)
-        GdalApi.Check()
-        Return r
+        Return GdalApi.Run(Function() GdalApi.OGR_F_GetFieldAsInteger(h, id))
     End Function
 
     Public Function GetFieldAsDouble(ByVal id As Integer) As Double
         Dim h As IntPtr = CheckIndex(id)
-        GdalApi.Reset()
-        Dim r As Double = GdalApi.OGR_F_GetFieldAsDouble(h, id)
-        GdalApi.Check()
-        Return r
+        Return GdalApi.Run(Function() GdalApi.OGR_F_GetFieldAsDouble(h, id))
     End Function
 
     ''' <summary>
     ''' As the real bindings: an unknown field name raises "No such field".
     ''' </summary>
     Private Function NameToIndex(ByVal field_name As String) As Integer
-        GdalApi.Reset()
-        Dim i As Integer = GdalApi.OGR_F_GetFieldIndex(Handle, field_name)
-        GdalApi.Check()
+        Dim i As Integer = GdalApi.Run(Function() GdalApi.OGR_F_GetFieldIndex(Handle, field_name))
         If i < 0 Then Throw New ApplicationException("No such field: '" & field_name & "'")
         Return i
     End Function
@@ -533,18 +451,8 @@ Public Class Feature
         Return h
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Destroy()
-        GC.SuppressFinalize(Me)
-    End Sub
-
-    Protected Overrides Sub Finalize()
-        Destroy()
-    End Sub
-
-    Private Sub Destroy()
-        Dim h As IntPtr = System.Threading.Interlocked.Exchange(_h, IntPtr.Zero)
-        If h <> IntPtr.Zero Then GdalApi.OGR_F_Destroy(h)
+    Protected Overrides Sub Free(ByVal h As IntPtr)
+        GdalApi.OGR_F_Destroy(h)
     End Sub
 End Class
 
@@ -553,24 +461,25 @@ End Class
 ''' from a Feature or a parent Geometry otherwise.
 ''' </summary>
 Public Class Geometry
-    Implements IDisposable
+    Inherits NativeHandleOwner
 
-    Private _h As IntPtr
     Private _owned As Boolean
     Private _parent As Object
 
     Public Sub New(ByVal type As wkbGeometryType)
+        MyBase.New(False)
         GdalApi.Reset()
         _h = GdalApi.CheckHandle(GdalApi.OGR_G_CreateGeometry(CInt(type)), "Geometry")
         _owned = True
     End Sub
 
     Friend Sub New(ByVal h As IntPtr, ByVal parent As Object)
+        MyBase.New(False)
         _h = h
         _parent = parent
     End Sub
 
-    Friend ReadOnly Property Handle As IntPtr
+    Friend Overrides ReadOnly Property Handle As IntPtr
         Get
             Dim f As Feature = TryCast(_parent, Feature)
             If f IsNot Nothing Then
@@ -580,28 +489,20 @@ Public Class Geometry
             If g IsNot Nothing Then
                 Dim p As IntPtr = g.Handle
             End If
-            If _h = IntPtr.Zero Then Throw New ApplicationException("Geometry is disposed")
-            Return _h
+            Return MyBase.Handle
         End Get
     End Property
 
     Public Sub AddPoint(ByVal x As Double, ByVal y As Double, ByVal z As Double)
-        GdalApi.Reset()
-        GdalApi.OGR_G_AddPoint(Handle, x, y, z)
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.OGR_G_AddPoint(Handle, x, y, z))
     End Sub
 
     Public Sub SetPoint(ByVal point As Integer, ByVal x As Double, ByVal y As Double, ByVal z As Double)
-        GdalApi.Reset()
-        GdalApi.OGR_G_SetPoint(Handle, point, x, y, z)
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.OGR_G_SetPoint(Handle, point, x, y, z))
     End Sub
 
     Public Function GetPointCount() As Integer
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.OGR_G_GetPointCount(Handle)
-        GdalApi.Check()
-        Return r
+        Return GdalApi.Run(Function() GdalApi.OGR_G_GetPointCount(Handle))
     End Function
 
     ''' <summary>
@@ -609,9 +510,7 @@ Public Class Geometry
     ''' </summary>
     Public Sub GetPoint(ByVal iPoint As Integer, ByVal argout As Double())
         Dim x, y, z As Double
-        GdalApi.Reset()
-        GdalApi.OGR_G_GetPoint(Handle, iPoint, x, y, z)
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.OGR_G_GetPoint(Handle, iPoint, x, y, z))
         argout(0) = x
         argout(1) = y
         argout(2) = z
@@ -644,48 +543,32 @@ Public Class Geometry
     End Function
 
     Public Function GetGeometryCount() As Integer
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.OGR_G_GetGeometryCount(Handle)
-        GdalApi.Check()
-        Return r
+        Return GdalApi.Run(Function() GdalApi.OGR_G_GetGeometryCount(Handle))
     End Function
 
     ''' <summary>
     ''' Borrowed part geometry; Nothing when there is none.
     ''' </summary>
     Public Function GetGeometryRef(ByVal geom As Integer) As Geometry
-        GdalApi.Reset()
-        Dim h As IntPtr = GdalApi.OGR_G_GetGeometryRef(Handle, geom)
-        GdalApi.Check()
+        Dim h As IntPtr = GdalApi.Run(Function() GdalApi.OGR_G_GetGeometryRef(Handle, geom))
         If h = IntPtr.Zero Then Return Nothing
         Return New Geometry(h, Me)
     End Function
 
     Public Function GetGeometryType() As wkbGeometryType
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.OGR_G_GetGeometryType(Handle)
-        GdalApi.Check()
-        Return CType(r, wkbGeometryType)
+        Return CType(GdalApi.Run(Function() GdalApi.OGR_G_GetGeometryType(Handle)), wkbGeometryType)
     End Function
 
     Public Sub Segmentize(ByVal dfMaxLength As Double)
-        GdalApi.Reset()
-        GdalApi.OGR_G_Segmentize(Handle, dfMaxLength)
-        GdalApi.Check()
+        GdalApi.RunSub(Sub() GdalApi.OGR_G_Segmentize(Handle, dfMaxLength))
     End Sub
 
     Public Function Length() As Double
-        GdalApi.Reset()
-        Dim r As Double = GdalApi.OGR_G_Length(Handle)
-        GdalApi.Check()
-        Return r
+        Return GdalApi.Run(Function() GdalApi.OGR_G_Length(Handle))
     End Function
 
     Public Function IsEmpty() As Boolean
-        GdalApi.Reset()
-        Dim r As Integer = GdalApi.OGR_G_IsEmpty(Handle)
-        GdalApi.Check()
-        Return r <> 0
+        Return GdalApi.Run(Function() GdalApi.OGR_G_IsEmpty(Handle)) <> 0
     End Function
 
     Public Sub GetEnvelope(ByVal env As Envelope)
@@ -696,18 +579,8 @@ Public Class Geometry
         env.Fill(e)
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Destroy()
-        GC.SuppressFinalize(Me)
-    End Sub
-
-    Protected Overrides Sub Finalize()
-        Destroy()
-    End Sub
-
-    Private Sub Destroy()
-        Dim h As IntPtr = System.Threading.Interlocked.Exchange(_h, IntPtr.Zero)
-        If _owned AndAlso h <> IntPtr.Zero Then GdalApi.OGR_G_DestroyGeometry(h)
+    Protected Overrides Sub Free(ByVal h As IntPtr)
+        If _owned Then GdalApi.OGR_G_DestroyGeometry(h)
     End Sub
 End Class
 

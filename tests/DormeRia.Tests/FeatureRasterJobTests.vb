@@ -1,5 +1,3 @@
-Imports OSGeo.OGR
-Imports OSGeo.GDAL
 
 ''' <summary>
 ''' One test per job that turns features into a raster. Each starts behind the licence gate: the

@@ -1,5 +1,3 @@
-Imports OSGeo.OGR
-Imports OSGeo.GDAL
 
 ''' <summary>
 ''' Rules and error paths of the rasterising and distance engines the feature-to-raster jobs rest

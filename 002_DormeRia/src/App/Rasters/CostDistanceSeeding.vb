@@ -8,19 +8,7 @@ Partial Module CostDistanceAlgorithms
     ''' </summary>
     Public Function ETR_CostDistance(ByRef cells() As clsXYZ, ByRef gridDist() As Single, ByRef gridAlloc() As Integer, _
                                      ByRef gridCost() As Single, ByVal iWidth As Integer, ByVal dNoDataCost As Double) As Boolean
-        Try
-            For Each cell As clsXYZ In cells
-                Dim index As Integer = cell.x + cell.y * iWidth
-                If Not gridCost(index) = CSng(dNoDataCost) Then
-                    gridDist(index) = 0
-                    If Not gridAlloc Is Nothing Then gridAlloc(index) = CInt(cell.z)
-                End If
-            Next
-            Return True
-        Catch ex As Exception
-            ETR_WriteLogEntry(ex.Message & ETR_GetErrorMsgLoc(), "<.>ETR_CostDistance", False)
-            Return False
-        End Try
+        Return ETR_SeedCells(cells, gridDist, gridAlloc, gridCost, iWidth, dNoDataCost, False, "<.>ETR_CostDistance")
     End Function
 
     ''' <summary>
@@ -83,20 +71,7 @@ Partial Module CostDistanceAlgorithms
     ''' </summary>
     Public Function ETR_CostDistance_S(ByRef cells() As clsXYZt, ByRef gridDist() As Single, ByRef gridAlloc() As Integer, _
                                        ByRef gridCost() As Single, ByVal iWidth As Integer, ByVal dNoData As Double) As Boolean
-        Try
-            For Each cell As clsXYZt In cells
-                If Not cell.t = CSng(dNoData) Then
-                    Dim index As Integer = cell.x + cell.y * iWidth
-                    gridDist(index) = 0
-                    gridCost(index) = cell.t
-                    If Not gridAlloc Is Nothing Then gridAlloc(index) = CInt(cell.z)
-                End If
-            Next
-            Return True
-        Catch ex As Exception
-            ETR_WriteLogEntry(ex.Message & ETR_GetErrorMsgLoc(), "<.>ETR_CostDistance_S", False)
-            Return False
-        End Try
+        Return ETR_SeedCells(cells, gridDist, gridAlloc, gridCost, iWidth, dNoData, True, "<.>ETR_CostDistance_S")
     End Function
 
     ''' <summary>
@@ -110,6 +85,28 @@ Partial Module CostDistanceAlgorithms
             seeds.Add(New Single() {cell.x, cell.y, cell.z, cell.t})
         Next
         Return ETR_SeedRows(seeds, distRaster, allocRaster, costRaster, True, "<.>ETR_CostDistance_S")
+    End Function
+
+    ''' <summary>
+    ''' In-memory seeding of both forms above; bCarry: the cells are clsXYZt whose t is the cost.
+    ''' </summary>
+    Private Function ETR_SeedCells(ByVal cells() As clsXYZ, ByRef gridDist() As Single, ByRef gridAlloc() As Integer, ByRef gridCost() As Single, _
+                                   ByVal iWidth As Integer, ByVal dNoData As Double, ByVal bCarry As Boolean, ByVal sFunction As String) As Boolean
+        Try
+            For Each cell As clsXYZ In cells
+                Dim index As Integer = cell.x + cell.y * iWidth
+                Dim fCost As Single = If(bCarry, CType(cell, clsXYZt).t, gridCost(index))
+                If Not fCost = CSng(dNoData) Then
+                    gridDist(index) = 0
+                    If bCarry Then gridCost(index) = fCost
+                    If Not gridAlloc Is Nothing Then gridAlloc(index) = CInt(cell.z)
+                End If
+            Next
+            Return True
+        Catch ex As Exception
+            ETR_WriteLogEntry(ex.Message & ETR_GetErrorMsgLoc(), sFunction, False)
+            Return False
+        End Try
     End Function
 
     ''' <summary>

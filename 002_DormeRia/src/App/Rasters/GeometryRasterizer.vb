@@ -16,30 +16,19 @@ Module GeometryRasterizer
                                       ByRef frmProg As DormeRia.frmRun) As clsXYZ()
         Dim cells As New List(Of clsXYZ)
         Dim iField As Integer
-        Dim curFeat As OSGeo.OGR.Feature
         Dim fValue As Single
         Dim iCol, iRow As Integer
-        Dim lFCount As Long = 0
-        Dim numFeatures As Long
-        Dim iLastProg As Integer = 0
 
         Try
             If Not ETR_FieldIndex(hLayer, sValueField, iField) Then Return Nothing
-            numFeatures = hLayer.GetFeatureCount(0)
-            hLayer.ResetReading()
-            curFeat = hLayer.GetNextFeature()
-            Do Until curFeat Is Nothing
-                ETR_ShowFeatureProgress(frmProg, lFCount, numFeatures, iLastProg)
+            For Each curFeat As OSGeo.OGR.Feature In ETR_Features(hLayer, frmProg)
                 fValue = ETR_FeatureValue(curFeat, iField)
                 For Each xy As Double() In ETR_GeometryVertices(curFeat.GetGeometryRef())
                     If ETR_CoordToCell(xy(0), xy(1), grid.xMin, grid.yMax, grid.cellSize, grid.sizeX, grid.sizeY, iCol, iRow) Then
                         cells.Add(New clsXYZ(iCol, iRow, fValue))
                     End If
                 Next
-                curFeat.Dispose()
-                curFeat = hLayer.GetNextFeature()
-                lFCount += 1
-            Loop
+            Next
             Return cells.ToArray()
         Catch ex As Exception
             ETR_WriteLogEntry(ex.Message & ETR_GetErrorMsgLoc(), "<.>ETR_PointsToCells", False)
@@ -55,23 +44,18 @@ Module GeometryRasterizer
                                        ByVal sWeightField As String) As clsXYZt()
         Dim cells As New List(Of clsXYZt)
         Dim iField, iWeight As Integer
-        Dim curFeat As OSGeo.OGR.Feature
         Dim iCol, iRow As Integer
 
         Try
             If Not ETR_FieldIndex(hLayer, sValueField, iField) Then Return Nothing
             If Not ETR_FieldIndex(hLayer, sWeightField, iWeight) Then Return Nothing
-            hLayer.ResetReading()
-            curFeat = hLayer.GetNextFeature()
-            Do Until curFeat Is Nothing
+            For Each curFeat As OSGeo.OGR.Feature In ETR_Features(hLayer, Nothing)
                 For Each xy As Double() In ETR_GeometryVertices(curFeat.GetGeometryRef())
                     If ETR_CoordToCell(xy(0), xy(1), grid.xMin, grid.yMax, grid.cellSize, grid.sizeX, grid.sizeY, iCol, iRow) Then
                         cells.Add(New clsXYZt(iCol, iRow, ETR_FeatureValue(curFeat, iField), ETR_FeatureValue(curFeat, iWeight)))
                     End If
                 Next
-                curFeat.Dispose()
-                curFeat = hLayer.GetNextFeature()
-            Loop
+            Next
             Return cells.ToArray()
         Catch ex As Exception
             ETR_WriteLogEntry(ex.Message & ETR_GetErrorMsgLoc(), "<.>ETR_PointsToCellsW", False)
@@ -91,22 +75,14 @@ Module GeometryRasterizer
         Dim cells As New List(Of clsXYZ)
         Dim featCells As New HashSet(Of Integer)
         Dim iField As Integer
-        Dim curFeat As OSGeo.OGR.Feature
         Dim fValue As Single
-        Dim lFCount As Long = 0
-        Dim numFeatures As Long
-        Dim iLastProg As Integer = 0
         Dim sx As Integer = grid.sizeX
         Dim sy As Integer = grid.sizeY
         Dim dCell As Double = grid.cellSize
 
         Try
             If Not ETR_FieldIndex(hLayer, sValueField, iField) Then Return Nothing
-            numFeatures = hLayer.GetFeatureCount(0)
-            hLayer.ResetReading()
-            curFeat = hLayer.GetNextFeature()
-            Do Until curFeat Is Nothing
-                ETR_ShowFeatureProgress(frmProg, lFCount, numFeatures, iLastProg)
+            For Each curFeat As OSGeo.OGR.Feature In ETR_Features(hLayer, frmProg)
                 fValue = ETR_FeatureValue(curFeat, iField)
                 featCells.Clear()
                 For Each part As List(Of Double()) In ETR_GeometryParts(curFeat.GetGeometryRef())
@@ -129,10 +105,7 @@ Module GeometryRasterizer
                         Next
                     Next
                 Next
-                curFeat.Dispose()
-                curFeat = hLayer.GetNextFeature()
-                lFCount += 1
-            Loop
+            Next
             Return cells.ToArray()
         Catch ex As Exception
             ETR_WriteLogEntry(ex.Message & ETR_GetErrorMsgLoc(), "<.>ETR_PolylinesToCells", False)
@@ -148,25 +121,14 @@ Module GeometryRasterizer
                                          ByRef frmProg As DormeRia.frmRun) As List(Of DormeRia.clsPolyRange)
         Dim polys As New List(Of DormeRia.clsPolyRange)
         Dim iField As Integer
-        Dim curFeat As OSGeo.OGR.Feature
         Dim polyRange As DormeRia.clsPolyRange
-        Dim lFCount As Long = 0
-        Dim numFeatures As Long
-        Dim iLastProg As Integer = 0
 
         Try
             If Not ETR_FieldIndex(hLayer, sValueField, iField) Then Return polys
-            numFeatures = hLayer.GetFeatureCount(0)
-            hLayer.ResetReading()
-            curFeat = hLayer.GetNextFeature()
-            Do Until curFeat Is Nothing
-                ETR_ShowFeatureProgress(frmProg, lFCount, numFeatures, iLastProg)
+            For Each curFeat As OSGeo.OGR.Feature In ETR_Features(hLayer, frmProg)
                 polyRange = ETR_PolygonToRanges(curFeat.GetGeometryRef(), grid, ETR_FeatureValue(curFeat, iField))
                 If polyRange.lineRanges.Count > 0 Then polys.Add(polyRange)
-                curFeat.Dispose()
-                curFeat = hLayer.GetNextFeature()
-                lFCount += 1
-            Loop
+            Next
         Catch ex As Exception
             ETR_WriteLogEntry(ex.Message & ETR_GetErrorMsgLoc(), "<.>ETR_PolygonsToRanges", False)
         End Try
@@ -416,6 +378,26 @@ Module GeometryRasterizer
             result.Add(New Integer() {c, r})
         Loop
         Return result
+    End Function
+
+    ''' <summary>
+    ''' The layer's features from the start, each disposed when the caller moves on to the next.
+    ''' With frmProg given, the progress bar shows the share of features done.
+    ''' </summary>
+    Private Iterator Function ETR_Features(ByVal hLayer As OSGeo.OGR.Layer, ByVal frmProg As DormeRia.frmRun) As IEnumerable(Of OSGeo.OGR.Feature)
+        Dim lFCount As Long = 0
+        Dim numFeatures As Long = 0
+        Dim iLastProg As Integer = 0
+        If frmProg IsNot Nothing Then numFeatures = hLayer.GetFeatureCount(0)
+        hLayer.ResetReading()
+        Dim curFeat As OSGeo.OGR.Feature = hLayer.GetNextFeature()
+        Do Until curFeat Is Nothing
+            ETR_ShowFeatureProgress(frmProg, lFCount, numFeatures, iLastProg)
+            Yield curFeat
+            curFeat.Dispose()
+            curFeat = hLayer.GetNextFeature()
+            lFCount += 1
+        Loop
     End Function
 
     ''' <summary>

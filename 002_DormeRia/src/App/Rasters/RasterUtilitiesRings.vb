@@ -11,10 +11,6 @@ Partial Module RasterUtilities
                                    ByVal iRadius As Integer) As List(Of DormeRia.clsXY)
         Dim ring As New List(Of DormeRia.clsXY)
         Dim r As Integer = iRadius
-        If r <= 0 Then
-            If x >= 0 And x < iWidth And y >= 0 And y < iHeight Then ring.Add(New DormeRia.clsXY(x, y))
-            Return ring
-        End If
         Dim cx, cy As Integer
         For k As Integer = 0 To 8 * r - 1
             ' k steps round the ring starting at (x + r, y)
