@@ -2277,8 +2277,8 @@ Namespace App.Rasters
                     dCellArea = area * totalCellArea
                     DTatt.SetValueAsInt(i, 0, i)
                     DTatt.SetValueAsInt(i, 1, area)
-                    DTatt.SetValueAsDouble(i, 2, volume)
-                    DTatt.SetValueAsDouble(i, 3, dCellArea)
+                    DTatt.SetValueAsDouble(i, 2, dCellArea)
+                    DTatt.SetValueAsDouble(i, 3, volume)
                     ' A zone with zero volume gets no label.
                     If volume > 0 Then
                         DTatt.SetValueAsString(i, 4, "CUT")
