@@ -155,6 +155,7 @@ Friend Module GdalApi
     Friend Declare Function OGR_G_GetGeometryCount Lib "libgdal.so.32" (ByVal hG As IntPtr) As Integer
     Friend Declare Function OGR_G_GetGeometryRef Lib "libgdal.so.32" (ByVal hG As IntPtr, ByVal i As Integer) As IntPtr
     Friend Declare Function OGR_G_GetGeometryType Lib "libgdal.so.32" (ByVal hG As IntPtr) As Integer
+    Friend Declare Function OGR_G_GetGeometryName Lib "libgdal.so.32" (ByVal hG As IntPtr) As IntPtr
     Friend Declare Sub OGR_G_Segmentize Lib "libgdal.so.32" (ByVal hG As IntPtr, ByVal maxLength As Double)
     Friend Declare Function OGR_G_Length Lib "libgdal.so.32" (ByVal hG As IntPtr) As Double
     Friend Declare Function OGR_G_IsEmpty Lib "libgdal.so.32" (ByVal hG As IntPtr) As Integer

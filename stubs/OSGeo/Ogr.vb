@@ -559,6 +559,13 @@ Public Class Geometry
         Return CType(GdalApi.Run(Function() GdalApi.OGR_G_GetGeometryType(Handle)), wkbGeometryType)
     End Function
 
+    ''' <summary>
+    ''' WKT name of the geometry; "LINEARRING" for a polygon's ring, whose type GDAL reports as a line string.
+    ''' </summary>
+    Public Function GetGeometryName() As String
+        Return GdalApi.Run(Function() GdalApi.PtrToText(GdalApi.OGR_G_GetGeometryName(Handle)))
+    End Function
+
     Public Sub Segmentize(ByVal dfMaxLength As Double)
         GdalApi.RunSub(Sub() GdalApi.OGR_G_Segmentize(Handle, dfMaxLength))
     End Sub

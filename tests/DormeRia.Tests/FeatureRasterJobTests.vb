@@ -151,6 +151,16 @@ Public Class FeatureRasterJobTests
 
         Dim v() As Single = FRGrid.Cells(outR)
         Assert.Equal({1.0F, 1.0F, 1.0F, 2.0F, 2.0F, 2.0F}, {v(0), v(1), v(3), v(5), v(7), v(8)})
+
+        ' Polygon sources: value 1 bottom left, 2 top right.
+        Dim squares As New List(Of Double(,)) From {New Double(,) {{0, 0}, {0, 10}, {10, 10}, {10, 0}}, New Double(,) {{20, 20}, {20, 30}, {30, 30}, {30, 20}}}
+        layer = New clsLayer(TestData.WritePolygonShapefile(InDir("pg.shp"), squares, "id:I", {{1}, {2}}), "id", String.Empty)
+        outR = FRGrid.Like(cost, InDir("outpg.tif"), DataType.GDT_Int16, -32768)
+
+        Assert.True(CostDistanceAlgorithms.ETR_CostAllocationRaster(layer, outR, cost, 1000, Nothing))
+
+        v = FRGrid.Cells(outR)
+        Assert.Equal({1.0F, 1.0F, 1.0F, 2.0F, 2.0F, 2.0F}, {v(6), v(3), v(7), v(2), v(1), v(5)})
     End Sub
 
     ' etCostDistSource (giCostDistSource): each source spreads at the cost of its weight field.
@@ -210,6 +220,23 @@ Public Class FeatureRasterJobTests
         g.GetPoint(0, p0)
         g.GetPoint(1, p1)
         Assert.Equal({1.0, 9.0}, {p0(2), p1(2)})
+
+        ' A polygon comes out a polygon whose ring holds the cells' values.
+        Dim rings As New List(Of Double(,)) From {New Double(,) {{5, 25}, {25, 25}, {25, 5}}}
+        layerIn = New clsLayer(TestData.WritePolygonShapefile(InDir("p.shp"), rings), String.Empty, String.Empty)
+        layerOut = New clsLayer()
+        Assert.True(layerOut.createFromLayer(InDir("p3d.shp"), layerIn))
+
+        Assert.True(VectorToRasterConverter.ETR_FeaturesTo3DRaster(layerIn, surf, layerOut, 0, Nothing))
+
+        layerOut.hLayer.ResetReading()
+        g = layerOut.hLayer.GetNextFeature().GetGeometryRef().GetGeometryRef(0)
+        Dim z As New List(Of Double)
+        For i As Integer = 0 To g.GetPointCount() - 1
+            g.GetPoint(i, p0)
+            z.Add(p0(2))
+        Next
+        Assert.Equal({1.0, 3.0, 9.0, 1.0}, z)
     End Sub
 
 End Class

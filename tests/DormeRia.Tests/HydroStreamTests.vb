@@ -55,10 +55,11 @@ Public Class HydroStreamTests
     <Fact>
     Public Sub ExtractOutlets_OnePointAtTheCellWithoutDirection()
         Dim dir As String = TestData.NewTempDir()
-        Dim pts As String = TestData.WritePointShapefile(IO.Path.Combine(dir, "out.shp"), New Double(-1, 1) {}, "ID:I")
+        ' The outlet id field is the layer's first (index 0).
+        Dim pts As String = TestData.WritePointShapefile(IO.Path.Combine(dir, "out.shp"), New Double(-1, 1) {}, ResourceStrings.GetString(13705) & ":I")
 
         Assert.True(RasterHydrology.ETR_ExtractOutlets(D8(dir), SurfaceData.Layer(pts), Nothing))
-        Assert.Equal(New String() {"15 5"}, SurfaceData.Features(pts).Select(Function(f) f.Item1).ToArray())
+        Assert.Equal(New String() {"15 5 1"}, SurfaceData.Features(pts).Select(Function(f) f.Item1 & " " & f.Item2(0)).ToArray())
     End Sub
 
     <Fact>
@@ -72,20 +73,15 @@ Public Class HydroStreamTests
     End Sub
 
     <Fact>
-    Public Sub StrahlerOrder_JunctionWaitsForItsInflowsOnlyWhenOrderNoDataIsPositive()
+    Public Sub StrahlerOrder_JunctionWaitsForItsInflows()
         Dim dir As String = TestData.NewTempDir()
         Dim str As clsRaster = Fork(dir), d8r As clsRaster = D8(dir)
 
-        ' The entry function's output nodata (Integer.MinValue): the walk from the first head
-        ' orders the junction before the second head is reached, so it stays 1.
+        ' With the entry function's output nodata (Integer.MinValue) the junction waits until both
+        ' heads hold 1: Strahler order 2, carried down to the outlet.
         Dim outR As clsRaster = IntOut(dir, "ord", str)
         Assert.True(RasterHydrology.ETR_StrahlerStreamOrder(str, d8r, outR, Nothing))
-        Assert.Equal("0,0=1 2,0=1 1,1=1 1,2=1", Valued(outR))
-        ' A positive nodata defers the junction until both heads hold 1: Strahler order 2.
-        outR = SurfaceData.OutGrid(dir, "ord2", str, 9999, OSGeo.GDAL.DataType.GDT_Int32, 9999)
-        Assert.True(RasterHydrology.ETR_StrahlerStreamOrder(str, d8r, outR, Nothing))
-        Dim o As Single(,) = SurfaceData.Cells(outR)
-        Assert.Equal(New Single() {1, 1, 2, 2}, New Single() {o(0, 0), o(0, 2), o(1, 1), o(2, 1)})
+        Assert.Equal("0,0=1 2,0=1 1,1=2 1,2=2", Valued(outR))
     End Sub
 
     <Fact>
@@ -124,11 +120,19 @@ Public Class HydroStreamTests
         Assert.True(RasterHydrology.ETR_WriteStreamFeatures(aLink, aNode, aDir, New Double() {5, 15, 25}, New Double() {25, 15, 5}, streams, NoInt, NoInt, NoInt))
         ' Nodes: heads 1 (0,0) and 2 (2,0), junction 3 (1,1), outlet 4 (1,2).
         Assert.Equal("1:1-3 2:3-4 3:2-3", String.Join(" ", streams.Skip(1).Select(Function(s) s.StreamId & ":" & s.fromNode & "-" & s.toNode)))
-        Dim path As String = TestData.WriteLineShapefile(IO.Path.Combine(dir, "s.shp"), New List(Of Double(,)), "ID:I")
+        ' The id fields come first in the output layers (the stream id at index 0).
+        Dim path As String = TestData.WriteLineShapefile(IO.Path.Combine(dir, "s.shp"), New List(Of Double(,)),
+            String.Join(",", New Integer() {14073, 14092, 14111}.Select(Function(id) ResourceStrings.GetString(id) & ":I")))
         Dim lyr As clsLayer = SurfaceData.Layer(path)
         Assert.Equal(3, RasterHydrology.ETR_WriteStreams(lyr, streams, Nothing))
         lyr.finalise()
-        Assert.Equal(New String() {"5 25,15 15", "15 15,15 5", "25 25,15 15"}, SurfaceData.Features(path).Select(Function(f) f.Item1).ToArray())
+        Assert.Equal(New String() {"5 25,15 15 1 1 3", "15 15,15 5 2 3 4", "25 25,15 15 3 2 3"},
+                     SurfaceData.Features(path).Select(Function(f) f.Item1 & " " & String.Join(" ", f.Item2)).ToArray())
+        path = TestData.WritePointShapefile(IO.Path.Combine(dir, "n.shp"), New Double(-1, 1) {}, ResourceStrings.GetString(14126) & ":I")
+        lyr = SurfaceData.Layer(path)
+        Assert.Equal(4, RasterHydrology.ETR_WriteStreamNodes(nodes, lyr, Nothing))
+        lyr.finalise()
+        Assert.Equal(New Double() {1, 2, 3, 4}, SurfaceData.Features(path).Select(Function(f) f.Item2(0)).OrderBy(Function(v) v).ToArray())
     End Sub
 
     <Fact>
@@ -136,12 +140,13 @@ Public Class HydroStreamTests
         Dim dir As String = TestData.NewTempDir()
         ' (5, 5) lies in a cell off the stream; the outlet cell (15, 5) is 10 away, the middle
         ' one 14.1 and the heads 20.
-        Dim pts As String = TestData.WritePointShapefile(IO.Path.Combine(dir, "pp.shp"), New Double(,) {{5, 5}}, "ID:I", New Double(,) {{1}})
+        ' The snap distance field is the layer's first (index 0).
+        Dim pts As String = TestData.WritePointShapefile(IO.Path.Combine(dir, "pp.shp"), New Double(,) {{5, 5}}, ResourceStrings.GetString(5655) & ":R", New Double(,) {{0}})
 
         Dim lyr As clsLayer = SurfaceData.Layer(pts)
         Assert.True(RasterHydrology.ETR_SnapPourPoints(Fork(dir), lyr, ResourceStrings.GetString(14215), 15, Nothing))
         lyr.finalise()
-        Assert.Equal("15 5", SurfaceData.Features(pts)(0).Item1)
+        Assert.Equal("15 5 10", SurfaceData.Features(pts)(0).Item1 & " " & SurfaceData.Features(pts)(0).Item2(0))
     End Sub
 
     <Fact>

@@ -104,16 +104,17 @@ End Module
 Public Class SurfaceContourViewshedTests
 
     ''' <summary>
-    ''' An empty GeoPackage layer with the fields ID and HEIGHT, as the caller of the contour job
-    ''' provides it (a level is written as a collection of segments, which a shapefile refuses).
+    ''' An empty GeoPackage layer with the fields HEIGHT (the first, index 0) and ID, as the caller
+    ''' of the contour job provides it (a level is written as a collection of segments, which a
+    ''' shapefile refuses).
     ''' </summary>
     Private Shared Function ContourLayer(ByVal dir As String) As String
         Dim path As String = IO.Path.Combine(dir, "cont.gpkg")
         OSGeo.OGR.Ogr.RegisterAll()
         Dim ds As OSGeo.OGR.DataSource = OSGeo.OGR.Ogr.GetDriverByName("GPKG").CreateDataSource(path, Nothing)
         Dim lyr As OSGeo.OGR.Layer = ds.CreateLayer("cont", Nothing, OSGeo.OGR.wkbGeometryType.wkbUnknown, Nothing)
-        lyr.CreateField(New OSGeo.OGR.FieldDefn("ID", OSGeo.OGR.FieldType.OFTInteger), 0)
         lyr.CreateField(New OSGeo.OGR.FieldDefn("HEIGHT", OSGeo.OGR.FieldType.OFTReal), 0)
+        lyr.CreateField(New OSGeo.OGR.FieldDefn("ID", OSGeo.OGR.FieldType.OFTInteger), 0)
         ds.Dispose()
         Return path
     End Function
@@ -132,11 +133,22 @@ Public Class SurfaceContourViewshedTests
         ' Levels 5, 15, 25 lie halfway between the centres, at x = 10, 20, 30, from the top row
         ' centre (y 25) to the bottom one (y 5).
         Dim feats = SurfaceData.Features(path)
-        Assert.Equal(New Double() {5, 15, 25}, feats.Select(Function(f) f.Item2(1)).OrderBy(Function(v) v).ToArray())
+        Assert.Equal(New Double() {5, 15, 25}, feats.Select(Function(f) f.Item2(0)).OrderBy(Function(v) v).ToArray())
         For Each f In feats
-            Dim x As Integer = CInt(f.Item2(1) + 5)
+            Dim x As Integer = CInt(f.Item2(0) + 5)
             Assert.Equal(String.Format("{0} 25,{0} 15|{0} 15,{0} 5", x), f.Item1)
         Next
+
+        ' 256 rows of 2048 columns are two whole blocks of 128 rows: the level in the second block
+        ' is traced too.
+        dem = SurfaceData.Grid(dir, "dem2", SurfaceData.Make(256, 2048, Function(r, c) r), 1)
+        path = IO.Path.Combine(dir, "c2")
+        IO.Directory.CreateDirectory(path)
+        path = ContourLayer(path)
+        lyr = SurfaceData.Layer(path)
+        Assert.True(ContourGenerator.ETR_RasterToContours(dem, lyr, 64, 64, 0, False, Nothing))
+        lyr.finalise()
+        Assert.Equal(New Double() {64, 128, 192}, SurfaceData.Features(path).Select(Function(f) f.Item2(0)).OrderBy(Function(v) v).ToArray())
     End Sub
 
     <Fact>
@@ -184,6 +196,20 @@ Public Class SurfaceContourViewshedTests
         ' Along the observer's row: the observer's cell and the wall are seen, the two cells
         ' behind the wall are not.
         Assert.Equal(New Single() {1, 1, 0, 0}, New Single() {vis(2, 0), vis(2, 2), vis(2, 3), vis(2, 4)})
+
+        ' Observer 2 m above the centre of a flat 7 x 7 grid: every cell is seen. A wall of 100 in
+        ' the cell east of the observer hides the cells behind it.
+        Dim obs As clsLayer = SurfaceData.Layer(TestData.WritePointShapefile(IO.Path.Combine(dir, "obs2.shp"), New Double(,) {{35, 35}}, "OFFSET:R", New Double(,) {{2}}), "OFFSET")
+        dem = SurfaceData.Grid(dir, "flat", SurfaceData.Make(7, 7, Function(r, c) 0))
+        outR = SurfaceData.OutGrid(dir, "visflat", dem, -9999)
+        Assert.True(ViewshedTools.ETR_ViewshedRaster(obs, dem, outR, 0, False, 0.15, 1, 0, Nothing))
+        Assert.Equal(SurfaceData.Make(7, 7, Function(r, c) 1), SurfaceData.Cells(outR))
+
+        dem = SurfaceData.Grid(dir, "wall", SurfaceData.Make(7, 7, Function(r, c) If(r = 3 And c = 4, 100, 0)))
+        outR = SurfaceData.OutGrid(dir, "viswall", dem, -9999)
+        Assert.True(ViewshedTools.ETR_ViewshedRaster(obs, dem, outR, 0, False, 0.15, 1, 0, Nothing))
+        vis = SurfaceData.Cells(outR)
+        Assert.Equal(New Single() {1, 1, 0, 0}, New Single() {vis(3, 3), vis(3, 4), vis(3, 5), vis(3, 6)})
     End Sub
 
     <Fact>

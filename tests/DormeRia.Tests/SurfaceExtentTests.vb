@@ -67,6 +67,14 @@ Public Class SurfaceExtentTests
 
         Assert.True(RasterResampler.ETR_ResampleRaster(inR, outR, ResourceStrings.GetString(2638), Nothing))
         Assert.Equal(SurfaceData.Make(4, 4, Function(r, c) 1 + (c \ 2) + 2 * (r \ 2)), SurfaceData.Cells(outR))
+        ' 4 m cells from (1, -1) over 40 m: the last column (centre x 39) and the last row (centre
+        ' y 1) lie inside the input and are filled from its last column and row.
+        dir = TestData.NewTempDir()
+        outR = OutAt(dir, 10, 10, 1, -1, 4)
+        Assert.True(RasterResampler.ETR_ResampleRaster(Sixteen(dir), outR, ResourceStrings.GetString(2638), Nothing))
+        Dim o As Single(,) = SurfaceData.Cells(outR)
+        Assert.Equal(New Single() {3, 3, 7, 7, 7, 11, 11, 15, 15, 15}, Enumerable.Range(0, 10).Select(Function(r) o(r, 9)).ToArray())
+        Assert.Equal(New Single() {12, 12, 13, 13, 13, 14, 14, 15, 15, 15}, Enumerable.Range(0, 10).Select(Function(c) o(9, c)).ToArray())
     End Sub
 
     <Fact>

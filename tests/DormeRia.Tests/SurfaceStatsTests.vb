@@ -49,12 +49,12 @@ Public Class SurfaceStatsTests
         Assert.True(RasterTools2.ETR_CreateCutFillVat(zones, diff, Nothing))
         zones.dataset.Dispose()
 
-        ' Columns VALUE, COUNT, AREA (cells x cell area), VOLUME (-sum of differences x cell area),
-        ' CUTFILL.
+        ' Columns VALUE, COUNT, AREA (cells x cell area), VOLUME (sum of differences x cell area),
+        ' CUTFILL (a volume above 0 is cut).
         Dim rat = XDocument.Load(IO.Path.Combine(dir, "z.tif.aux.xml")).Descendants("GDALRasterAttributeTable").Single()
         Assert.Equal(New String() {"VALUE", "COUNT", "AREA", "VOLUME", "CUTFILL"}, rat.Elements("FieldDefn").Select(Function(f) f.Element("Name").Value).ToArray())
         Dim rows = rat.Elements("Row").Select(Function(r) String.Join(" ", r.Elements("F").Select(Function(f) f.Value))).ToArray()
-        Assert.Equal(New String() {"1 2 200 300 CUT", "2 1 100 -300 FILL"}, rows.Skip(1).ToArray())
+        Assert.Equal(New String() {"1 2 200 -300 FILL", "2 1 100 300 CUT"}, rows.Skip(1).ToArray())
     End Sub
 
     <Fact>

@@ -178,6 +178,10 @@ Public Class TinSurfaceTests
         pit(4, 2) = -5
         Assert.Equal(-1, tCommon.tiPeaksAndSinksFromPolygonZTin(Points(pit), F("s.txt"), 0, True, False, 0))
         Assert.Equal({"5,105,105,-5,-1", "END"}, Lines("s.txt"))
+        ' a peak listed before a sink: each node counts its own neighbours
+        Dim ps As Double(,) = {{0, 0, 0}, {30, 0, 0}, {30, 20, 0}, {0, 20, 0}, {10, 10, 9}, {22, 10, -3}}
+        Assert.Equal(-1, tCommon.tiPeaksAndSinksFromPolygonZTin(Points(ps, "ps.bin"), F("ps.txt"), 0, True, False, 0))
+        Assert.Equal({"5,10,10,9,1", "6,22,10,-3,-1", "END"}, Lines("ps.txt"))
         ' two inner nodes of equal height: peaks only when flat tops are allowed
         Dim flat As Double(,) = {{100, 100, 1}, {110, 100, 1}, {110, 110, 1}, {100, 110, 1}, {104, 105, 5}, {106, 105, 5}}
         Assert.Equal(-1, tCommon.tiPeaksAndSinksFromPolygonZTin(Points(flat, "f.bin"), F("f1.txt"), 0, True, False, 0))
@@ -204,22 +208,33 @@ Public Class TinSurfaceTests
         Assert.Equal({1.8, 4.2, 4.2, 1.8}, DrapedZ(F("out.shp")))
         Assert.Equal(-1, tCommon.tiFeaturesTo3DTin(shp, SquareTin(), F("out2.shp"), True, False, 0))
         Assert.Equal({1.8, 1.8}, DrapedZ(F("out2.shp")))
+        ' a polygon's ring stays a ring, its vertices on the surface
+        Assert.Equal(-1, tCommon.tiFeaturesTo3DTin(Triangle(), SquareTin(), F("out3.shp"), True, False, 0))
+        Assert.Equal({5, 1.8, 1.8, 5}, DrapedZ(F("out3.shp")))
     End Sub
+
+    Private Function Triangle() As String
+        Return TestData.WritePolygonShapefile(F("tri.shp"), {New Double(,) {{105, 105}, {109, 105}, {105, 109}}})
+    End Function
 
     <Fact>
     Public Sub FeaturesTo3DETTin_PointGetsSurfaceHeight()
         Dim shp As String = TestData.WritePointShapefile(F("in.shp"), {{102.5, 105}})
         Assert.Equal(-1, tCommon.tiFeaturesTo3DETTin(shp, Points(Square), F("out.shp"), True, 0, False, 0))
         Assert.Equal({3.0}, DrapedZ(F("out.shp")))
+        Assert.Equal(-1, tCommon.tiFeaturesTo3DETTin(Triangle(), Points(Square), F("out2.shp"), True, 0, False, 0))
+        Assert.Equal({5, 1.8, 1.8, 5}, DrapedZ(F("out2.shp")))
     End Sub
 
     ''' <summary>
-    ''' z of the vertices of the first feature of a shapefile, rounded to 4 decimals.
+    ''' z of the vertices of the first feature of a shapefile (of its first ring for a polygon),
+    ''' rounded to 4 decimals.
     ''' </summary>
     Private Shared Function DrapedZ(ByVal shp As String) As Double()
         Dim ds As OSGeo.OGR.DataSource = OSGeo.OGR.Ogr.Open(shp, 0)
         Try
             Dim g As OSGeo.OGR.Geometry = ds.GetLayerByIndex(0).GetNextFeature().GetGeometryRef()
+            If g.GetGeometryCount() > 0 Then g = g.GetGeometryRef(0)
             Dim z As New List(Of Double)
             Dim p(2) As Double
             For i As Integer = 0 To g.GetPointCount() - 1

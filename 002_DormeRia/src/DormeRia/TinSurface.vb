@@ -213,7 +213,7 @@ Public Class TinSurface
                     Dim v As clsVertex = _v(i - 1)
                     Dim kind As Integer = 0
                     If Not v.bHull AndAlso nb(i).Count > 0 Then
-                        Dim nLo, nHi, nEq As Integer
+                        Dim nLo As Integer = 0, nHi As Integer = 0, nEq As Integer = 0
                         For Each u As Integer In nb(i)
                             If _v(u - 1).z < v.z Then
                                 nLo += 1

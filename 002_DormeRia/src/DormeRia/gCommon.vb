@@ -798,7 +798,7 @@ Public Module gCommon
 
     ''' <summary>
     ''' Smooths sRasterIn with a filter of filterSize into sRasterOut. The output is laid out from
-    ''' rsIn by createFromRasterEmpty.
+    ''' rsIn as Float32.
     ''' </summary>
     Public Function giRasterSmooth(sRasterIn As String, sRasterOut As String, filterSize As Integer, bP As Boolean, hW As Integer) As Integer
 
@@ -840,8 +840,7 @@ Public Module gCommon
             eOutputRasterType = DataType.GDT_Float32
             dMinVal = -3.4028234663852886E+38
 
-            ' createFromRasterEmpty takes only the output name and rsIn.
-            bOK = rsOut.createFromRasterEmpty(sRasterOut, rsIn)
+            bOK = rsOut.createFromRaster(sRasterOut, rsIn, 1, dMinVal, eOutputRasterType)
 
             'return on error
             If Not bOK Then

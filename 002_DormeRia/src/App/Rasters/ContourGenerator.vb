@@ -103,7 +103,7 @@ Partial Module ContourGenerator
                 Dim startRow As Integer = k * maxRows
                 Dim nRows As Integer = maxRows
 
-                If (startRow + nRows) > rows Then
+                If (startRow + nRows) >= rows Then
                     nRows = rows - startRow - 1
                 End If
 
@@ -195,7 +195,7 @@ Partial Module ContourGenerator
                 s = pair.Value
                 feat.SetGeometry(s)
                 'field value (the key in the KVP)
-                If valFld > 0 Then feat.SetField(valFld, pair.Key)
+                If valFld >= 0 Then feat.SetField(valFld, pair.Key)
                 'add feature to layer
                 result = outLayer.hLayer.CreateFeature(feat)
                 ' SetGeometry copies the collection, so the collection can be disposed once the

@@ -85,7 +85,7 @@ Partial Module CostDistanceAlgorithms
                 If arrRanges.Count > 0 Then
                     ' Polygons arrive as a list of cell ranges rather than an array of cells, so
                     ' they go through a separate overload.
-                    flgResult = ETR_CostDistance(arrRanges, grid, grid2, iWidth, noDataCost, True)
+                    flgResult = ETR_CostDistance(arrRanges, grid, Nothing, grid2, iWidth, noDataCost, True)
                 End If
 
             End If
@@ -804,7 +804,7 @@ cont:
             ElseIf eType = wkbGeometryType.wkbPolygon Or eType = wkbGeometryType.wkbPolygon25D Then
                 arrRanges = ETR_PolygonsToRanges(inLayer.hLayer, allocRaster, inLayer.valueField, frmProg)
                 If Not 0 >= arrRanges.Count Then
-                    flgResult = ETR_CostDistance(arrRanges, grid, grid2, iWidth, noDataCost, True)
+                    flgResult = ETR_CostDistance(arrRanges, grid, grid3, grid2, iWidth, noDataCost, True)
                 End If
             End If
             ' Argument order is distance, cost, allocation.

@@ -13,9 +13,10 @@ Partial Module CostDistanceAlgorithms
 
     ''' <summary>
     ''' Seeds the in-memory sweep from polygon cell ranges. With bZero every covered cell gets
-    ''' distance 0; otherwise it starts at the polygon's value. Cost-nodata cells are left out.
+    ''' distance 0; otherwise it starts at the polygon's value. When gridAlloc is given, each
+    ''' covered cell takes the polygon's value as its allocation. Cost-nodata cells are left out.
     ''' </summary>
-    Public Function ETR_CostDistance(ByRef ranges As List(Of DormeRia.clsPolyRange), ByRef gridDist() As Single, ByRef gridCost() As Single, _
+    Public Function ETR_CostDistance(ByRef ranges As List(Of DormeRia.clsPolyRange), ByRef gridDist() As Single, ByRef gridAlloc() As Integer, ByRef gridCost() As Single, _
                                      ByVal iWidth As Integer, ByVal dNoDataCost As Double, ByVal bZero As Boolean) As Boolean
         Try
             For Each poly As DormeRia.clsPolyRange In ranges
@@ -23,7 +24,9 @@ Partial Module CostDistanceAlgorithms
                 For Each rng As DormeRia.clsRange In poly.lineRanges
                     For x As Integer = rng.x1 To rng.x2
                         Dim index As Integer = x + rng.y * iWidth
-                        If Not gridCost(index) = CSng(dNoDataCost) Then gridDist(index) = fStart
+                        If gridCost(index) = CSng(dNoDataCost) Then Continue For
+                        gridDist(index) = fStart
+                        If Not gridAlloc Is Nothing Then gridAlloc(index) = CInt(poly.rangeValue)
                     Next
                 Next
             Next

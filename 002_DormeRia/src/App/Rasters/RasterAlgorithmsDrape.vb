@@ -8,8 +8,13 @@ Partial Module RasterAlgorithms
     ''' </summary>
     Function ea(ByVal geom As OSGeo.OGR.Geometry, ByRef tin As DormeRia.TinSurface, ByVal bVertex As Boolean) As OSGeo.OGR.Geometry
         Dim gType As OSGeo.OGR.wkbGeometryType = geom.GetGeometryType
-        ' a linear ring has no 25D type; its points get z all the same
-        If gType <> OSGeo.OGR.wkbGeometryType.wkbLinearRing Then gType = CType(CInt(gType) Or &H80000000, OSGeo.OGR.wkbGeometryType)
+        ' GDAL reports a ring as a line string, its name tells it apart; a linear ring has no 25D
+        ' type, its points get z all the same
+        If geom.GetGeometryName = "LINEARRING" Then
+            gType = OSGeo.OGR.wkbGeometryType.wkbLinearRing
+        Else
+            gType = CType(CInt(gType) Or &H80000000, OSGeo.OGR.wkbGeometryType)
+        End If
         Dim newGeom As New OSGeo.OGR.Geometry(gType)
         If geom.GetGeometryCount > 0 Then
             For i As Integer = 0 To geom.GetGeometryCount - 1

@@ -144,9 +144,10 @@ Partial Module RasterFunctions
                 dzdy = ((pixels(2) - pixels(4)) + 2 * (pixels(1) - pixels(5)) + pixels(0) - pixels(6)) / filterSize
 
                 Dim aspect As Double
-                ' Any cell with dzdy exactly zero is reported as -1, even when dzdx is not zero.
-                If dzdy = 0.0# Then
+                If dzdx = 0.0# And dzdy = 0.0# Then
                     aspect = -1.0#  ' indicated as flat
+                ElseIf dzdy = 0.0# Then
+                    aspect = 270 - 90 * Math.Sign(dzdx)
                 Else
                     ' The result lies strictly between 0 and 360. Positive dzdy gives 270 minus
                     ' the arctangent, and negative dzdy gives 90 minus it. Worked number: dzdx 1
@@ -291,9 +292,9 @@ Partial Module RasterFunctions
                     ' @ z6 z7 z8
                     D = ((pixels(1) - pixels(5)) / filterX2)
                     E = ((pixels(7) - pixels(3)) / filterX2)
-                    ' Returns 0 whenever D + E is zero, which includes D = -E as well as a level
-                    ' cell. The same test guards the mean and profile branches.
-                    If D + E = 0 Then
+                    ' Returns 0 on a level cell (D and E both 0). The same test guards the mean and
+                    ' profile branches.
+                    If D = 0 And E = 0 Then
                         dOut = 0.0#
                         Return dOut
                     Else
@@ -305,13 +306,13 @@ Partial Module RasterFunctions
                         Dim Ea As Double = E * E
 
                         ' The factor -200 flips the sign and scales the result. Da + Ea cannot be
-                        ' zero here, because D + E being nonzero means D and E are not both zero.
+                        ' zero here, because D and E are not both zero.
                         dOut = -200.0# * (F * Ea + G * Da - H * D * E) / (Da + Ea)
                     End If
                 ElseIf LCase(sOp) = "mean" Then
                     D = ((pixels(1) - pixels(5)) / filterX2)
                     E = ((pixels(7) - pixels(3)) / filterX2)
-                    If D + E = 0 Then
+                    If D = 0 And E = 0 Then
                         dOut = 0.0#
                         Return dOut
                     Else
@@ -324,7 +325,7 @@ Partial Module RasterFunctions
                 ElseIf LCase(sOp) = "profile" Then
                     D = ((pixels(1) - pixels(5)) / filterX2)
                     E = ((pixels(7) - pixels(3)) / filterX2)
-                    If D + E = 0 Then
+                    If D = 0 And E = 0 Then
                         dOut = 0.0#
                         Return dOut
                     Else
@@ -404,7 +405,7 @@ Partial Module RasterFunctions
                     Array.Sort(pixels)
 
                     ' find values majority
-                    maxMajorityVal = inNodata
+                    maxMajorityVal = 0
                     majorityCnt = 1
                     zVal = pixels(0)
                     For i = 1 To currentCnt - 1

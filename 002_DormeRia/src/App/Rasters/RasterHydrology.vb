@@ -124,9 +124,8 @@ Partial Module RasterHydrology
                             outGeom.AddPoint(center_x, center_y, outletCount)
                             iOutlet = New Feature(oField)
                             iOutlet.SetGeometry(outGeom)
-                            ' Only a field index above 0 is set. GetFieldIndex returns -1 when the
-                            ' field does not exist.
-                            If fID1 > 0 Then
+                            ' GetFieldIndex returns -1 when the field does not exist.
+                            If fID1 >= 0 Then
                                 iOutlet.SetField(fID1, outletCount)
                             End If
                             iResult = outLayer.hLayer.CreateFeature(iOutlet)
@@ -205,7 +204,7 @@ Partial Module RasterHydrology
                                 outGeom.AddPoint(center_x, center_y, outletCount)
                                 iOutlet = New Feature(oField)
                                 iResult = iOutlet.SetGeometry(outGeom)
-                                If fID1 > 0 Then
+                                If fID1 >= 0 Then
                                     iOutlet.SetField(fID1, outletCount)
                                 End If
                                 iResult = outLayer.hLayer.CreateFeature(iOutlet)
@@ -703,12 +702,10 @@ Partial Module RasterHydrology
                                     'does the upstream cell flow into this cell
                                     If direc = pointerArray(m) Then
                                         pointer = pointer + 1
-                                        If orderGrid(k + l * blockW) > 0 Then
-                                            ' An order above 0 can equal orderNodata only when
-                                            ' that nodata value is positive. In that case an
-                                            ' inflowing neighbour still unordered defers this
-                                            ' cell, and the cell stays unassigned for a later
-                                            ' sweep.
+                                        If orderGrid(k + l * blockW) > 0 Or orderGrid(k + l * blockW) = CInt(orderNodata) Then
+                                            ' An inflowing neighbour still unordered (it holds
+                                            ' orderNodata) defers this cell, and the cell stays
+                                            ' unassigned for a later sweep.
                                             If orderGrid(k + l * blockW) = CInt(orderNodata) Then
                                                 Utilities.StatusCode = Utilities.StatusCode - 1
                                                 Return False
@@ -1658,13 +1655,13 @@ Partial Module RasterHydrology
                             'set the geometry to this feature
                             newFeature.SetGeometry(outGeom)
                             'add the attributes
-                            If fID > 0 Then
+                            If fID >= 0 Then
                                 newFeature.SetField(fID, oStream.StreamId)
                             End If
-                            If fFromNode > 0 Then
+                            If fFromNode >= 0 Then
                                 newFeature.SetField(fFromNode, oStream.fromNode)
                             End If
-                            If fToNode > 0 Then
+                            If fToNode >= 0 Then
                                 newFeature.SetField(fToNode, oStream.toNode)
                             End If
 
@@ -1725,13 +1722,13 @@ Partial Module RasterHydrology
                             'set the geometry to this feature
                             iStatus = newFeature.SetGeometry(outGeom)
                             'add the attributes
-                            If fID > 0 Then
+                            If fID >= 0 Then
                                 newFeature.SetField(fID, oStream.StreamId)
                             End If
-                            If fFromNode > 0 Then
+                            If fFromNode >= 0 Then
                                 newFeature.SetField(fFromNode, oStream.fromNode)
                             End If
-                            If fToNode > 0 Then
+                            If fToNode >= 0 Then
                                 newFeature.SetField(fToNode, oStream.toNode)
                             End If
 
@@ -1840,7 +1837,7 @@ Partial Module RasterHydrology
                                 outGeom.AddPoint(center_x, center_y, nodeID)
                                 iOutlet = New Feature(oField)
                                 iResult = iOutlet.SetGeometry(outGeom)
-                                If fID1 > 0 Then
+                                If fID1 >= 0 Then
                                     iOutlet.SetField(fID1, nodeID)
                                 End If
                                 iResult = outLayer.hLayer.CreateFeature(iOutlet)
@@ -1918,7 +1915,7 @@ Partial Module RasterHydrology
                                     outGeom.AddPoint(center_x, center_y, nodeID)
                                     iOutlet = New Feature(oField)
                                     iResult = iOutlet.SetGeometry(outGeom)
-                                    If fID1 > 0 Then
+                                    If fID1 >= 0 Then
                                         iOutlet.SetField(fID1, nodeID)
                                     End If
                                     iResult = outLayer.hLayer.CreateFeature(iOutlet)
@@ -2185,7 +2182,7 @@ Partial Module RasterHydrology
                     '
                     If Not outGeom Is Nothing Then
                         oFeat.SetGeometry(outGeom)
-                        If fHandle > 0 Then
+                        If fHandle >= 0 Then
                             oFeat.SetField(fHandle, dDeviation)
                         End If
                         ' SetFeature rewrites each feature in place while GetNextFeature keeps

@@ -2251,9 +2251,9 @@ Namespace App.Rasters
                             ' skipped.
                             If nVal > 0 Then
                                 areaArray(nVal) += 1
-                                ' The volume sum is the negated sum of the differences. It is
+                                ' The volume sum is the sum of the differences. It is
                                 ' multiplied by the cell area below.
-                                volArray(nVal) -= dDif
+                                volArray(nVal) += dDif
                             End If
                         Next
                     Next

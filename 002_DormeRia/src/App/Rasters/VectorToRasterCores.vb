@@ -79,8 +79,8 @@ Partial Module VectorToRasterConverter
     End Function
 
     ''' <summary>
-    ''' Builds the draped copy part by part. bRing: geom is a ring of a polygon, so the copy is a
-    ''' linear ring. zGrid Nothing: values are read from the file.
+    ''' Builds the draped copy part by part. bRing, or a geom named LINEARRING: geom is a ring of a
+    ''' polygon, so the copy is a linear ring. zGrid Nothing: values are read from the file.
     ''' </summary>
     Private Function ETR_DrapeCopy(ByVal geom As OSGeo.OGR.Geometry, ByRef inRaster As DormeRia.clsRaster, ByRef zGrid() As Single, _
                                    ByVal bRing As Boolean) As OSGeo.OGR.Geometry
@@ -90,7 +90,7 @@ Partial Module VectorToRasterConverter
         Dim cellVal(0) As Single
         Dim xyz(2) As Double
 
-        If bRing Then
+        If bRing Or geom.GetGeometryName() = "LINEARRING" Then
             newGeom = New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbLinearRing)
         Else
             newGeom = New OSGeo.OGR.Geometry(CType(iFlat Or &H80000000, OSGeo.OGR.wkbGeometryType))

@@ -70,9 +70,9 @@ Module RasterResampler
                 outStartCol = outStartCol + 1
             End If
             '
-            outEndCol = CInt(Math.Floor((resampleExt.xMax - outRaster.xMin) / outRaster.cellSize)) - 1
+            outEndCol = CInt(Math.Floor((resampleExt.xMax - outRaster.xMin) / outRaster.cellSize))
             outEndX = outRaster.xMin + (outEndCol * outRaster.cellSize) + (0.5 * outRaster.cellSize)
-            If outStartX > resampleExt.xMax Then
+            If outEndX > resampleExt.xMax Then
                 outEndCol = outEndCol - 1
             End If
             '
@@ -82,8 +82,8 @@ Module RasterResampler
                 outStartRow = outStartRow + 1
             End If
             '
-            outEndRow = CInt(Math.Floor((outRaster.yMax - resampleExt.yMin) / outRaster.cellSize)) - 1
-            outStartY = outRaster.yMax - (outEndRow * outRaster.cellSize) + (0.5 * outRaster.cellSize)
+            outEndRow = CInt(Math.Floor((outRaster.yMax - resampleExt.yMin) / outRaster.cellSize))
+            outStartY = outRaster.yMax - (outEndRow * outRaster.cellSize) - (0.5 * outRaster.cellSize)
             If outStartY < resampleExt.yMin Then
                 outEndRow = outEndRow - 1
             End If
@@ -521,7 +521,7 @@ Module RasterUtilities
         Try
             ' Exit Try jumps straight to the final Return with the value set here.
             If dTop = 0 And dBot = 1 Then
-                dResult = 0
+                dResult = 180
                 Exit Try
             End If
             If dTop = 1 And dBot = 0 Then
@@ -529,7 +529,7 @@ Module RasterUtilities
                 Exit Try
             End If
             If dTop = 0 And dBot = -1 Then
-                dResult = 180
+                dResult = 0
                 Exit Try
             End If
             If dTop = -1 And dBot = 0 Then
