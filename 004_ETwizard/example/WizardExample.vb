@@ -1,7 +1,8 @@
 ''' <summary>
 ''' Example host of the Wizard control: a form with a three-page wizard. Next and Back step through
 ''' the pages; page 2 holds Next back until its box is ticked; Finish (on page 3) and Cancel close
-''' the form; Help and each move are shown in the form's title.
+''' the form; Help and each move by Next are shown in the form's title (Back raises no event, so the
+''' title keeps the last page that Next showed).
 ''' </summary>
 Module WizardExample
 
