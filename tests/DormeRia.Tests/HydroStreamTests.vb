@@ -146,7 +146,8 @@ Public Class HydroStreamTests
         Dim lyr As clsLayer = SurfaceData.Layer(pts)
         Assert.True(RasterHydrology.ETR_SnapPourPoints(Fork(dir), lyr, ResourceStrings.GetString(14215), 15, Nothing))
         lyr.finalise()
-        Assert.Equal("15 5 10", SurfaceData.Features(pts)(0).Item1 & " " & SurfaceData.Features(pts)(0).Item2(0))
+        Dim snapped = SurfaceData.Features(pts)(0)
+        Assert.Equal("15 5 10", snapped.Item1 & " " & snapped.Item2(0))
     End Sub
 
     <Fact>

@@ -63,7 +63,7 @@ Partial Module VectorToRasterConverter
     ''' (sizeX * sizeY values, row by row). A vertex off the raster gets the band's nodata.
     ''' </summary>
     Public Function ETR_DrapeGeometry(ByVal geom As OSGeo.OGR.Geometry, ByRef inRaster As DormeRia.clsRaster, ByRef zGrid() As Single) As OSGeo.OGR.Geometry
-        Return ETR_DrapeCopy(geom, inRaster, zGrid, False)
+        Return ETR_DrapeCopy(geom, inRaster, zGrid)
     End Function
 
     ''' <summary>
@@ -71,7 +71,7 @@ Partial Module VectorToRasterConverter
     ''' </summary>
     Public Function ETR_DrapeGeometryFromFile(ByVal geom As OSGeo.OGR.Geometry, ByRef inRaster As DormeRia.clsRaster) As OSGeo.OGR.Geometry
         Try
-            Return ETR_DrapeCopy(geom, inRaster, Nothing, False)
+            Return ETR_DrapeCopy(geom, inRaster, Nothing)
         Catch ex As Exception
             Call ETR_WriteLogEntry(ex.Message & Utilities.logSubLine(), "<.>ETR_DrapeGeometryFromFile", False)
             Return Nothing
@@ -79,25 +79,25 @@ Partial Module VectorToRasterConverter
     End Function
 
     ''' <summary>
-    ''' Builds the draped copy part by part. bRing, or a geom named LINEARRING: geom is a ring of a
-    ''' polygon, so the copy is a linear ring. zGrid Nothing: values are read from the file.
+    ''' Builds the draped copy part by part. A ring of a polygon (GDAL reports its type as a line
+    ''' string; its name is LINEARRING) is copied as a linear ring. zGrid Nothing: values are read
+    ''' from the file.
     ''' </summary>
-    Private Function ETR_DrapeCopy(ByVal geom As OSGeo.OGR.Geometry, ByRef inRaster As DormeRia.clsRaster, ByRef zGrid() As Single, _
-                                   ByVal bRing As Boolean) As OSGeo.OGR.Geometry
+    Private Function ETR_DrapeCopy(ByVal geom As OSGeo.OGR.Geometry, ByRef inRaster As DormeRia.clsRaster, ByRef zGrid() As Single) As OSGeo.OGR.Geometry
         Dim iFlat As Integer = CInt(geom.GetGeometryType()) And &H7FFFFFFF
         Dim newGeom As OSGeo.OGR.Geometry
         Dim iCol, iRow As Integer
         Dim cellVal(0) As Single
         Dim xyz(2) As Double
 
-        If bRing Or geom.GetGeometryName() = "LINEARRING" Then
+        If geom.GetGeometryName() = "LINEARRING" Then
             newGeom = New OSGeo.OGR.Geometry(OSGeo.OGR.wkbGeometryType.wkbLinearRing)
         Else
             newGeom = New OSGeo.OGR.Geometry(CType(iFlat Or &H80000000, OSGeo.OGR.wkbGeometryType))
         End If
         If geom.GetGeometryCount() > 0 Then
             For i As Integer = 0 To geom.GetGeometryCount() - 1
-                newGeom.AddGeometry(ETR_DrapeCopy(geom.GetGeometryRef(i), inRaster, zGrid, iFlat = OSGeo.OGR.wkbGeometryType.wkbPolygon))
+                newGeom.AddGeometry(ETR_DrapeCopy(geom.GetGeometryRef(i), inRaster, zGrid))
             Next
             Return newGeom
         End If

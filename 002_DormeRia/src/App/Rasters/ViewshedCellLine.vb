@@ -3,8 +3,9 @@ Partial Module ViewshedTools
     ''' <summary>
     ''' Returns the cells a straight line crosses from the observer cell (x0, y0) to (x1, y1),
     ''' stepping one cell along the longer axis each time (Bresenham). Element 1 is the observer
-    ''' cell, as the sweeps count from 1 (element 0 stays empty). Each cell carries z, its distance from the observer in map units, and t, half the
-    ''' length of the line inside one cell (dCellSize / 2 along an axis, longer on a diagonal).
+    ''' cell, as the sweeps count from 1 (element 0 stays empty). Each cell carries z, its distance
+    ''' from the observer in map units, and t, half the length of the line inside one cell
+    ''' (dCellSize / 2 along an axis, longer on a diagonal).
     ''' </summary>
     Public Function ETG_DrawCellLine(ByVal x0 As Integer, ByVal y0 As Integer, ByVal x1 As Integer, ByVal y1 As Integer, _
                                      ByVal dCellSize As Double) As DormeRia.clsXYZt()
