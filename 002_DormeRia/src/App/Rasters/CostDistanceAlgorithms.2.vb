@@ -421,6 +421,7 @@ cont3:
                     ' grid holds the carried costs and grid2 the distances.
                     Dim flgRes1 As Boolean = costRaster.readBlock(0, offY, iWidth, incY, grid)
                     Dim flgRes2 As Boolean = distRaster.readBlock(0, offY, iWidth, incY, grid2)
+                    If incY > 0 And (flgRes1 = False Or flgRes2 = False) Then Return False
 
                     For y As Integer = 0 To incY - 1
                         For x As Integer = 0 To iWidth - 1
@@ -447,7 +448,7 @@ cont3:
                                                 ' the neighbour's cost.
                                                 Dim cCell2 As Single = (minVal + (cCell * diag(i) * dCell))
                                                 If cCell2 <= dMaxCost Then
-                                                    If grid2(j) = noDataDist Then
+                                                    If grid2(j) = CSng(noDataDist) Then
                                                         grid2(j) = cCell2
                                                         ' The cost is copied into the buffer so it spreads
                                                         ' from this neighbour in later steps of the same
@@ -501,6 +502,7 @@ cont3:
 
                     Dim flgRes1 As Boolean = costRaster.readBlock(0, offY, iWidth, incY, grid)
                     Dim flgRes2 As Boolean = distRaster.readBlock(0, offY, iWidth, incY, grid2)
+                    If incY > 0 And (flgRes1 = False Or flgRes2 = False) Then Return False
 
                     For y As Integer = incY - 1 To 0 Step -1
                         For x As Integer = iWidth - 1 To 0 Step -1
@@ -521,7 +523,7 @@ cont3:
                                                 Dim j As Integer = posX + posY * iWidth
                                                 Dim cCell2 As Single = (minVal + (cCell * diag(i) * dCell))
                                                 If cCell2 <= dMaxCost Then
-                                                    If grid2(j) = noDataDist Then
+                                                    If grid2(j) = CSng(noDataDist) Then
                                                         grid2(j) = cCell2
                                                         grid(j) = cCell
                                                         flgChange = True
@@ -568,6 +570,7 @@ cont3:
 
                     Dim flgRes1 As Boolean = costRaster.readBlock(offX, 0, incX, iHeight, grid)
                     Dim flgRes2 As Boolean = distRaster.readBlock(offX, 0, incX, iHeight, grid2)
+                    If incX > 0 And (flgRes1 = False Or flgRes2 = False) Then Return False
 
                     For x As Integer = incX - 1 To 0 Step -1
                         For y As Integer = 0 To iHeight - 1
@@ -589,7 +592,7 @@ cont3:
                                                 Dim j As Integer = posX + posY * incX
                                                 Dim cCell2 As Single = (minVal + (cCell * diag(i) * dCell))
                                                 If cCell2 <= dMaxCost Then
-                                                    If grid2(j) = noDataDist Then
+                                                    If grid2(j) = CSng(noDataDist) Then
                                                         grid2(j) = cCell2
                                                         grid(j) = cCell
                                                         flgChange = True
@@ -635,6 +638,7 @@ cont3:
 
                     Dim flgRes1 As Boolean = costRaster.readBlock(offX, 0, incX, iHeight, grid)
                     Dim flgRes2 As Boolean = distRaster.readBlock(offX, 0, incX, iHeight, grid2)
+                    If incX > 0 And (flgRes1 = False Or flgRes2 = False) Then Return False
 
                     For x As Integer = 0 To incX - 1
                         For y As Integer = iHeight - 1 To 0 Step -1
@@ -655,7 +659,7 @@ cont3:
                                                 Dim j As Integer = posX + posY * incX
                                                 Dim cCell2 As Single = (minVal + (cCell * diag(i) * dCell))
                                                 If cCell2 <= dMaxCost Then
-                                                    If grid2(j) = noDataDist Then
+                                                    If grid2(j) = CSng(noDataDist) Then
                                                         grid2(j) = cCell2
                                                         grid(j) = cCell
                                                         flgChange = True
@@ -735,7 +739,7 @@ cont3:
                 flgResult = allocRaster.readBlock(0, 0, iWidth, iHeight, gridAlloc)
                 ' The distance grid has no raster; it is set from noDataLayer, the constant the
                 ' sweep is given for its nodata test.
-                flgResult = ETR_InitSingle(grid, noDataLayer)
+                If flgResult = True Then flgResult = ETR_InitSingle(grid, noDataLayer)
             End If
 
             If flgResult = False Then GoTo cont
@@ -1107,6 +1111,7 @@ cont3:
                     ' Allocation values go in an Integer buffer of the same shape as the two
                     ' Single buffers.
                     Dim flgRes4 As Boolean = allocRaster.readBlock(0, offY, iWidth, incY, grid3)
+                    If incY > 0 And (flgRes1 = False Or flgRes2 = False Or flgRes4 = False) Then Return False
 
                     For y As Integer = 0 To incY - 1
                         For x As Integer = 0 To iWidth - 1
@@ -1129,7 +1134,7 @@ cont3:
                                                 Dim j As Integer = posX + posY * iWidth
                                                 Dim cCell2 As Single = (minVal + (cCell * diag(i) * dCell))
                                                 If cCell2 <= dMaxCost Then
-                                                    If grid2(j) = noDataDist Then
+                                                    If grid2(j) = CSng(noDataDist) Then
                                                         grid2(j) = cCell2
                                                         grid(j) = cCell
                                                         grid3(j) = alloc
@@ -1182,6 +1187,7 @@ cont3:
                     Dim flgRes1 As Boolean = costRaster.readBlock(0, offY, iWidth, incY, grid)
                     Dim flgRes2 As Boolean = distRaster.readBlock(0, offY, iWidth, incY, grid2)
                     Dim flgRes4 As Boolean = allocRaster.readBlock(0, offY, iWidth, incY, grid3)
+                    If incY > 0 And (flgRes1 = False Or flgRes2 = False Or flgRes4 = False) Then Return False
 
                     For y As Integer = incY - 1 To 0 Step -1
                         For x As Integer = iWidth - 1 To 0 Step -1
@@ -1203,7 +1209,7 @@ cont3:
                                                 Dim j As Integer = posX + posY * iWidth
                                                 Dim cCell2 As Single = (minVal + (cCell * diag(i) * dCell))
                                                 If cCell2 <= dMaxCost Then
-                                                    If grid2(j) = noDataDist Then
+                                                    If grid2(j) = CSng(noDataDist) Then
                                                         grid2(j) = cCell2
                                                         grid(j) = cCell
                                                         grid3(j) = alloc
@@ -1254,6 +1260,7 @@ cont3:
                     Dim flgRes1 As Boolean = costRaster.readBlock(offX, 0, incX, iHeight, grid)
                     Dim flgRes2 As Boolean = distRaster.readBlock(offX, 0, incX, iHeight, grid2)
                     Dim flgRes4 As Boolean = allocRaster.readBlock(offX, 0, incX, iHeight, grid3)
+                    If incX > 0 And (flgRes1 = False Or flgRes2 = False Or flgRes4 = False) Then Return False
 
                     For x As Integer = incX - 1 To 0 Step -1
                         For y As Integer = 0 To iHeight - 1
@@ -1275,7 +1282,7 @@ cont3:
                                                 Dim j As Integer = posX + posY * incX
                                                 Dim cCell2 As Single = (minVal + (cCell * diag(i) * dCell))
                                                 If cCell2 <= dMaxCost Then
-                                                    If grid2(j) = noDataDist Then
+                                                    If grid2(j) = CSng(noDataDist) Then
                                                         grid2(j) = cCell2
                                                         grid(j) = cCell
                                                         grid3(j) = alloc
@@ -1326,6 +1333,7 @@ cont3:
                     Dim flgRes1 As Boolean = costRaster.readBlock(offX, 0, incX, iHeight, grid)
                     Dim flgRes2 As Boolean = distRaster.readBlock(offX, 0, incX, iHeight, grid2)
                     Dim flgres4 As Boolean = allocRaster.readBlock(offX, 0, incX, iHeight, grid3)
+                    If incX > 0 And (flgRes1 = False Or flgRes2 = False Or flgres4 = False) Then Return False
 
                     For x As Integer = 0 To incX - 1
                         For y As Integer = iHeight - 1 To 0 Step -1
@@ -1348,7 +1356,7 @@ cont3:
                                                 Dim j As Integer = posX + posY * incX
                                                 Dim cCell2 As Single = (minVal + (cCell * diag(i) * dCell))
                                                 If cCell2 <= dMaxCost Then
-                                                    If grid2(j) = noDataDist Then
+                                                    If grid2(j) = CSng(noDataDist) Then
                                                         grid2(j) = cCell2
                                                         grid(j) = cCell
                                                         grid3(j) = alloc
