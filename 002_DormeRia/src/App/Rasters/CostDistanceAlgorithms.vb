@@ -57,7 +57,7 @@ Partial Module CostDistanceAlgorithms
                 flgResult = costRaster.readBlock(0, 0, iWidth, iHeight, grid2)
                 ' The starting distances are outRaster's current contents, so its nodata cells are
                 ' the ones not yet reached.
-                flgResult = outRaster.readBlock(0, 0, iWidth, iHeight, grid)
+                If flgResult = True Then flgResult = outRaster.readBlock(0, 0, iWidth, iHeight, grid)
             End If
 
             ' The disk path repeats the seeding on its own, so nothing from the in-memory attempt
@@ -468,6 +468,7 @@ cont:
                     ' ETR_CostDistanceRaster's in-memory arrays.
                     Dim flgRes1 As Boolean = costRaster.readBlock(0, offY, iWidth, incY, grid)
                     Dim flgRes2 As Boolean = distRaster.readBlock(0, offY, iWidth, incY, grid2)
+                    If incY > 0 And (flgRes1 = False Or flgRes2 = False) Then Return False
 
                     For y As Integer = 0 To incY - 1
                         For x As Integer = 0 To iWidth - 1
@@ -542,6 +543,7 @@ cont:
 
                     Dim flgRes1 As Boolean = costRaster.readBlock(0, offY, iWidth, incY, grid)
                     Dim flgRes2 As Boolean = distRaster.readBlock(0, offY, iWidth, incY, grid2)
+                    If incY > 0 And (flgRes1 = False Or flgRes2 = False) Then Return False
 
                     For y As Integer = incY - 1 To 0 Step -1
                         For x As Integer = iWidth - 1 To 0 Step -1
@@ -609,6 +611,7 @@ cont:
 
                     Dim flgRes1 As Boolean = costRaster.readBlock(offX, 0, incX, iHeight, grid)
                     Dim flgRes2 As Boolean = distRaster.readBlock(offX, 0, incX, iHeight, grid2)
+                    If incX > 0 And (flgRes1 = False Or flgRes2 = False) Then Return False
 
                     For x As Integer = incX - 1 To 0 Step -1
                         For y As Integer = 0 To iHeight - 1
@@ -677,6 +680,7 @@ cont:
 
                     Dim flgRes1 As Boolean = costRaster.readBlock(offX, 0, incX, iHeight, grid)
                     Dim flgRes2 As Boolean = distRaster.readBlock(offX, 0, incX, iHeight, grid2)
+                    If incX > 0 And (flgRes1 = False Or flgRes2 = False) Then Return False
 
                     For x As Integer = 0 To incX - 1
                         For y As Integer = iHeight - 1 To 0 Step -1
@@ -776,10 +780,10 @@ cont:
                 flgResult = costRaster.readBlock(0, 0, iWidth, iHeight, grid2)
                 ' allocRaster's contents are the starting allocation values, and cells never
                 ' reached keep what was read.
-                flgResult = allocRaster.readBlock(0, 0, iWidth, iHeight, grid3)
+                If flgResult = True Then flgResult = allocRaster.readBlock(0, 0, iWidth, iHeight, grid3)
                 ' The distance grid has no raster of its own. It is set from noDataDist, the same
                 ' constant the sweep is given for its nodata test.
-                flgResult = ETR_InitSingle(grid, noDataDist)
+                If flgResult = True Then flgResult = ETR_InitSingle(grid, noDataDist)
             End If
 
             If flgResult = False Then GoTo cont
@@ -1153,6 +1157,7 @@ cont:
                     ' Allocation goes in an Integer buffer of the same shape as the two Single
                     ' buffers.
                     Dim flgRes4 As Boolean = allocRaster.readBlock(0, offY, iWidth, incY, grid3)
+                    If incY > 0 And (flgRes1 = False Or flgRes2 = False Or flgRes4 = False) Then Return False
 
                     For y As Integer = 0 To incY - 1
                         For x As Integer = 0 To iWidth - 1
@@ -1228,6 +1233,7 @@ cont:
                     Dim flgRes1 As Boolean = costRaster.readBlock(0, offY, iWidth, incY, grid)
                     Dim flgRes2 As Boolean = distRaster.readBlock(0, offY, iWidth, incY, grid2)
                     Dim flgRes4 As Boolean = allocRaster.readBlock(0, offY, iWidth, incY, grid3)
+                    If incY > 0 And (flgRes1 = False Or flgRes2 = False Or flgRes4 = False) Then Return False
 
                     For y As Integer = incY - 1 To 0 Step -1
                         For x As Integer = iWidth - 1 To 0 Step -1
@@ -1300,6 +1306,7 @@ cont:
                     Dim flgRes1 As Boolean = costRaster.readBlock(offX, 0, incX, iHeight, grid)
                     Dim flgRes2 As Boolean = distRaster.readBlock(offX, 0, incX, iHeight, grid2)
                     Dim flgRes4 As Boolean = allocRaster.readBlock(offX, 0, incX, iHeight, grid3)
+                    If incX > 0 And (flgRes1 = False Or flgRes2 = False Or flgRes4 = False) Then Return False
 
                     For x As Integer = incX - 1 To 0 Step -1
                         For y As Integer = 0 To iHeight - 1
@@ -1373,6 +1380,7 @@ cont:
                     Dim flgRes1 As Boolean = costRaster.readBlock(offX, 0, incX, iHeight, grid)
                     Dim flgRes2 As Boolean = distRaster.readBlock(offX, 0, incX, iHeight, grid2)
                     Dim flgres4 As Boolean = allocRaster.readBlock(offX, 0, incX, iHeight, grid3)
+                    If incX > 0 And (flgRes1 = False Or flgRes2 = False Or flgres4 = False) Then Return False
 
                     For x As Integer = 0 To incX - 1
                         For y As Integer = iHeight - 1 To 0 Step -1
