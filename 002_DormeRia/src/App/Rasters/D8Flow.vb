@@ -293,6 +293,7 @@ Module D8Flow
         Dim tmpProg As Integer
         Dim lastProg As Integer
         Dim nStepProg As Integer = 1
+        Dim clsTmp As DormeRia.clsRaster = Nothing
         Try
 
             If (Not (frmProg Is Nothing)) Then
@@ -486,7 +487,7 @@ Module D8Flow
                 Dim sFilePath As String = ETR_GetTempPath()
                 Dim sTmpRaster As String = ETR_GetTempRasterName(ResourceStrings.fa(4208), String.Empty)
                 Dim sLinPath As String = sFilePath & ResourceStrings.fa(4235) & sTmpRaster
-                Dim clsTmp As New DormeRia.clsRaster
+                clsTmp = New DormeRia.clsRaster
                 Dim eDataType As DataType = DataType.GDT_Int32
                 Dim nTmpNoData As Single = -2147483648.0!
                 ' In strip mode the pending inflow counts live in this Int32 temp raster. Its
@@ -548,8 +549,8 @@ Module D8Flow
                     bln = inRaster.readBlock(0, aStartJ, nXSize, aSizeJ, arrDird8)
                     ' Totals and pending counts of the halo rows come from the files, so work
                     ' already done by neighbouring strips is seen here.
-                    bln = outRaster.readBlock(0, aStartJ, nXSize, aSizeJ, arrAcc)
-                    bln = clsTmp.readBlock(0, aStartJ, nXSize, aSizeJ, LinClosed)
+                    If (bln = True) Then bln = outRaster.readBlock(0, aStartJ, nXSize, aSizeJ, arrAcc)
+                    If (bln = True) Then bln = clsTmp.readBlock(0, aStartJ, nXSize, aSizeJ, LinClosed)
 
                     If (bln = False) Then
                         ETR_FlowAccD8 = False
@@ -650,8 +651,8 @@ Module D8Flow
                         ReDim LinClosed(nXSize * aSizeJ - 1)
 
                         bln = inRaster.readBlock(0, aStartJ, nXSize, aSizeJ, arrDird8)
-                        bln = outRaster.readBlock(0, aStartJ, nXSize, aSizeJ, arrAcc)
-                        bln = clsTmp.readBlock(0, aStartJ, nXSize, aSizeJ, LinClosed)
+                        If (bln = True) Then bln = outRaster.readBlock(0, aStartJ, nXSize, aSizeJ, arrAcc)
+                        If (bln = True) Then bln = clsTmp.readBlock(0, aStartJ, nXSize, aSizeJ, LinClosed)
 
                         If (bln = False) Then
                             ETR_FlowAccD8 = False
@@ -745,6 +746,7 @@ Module D8Flow
                 If (Not (clsTmp Is Nothing)) Then
                     Dim bSaved As Boolean = clsTmp.SaveStatistics()
                     Dim bDeleted As Boolean = clsTmp.deleteRaster()
+                    clsTmp = Nothing
                 End If
 
                 ETR_FlowAccD8 = bln
@@ -756,6 +758,11 @@ Module D8Flow
             ETR_WriteLogEntry(ex.Message & ETR_CurrentStackFrame(), ResourceStrings.fa(13647), False)
 
             ETR_FlowAccD8 = False
+        Finally
+            If (Not (clsTmp Is Nothing)) Then
+                clsTmp.CloseDataset()
+                clsTmp.deleteRaster()
+            End If
         End Try
 
     End Function
