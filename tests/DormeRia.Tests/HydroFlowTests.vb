@@ -94,6 +94,14 @@ Public Class HydroFlowTests
 
         Assert.True(DinfFlowTools.ETR_FlowAccDinf(dinf, outR, Nothing))
         Assert.Equal(SurfaceData.Make(3, 3, Function(r, c) c + 1), SurfaceData.Cells(outR))
+
+        ' A west-running row longer than the recursion limit: the chain from the east end stops
+        ' at the limit, and a repeated scan carries it on to column 0.
+        Dim n As Integer = Utilities.RetryDelayMs + 100
+        Dim west As clsRaster = SurfaceData.Grid(dir, "west", SurfaceData.Make(1, n, Function(r, c) If(c > 0, 270, 0)))
+        Dim accW As clsRaster = SurfaceData.OutGrid(dir, "accw", west, Single.MinValue)
+        Assert.True(DinfFlowTools.ETR_FlowAccDinf(west, accW, Nothing))
+        Assert.Equal(SurfaceData.Make(1, n, Function(r, c) n - c), SurfaceData.Cells(accW))
     End Sub
 
     <Fact>

@@ -201,7 +201,7 @@ Module DinfFlowTools
                         bTopEdge = 1
                     End If
 
-                    If lngYLocationInRaster + lngNumRows > nY Then
+                    If lngYLocationInRaster + lngNumRows >= nY Then
                         lngNumRows = nY - lngYLocationInRaster
                         bBottomEdge = 0
                     Else
@@ -621,7 +621,8 @@ Module DinfFlowTools
                     lngRowCounter = lngRowCounter + 1
                 Next 'row
 
-                'accumulate from every cell that has no unprocessed inflow
+                'accumulate from every cell that has no unprocessed inflow, until no cell is updated
+                Do
                 updateCount = 0
                 lngRowCounter = 0
                 lngLastPercentDone = 0
@@ -640,7 +641,7 @@ Module DinfFlowTools
                         Dc = tanGrid(lngCellLocation)
                         If Dc <> inNodata Then
                             inflowCount = tempGridInteger(lngCellLocation)
-                            ' This path scans once. ETR_CellDinfAcc follows each cell downstream
+                            ' This path repeats its scan until a pass moves no flow. ETR_CellDinfAcc follows each cell downstream
                             ' as soon as its count reaches 0 and marks processed cells -1, so the
                             ' scan does not start them twice.
                             If inflowCount = 0 Then
@@ -650,6 +651,7 @@ Module DinfFlowTools
                     Next ' col
                     lngRowCounter = lngRowCounter + 1
                 Next  ' row
+                Loop While updateCount > 0
 
                 bTooSmall = outRaster.writeBlock(0, 0, nX, nY, angGrid)
 
@@ -705,7 +707,7 @@ Module DinfFlowTools
                         idioFlag = 1   'padding row at the top
                     End If
 
-                    If curRowStart + curRowCount > nY Then  'the end of the grid
+                    If curRowStart + curRowCount >= nY Then  'the end of the grid
                         curRowCount = nY - curRowStart
                         bottomPadding = 0
                     Else
@@ -722,8 +724,8 @@ Module DinfFlowTools
                     bTooSmall = inRaster.readBlock(0, readRowStart, nX, readRowCount, tanGrid)
                     ' The output and count rasters are read as well, so the padding rows, which
                     ' are not computed here, are written back unchanged by this first pass.
-                    bTooSmall = outRaster.readBlock(0, readRowStart, nX, readRowCount, angGrid)
-                    bTooSmall = dsInfRaster.readBlock(0, readRowStart, nX, readRowCount, tempGridInteger)
+                    If bTooSmall = True Then bTooSmall = outRaster.readBlock(0, readRowStart, nX, readRowCount, angGrid)
+                    If bTooSmall = True Then bTooSmall = dsInfRaster.readBlock(0, readRowStart, nX, readRowCount, tempGridInteger)
 
                     If bTooSmall = False Then
                         ETR_FlowAccDinf = False
@@ -828,8 +830,8 @@ Module DinfFlowTools
                         ReDim tempGridInteger((nX * readRowCount) - 1)
 
                         bTooSmall = inRaster.readBlock(0, readRowStart, nX, readRowCount, tanGrid)
-                        bTooSmall = outRaster.readBlock(0, readRowStart, nX, readRowCount, angGrid)
-                        bTooSmall = dsInfRaster.readBlock(0, readRowStart, nX, readRowCount, tempGridInteger)
+                        If bTooSmall = True Then bTooSmall = outRaster.readBlock(0, readRowStart, nX, readRowCount, angGrid)
+                        If bTooSmall = True Then bTooSmall = dsInfRaster.readBlock(0, readRowStart, nX, readRowCount, tempGridInteger)
 
                         If bTooSmall = False Then
                             ETR_FlowAccDinf = False
@@ -877,6 +879,7 @@ Module DinfFlowTools
                     dsInfRaster.SaveStatistics()
                     ' The temporary count raster is removed once a full pass moves no more flow.
                     boolStat = dsInfRaster.deleteRaster()
+                    dsInfRaster = Nothing
                 End If
 
             End If
@@ -888,6 +891,11 @@ Module DinfFlowTools
             msgString = ex.Message & Utilities.GetLineNumberString()
             Utilities.ETR_WriteLogEntry(msgString, ResourceStrings.GetString(13647), False)
             retVal = False
+        Finally
+            If Not dsInfRaster Is Nothing Then
+                boolStat = dsInfRaster.CloseDataset()
+                boolStat = dsInfRaster.deleteRaster()
+            End If
         End Try
 
         Return retVal
@@ -1332,7 +1340,7 @@ Module DinfFlowTools
                         idioFlag = 1   'padding row at the top
                     End If
 
-                    If curRowStart + curRowCount > nY Then  'the end of the grid
+                    If curRowStart + curRowCount >= nY Then  'the end of the grid
                         curRowCount = nY - curRowStart
                         bottomPadding = 0
                     Else
@@ -1348,9 +1356,9 @@ Module DinfFlowTools
                     ReDim tempGridInteger((nX * readRowCount) - 1)
 
                     bTooSmall = dirInfRaster.readBlock(0, readRowStart, nX, readRowCount, tanGrid)
-                    bTooSmall = dir8Raster.readBlock(0, readRowStart, nX, readRowCount, tanDir8Grid)
-                    bTooSmall = outRaster.readBlock(0, readRowStart, nX, readRowCount, angGrid)
-                    bTooSmall = dsInfRaster.readBlock(0, readRowStart, nX, readRowCount, tempGridInteger)
+                    If bTooSmall = True Then bTooSmall = dir8Raster.readBlock(0, readRowStart, nX, readRowCount, tanDir8Grid)
+                    If bTooSmall = True Then bTooSmall = outRaster.readBlock(0, readRowStart, nX, readRowCount, angGrid)
+                    If bTooSmall = True Then bTooSmall = dsInfRaster.readBlock(0, readRowStart, nX, readRowCount, tempGridInteger)
 
                     If bTooSmall = False Then
                         ETR_FlowAccDinfM = False
@@ -1453,9 +1461,9 @@ Module DinfFlowTools
                         ReDim tempGridInteger((nX * readRowCount) - 1)
 
                         bTooSmall = dirInfRaster.readBlock(0, readRowStart, nX, readRowCount, tanGrid)
-                        bTooSmall = dir8Raster.readBlock(0, readRowStart, nX, readRowCount, tanDir8Grid)
-                        bTooSmall = outRaster.readBlock(0, readRowStart, nX, readRowCount, angGrid)
-                        bTooSmall = dsInfRaster.readBlock(0, readRowStart, nX, readRowCount, tempGridInteger)
+                        If bTooSmall = True Then bTooSmall = dir8Raster.readBlock(0, readRowStart, nX, readRowCount, tanDir8Grid)
+                        If bTooSmall = True Then bTooSmall = outRaster.readBlock(0, readRowStart, nX, readRowCount, angGrid)
+                        If bTooSmall = True Then bTooSmall = dsInfRaster.readBlock(0, readRowStart, nX, readRowCount, tempGridInteger)
 
                         If bTooSmall = False Then
                             ETR_FlowAccDinfM = False
@@ -1496,6 +1504,7 @@ Module DinfFlowTools
                 If Not dsInfRaster Is Nothing Then
                     boolStat = dsInfRaster.SaveStatistics()
                     boolStat = dsInfRaster.deleteRaster()
+                    dsInfRaster = Nothing
                 End If
 
             End If
@@ -1507,6 +1516,11 @@ Module DinfFlowTools
             msgString = ex.Message & Utilities.GetLineNumberString()
             logMsg = Utilities.ETR_WriteLogEntry(msgString, ResourceStrings.GetString(13647), False)
             retVal = False
+        Finally
+            If Not dsInfRaster Is Nothing Then
+                boolStat = dsInfRaster.CloseDataset()
+                boolStat = dsInfRaster.deleteRaster()
+            End If
         End Try
 
         Return retVal
