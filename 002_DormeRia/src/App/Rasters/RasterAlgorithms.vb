@@ -301,7 +301,7 @@ Partial Module RasterAlgorithms
                 If oNewPt.y = 0 Then
                     x = oNewPt.x + CInt(oNewPt.Weight / inc) * sx
                 ElseIf oNewPt.y = sy - 1 Then
-                    x = oNewPt.x + (sy - CInt(oNewPt.Weight / inc)) * sx
+                    x = oNewPt.x + (sy - 1 - CInt(oNewPt.Weight / inc)) * sx
                 ElseIf oNewPt.x = sx - 1 Then
                     x = oNewPt.x - CInt(oNewPt.Weight / inc) + oNewPt.y * sx
                 ElseIf oNewPt.x = 0 Then
