@@ -112,6 +112,10 @@ Namespace App.Rasters
                 Next
 
                 ok = outRaster.writeBlock(0, 0, nX, nY, outData)
+                If Not ok Then
+                    ETR_NoFlowAreas = -1
+                    Exit Function
+                End If
                 GoTo L16
 
 ' In the strip path, the whole-grid arrays are dropped first. A large array that was sized before
@@ -251,6 +255,7 @@ L16:
                     ' This tracks the highest of d minus each neighbour. No neighbour reaching
                     ' that line is lower, so it never rises above zero.
                     Dim maxDrop As Single = Single.MinValue
+                    Dim nChecked As Integer = 0
 
                     For cnt As Integer = 0 To 7 Step 1
                         scanX = x + cElev(cnt)
@@ -269,6 +274,7 @@ L16:
                                     Exit For
                                 End If
                                 maxDrop = Math.Max(d - sval, maxDrop)
+                                nChecked = nChecked + 1
                             Else
                                 nResult = CInt(outNoData)
                                 Exit For
@@ -279,9 +285,9 @@ L16:
                         End If
                     Next
 
-                    ' Every early exit left nResult equal to outNoData. Only a result that differs
-                    ' from it is classed here.
-                    If nResult <> outNoData Then
+                    ' Every early exit left nResult equal to outNoData. Only a cell whose eight
+                    ' neighbours all passed the checks is classed here.
+                    If nChecked = 8 Then
                         ' Example: a cell at 5.0 with one neighbour at 5.0 and the rest higher
                         ' gives maxDrop 0 and value 1. With all neighbours at 5.5 or more, maxDrop
                         ' is at most -0.5 and the value is 2.
@@ -585,6 +591,10 @@ L16:
                 ' The output raster must hold the starting surface before the fill reads it back
                 ' below, and this call writes that surface into it.
                 ok = ETR_InitElevation(inRaster, outRaster, frmProg)
+                If Not ok Then
+                    ETR_FillDepressions = False
+                    Exit Function
+                End If
 
                 'Get some information about the rasters
                 Dim nX As Integer = inRaster.sizeX
