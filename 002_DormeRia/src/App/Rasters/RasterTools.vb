@@ -172,7 +172,7 @@ Module RasterTools
                 bRstB = True
                 pParser.DefineVar("s", powVarB) 'define variable
                 powVarB.Value = 1.0 'initialization
-                dNDB = pRB.bandList.Item(0).noDataValue
+                dNDB = CType(pRB.bandList.Item(0).noDataValue, Single)
                 dCB = CType(pRB.cellSize, Double)
                 eDTB = pRB.bandList.Item(0).dataType
                 pExB = pRB.getExtent()
@@ -197,7 +197,7 @@ Module RasterTools
                 bRstC = True
                 pParser.DefineVar("t", powVarC) 'define variable
                 powVarC.Value = 1.0 'initialization
-                dNDC = pRC.bandList.Item(0).noDataValue
+                dNDC = CType(pRC.bandList.Item(0).noDataValue, Single)
                 dCC = CType(pRC.cellSize, Double)
                 eDTC = pRC.bandList.Item(0).dataType
                 pExC = pRC.getExtent
@@ -222,7 +222,7 @@ Module RasterTools
                 bRstD = True
                 pParser.DefineVar("u", powVarD) 'define variable
                 powVarD.Value = 1.0 'initialization
-                dNDD = pRD.bandList.Item(0).noDataValue
+                dNDD = CType(pRD.bandList.Item(0).noDataValue, Single)
                 dCD = pRD.cellSize
                 eDTD = pRD.bandList.Item(0).dataType
                 pExD = pRD.getExtent
@@ -251,7 +251,12 @@ Module RasterTools
                 pBlockRaster = New clsRaster
 
                 bError = pBlockRaster.createRaster(sTempA, 1, pExOut, dCAOld, eDTA, sProjA, dNDA)
-                bError = RasterResampler.ETR_ResampleRaster(pRA, pBlockRaster, "NearestNeighbour", frmProg)
+                If (bError = True) Then bError = RasterResampler.ETR_ResampleRaster(pRA, pBlockRaster, "NearestNeighbour", frmProg)
+
+                If (bError = False) Then
+                    Call Utilities.ETR_WriteLogEntry(RM.GetString("ra_err_13"), RM.GetString("ra_err_11"), False)
+                    Return False
+                End If
 
                 'update object
                 pRA = pBlockRaster
@@ -269,7 +274,12 @@ Module RasterTools
                     pBlockRaster = New clsRaster
 
                     bError = pBlockRaster.createRaster(sTempB, 1, pExOut, dCAOld, eDTB, sProjB, dNDB)
-                    bError = RasterResampler.ETR_ResampleRaster(pRB, pBlockRaster, "NearestNeighbour", frmProg)
+                    If (bError = True) Then bError = RasterResampler.ETR_ResampleRaster(pRB, pBlockRaster, "NearestNeighbour", frmProg)
+
+                    If (bError = False) Then
+                        Call Utilities.ETR_WriteLogEntry(RM.GetString("ra_err_13"), RM.GetString("ra_err_11"), False)
+                        Return False
+                    End If
 
                     'update object
                     pRB = pBlockRaster
@@ -288,7 +298,12 @@ Module RasterTools
                     pBlockRaster = New clsRaster
 
                     bError = pBlockRaster.createRaster(sTempC, 1, pExOut, dCAOld, eDTC, sProjC, dNDC)
-                    bError = RasterResampler.ETR_ResampleRaster(pRC, pBlockRaster, "NearestNeighbour", frmProg)
+                    If (bError = True) Then bError = RasterResampler.ETR_ResampleRaster(pRC, pBlockRaster, "NearestNeighbour", frmProg)
+
+                    If (bError = False) Then
+                        Call Utilities.ETR_WriteLogEntry(RM.GetString("ra_err_13"), RM.GetString("ra_err_11"), False)
+                        Return False
+                    End If
 
                     'update object
                     pRC = pBlockRaster
@@ -307,7 +322,12 @@ Module RasterTools
                     pBlockRaster = New clsRaster
 
                     bError = pBlockRaster.createRaster(sTempD, 1, pExOut, dCAOld, eDTD, sProjD, dNDD)
-                    bError = RasterResampler.ETR_ResampleRaster(pRD, pBlockRaster, "NearestNeighbour", frmProg)
+                    If (bError = True) Then bError = RasterResampler.ETR_ResampleRaster(pRD, pBlockRaster, "NearestNeighbour", frmProg)
+
+                    If (bError = False) Then
+                        Call Utilities.ETR_WriteLogEntry(RM.GetString("ra_err_13"), RM.GetString("ra_err_11"), False)
+                        Return False
+                    End If
 
                     'update object
                     pRD = pBlockRaster
@@ -591,7 +611,7 @@ Module RasterTools
             'get input raster data for extent A
             sizeX = pRaster.sizeX
             sizeY = pRaster.sizeY
-            dNDValue = pRaster.bandList.Item(0).noDataValue
+            dNDValue = CType(pRaster.bandList.Item(0).noDataValue, Single)
             dCellsize = pRaster.cellSize
 
             If (pRasterB Is Nothing) Then
@@ -629,6 +649,8 @@ Module RasterTools
                         bError = pRaster.writeBlock(0, 0, sizeX, sizeY, singArray)
                     End If
 
+                    If (bError = False) Then Return False
+
                 Else
                     ' loading data per row
 
@@ -665,6 +687,7 @@ Module RasterTools
                                 Next x
 
                                 bError = pRaster.writeBlock(0, y, sizeX, 1, singArray)
+                                If (bError = False) Then Return False
 
                             Else
 
@@ -691,7 +714,7 @@ Module RasterTools
                 eINT = pRasterB.bandList.Item(0).dataType
                 sProjB = pRasterB.dataProj
 
-                dNDB = pRasterB.bandList.Item(0).noDataValue
+                dNDB = CType(pRasterB.bandList.Item(0).noDataValue, Single)
 
                 'values are equal: cells with identical geolocation can be directly replaced
                 If (dCellB <> dCellsize) Or (exDataB.isEqual(exDataA) = False) Then
@@ -712,6 +735,7 @@ Module RasterTools
                     If (bError = False) Then
 
                         Call Utilities.ETR_WriteLogEntry(RM.GetString("rmp_merge_process"), RM.GetString("ra_err_12"), False)
+                        Return False
 
                     End If
 
@@ -754,7 +778,7 @@ Module RasterTools
 
 
                     bError = pRaster.readBlock(xOff, y + yOff, sizeXB, 1, singArray)
-                    bError = pRasterb2.readBlock(0, y, sizeXB, 1, singArrayB)
+                    If (bError = True) Then bError = pRasterb2.readBlock(0, y, sizeXB, 1, singArrayB)
 
                     If (bError = True) Then
 
