@@ -250,8 +250,8 @@ Module ViewshedTools
             Dim dNoData As Double = inRaster.bandList(0).noDataValue
             Dim dNoDataOut As Double = outRaster.bandList(0).noDataValue
             Dim dCellsize As Double = inRaster.cellSize
-            Dim sXdir As Integer = iWidth - inCell.x
-            Dim sYdir As Integer = iHeight - inCell.y
+            Dim sXdir As Integer = Math.Max(iWidth - inCell.x, inCell.x + 1)
+            Dim sYdir As Integer = Math.Max(iHeight - inCell.y, inCell.y + 1)
 
             ' A cutoff of 0 means no distance limit.
             If dCutOff = 0 Then dCutOff = Double.MaxValue
