@@ -149,6 +149,9 @@ Module RasterResampler
                 blockAvail = outRaster.readBlock(outBlockStartCol, outBlockStartRow, outBlockWidth, outBlockHeight, outGridArray)
                 '
                 blockAvail = inRaster.readBlock(inStartCol, inStartRow, inBlockWidth, inBlockHeight, inGridArray)
+                If Not blockAvail Then
+                    Exit For
+                End If
                 '
                 '   get the cell size ratio and the starting position within the input block
                 colResize = outRaster.cellSize / inRaster.cellSize
