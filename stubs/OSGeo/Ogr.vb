@@ -160,6 +160,13 @@ Public Class DataSource
         Return GdalApi.CheckOgr(GdalApi.OGR_DS_SyncToDisk(Handle))
     End Function
 
+    ''' <summary>
+    ''' Gives an ExecuteSQL result back to this data source, as its Dispose does.
+    ''' </summary>
+    Public Sub ReleaseResultSet(ByVal layer As Layer)
+        layer.Dispose()
+    End Sub
+
     Friend Sub ReleaseResultSet(ByVal hLayer As IntPtr)
         SyncLock GdalApi.CloseLock
             If _h <> IntPtr.Zero Then GdalApi.OGR_DS_ReleaseResultSet(_h, hLayer)

@@ -112,9 +112,10 @@ Public Class GdalWrapperTests
     Public Sub GetDataType_FollowsFieldTypeAndRange()
         Dim dir As String = TestData.NewTempDir()
         Dim lyr As New clsLayer(MakePoints(dir), "ID", String.Empty)
-        ' Int16 needs only min < 32767 and max > -32768, so ID (-3..40000) is Int16 and only BIG
-        ' (min 32767) is Int32; reals map to Float32.
-        Assert.Equal(OSGeo.GDAL.DataType.GDT_Int16, lyr.getDataType("ID"))
+        ' Int16 needs min and max inside its range: PRIO (1..4) is Int16, ID (-3..40000) and BIG
+        ' (min 32767) are Int32; reals map to Float32.
+        Assert.Equal(OSGeo.GDAL.DataType.GDT_Int16, lyr.getDataType("PRIO"))
+        Assert.Equal(OSGeo.GDAL.DataType.GDT_Int32, lyr.getDataType("ID"))
         Assert.Equal(OSGeo.GDAL.DataType.GDT_Int32, lyr.getDataType("BIG"))
         Assert.Equal(OSGeo.GDAL.DataType.GDT_Float32, lyr.getDataType("VAL"))
         Assert.Equal(OSGeo.GDAL.DataType.GDT_Float32, lyr.getDataType("POINT_IDS"))
@@ -133,6 +134,8 @@ Public Class GdalWrapperTests
         Dim src As New clsLayer(MakePoints(dir), "ID", String.Empty)
         Dim outPath As String = IO.Path.Combine(dir, "copy.shp")
 
+        ' The copy starts from the first feature even after the source was read to its end.
+        Assert.Equal(40000, src.getMaxFieldValue("ID"))
         Dim copy As New clsLayer()
         Assert.True(copy.createFromLayerCopy(outPath, src))
         Assert.Equal(OSGeo.OGR.wkbGeometryType.wkbPoint25D, copy.geometryType)

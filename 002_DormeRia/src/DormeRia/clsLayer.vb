@@ -51,6 +51,11 @@ Public Class clsLayer
     '/// </summary>
     Protected _valueField As String = String.Empty
 
+    '/// <summary>
+    '/// stores whether the vector layer access is an SQL result set of the data source
+    '/// </summary>
+    Private _isResultSet As Boolean = False
+
 
     '/// <summary>
     '/// constructor - initialise an empty clsLayer class instance
@@ -83,12 +88,14 @@ Public Class clsLayer
         _hDS = OSGeo.OGR.Ogr.Open(sLayerIn, 1)
         If _hDS Is Nothing Then
             iResult = MsgBox("Open input layer failed", MsgBoxStyle.OkOnly, Nothing)
+            Exit Sub
         End If
 
         ' get the access to the first (and only) layer
         _hLayer = _hDS.GetLayerByIndex(0)
         If _hLayer Is Nothing Then
             iResult = MsgBox("Couldn't fetch points layer.", MsgBoxStyle.OkOnly, Nothing)
+            Exit Sub
         End If
 
         ' get access to the attribute table layer information
@@ -110,12 +117,14 @@ Public Class clsLayer
             lPriority = _featDef.GetFieldIndex(sPriorityField)
             If lPriority < 0 Then
                 iResult = MsgBox("Points layer doesn't have a field named 'Priority'.", MsgBoxStyle.OkOnly, Nothing)
+                Exit Sub
             End If
             ' ExecuteSQL returns a new result layer with features in ascending priority order. It
             ' replaces _hLayer, while _featDef, _layerName and _geometryType keep describing the
             ' source layer read above. Both names pass through quoteName, so spaces or quotes in
             ' them do not break the statement.
             _hLayer = _hDS.ExecuteSQL("SELECT * FROM " & quoteName(_layerName) & " ORDER BY " & quoteName(sPriorityField), Nothing, "")
+            _isResultSet = True
             If _hLayer Is Nothing Then
                 MsgBox("Couldn't fetch points layer.", MsgBoxStyle.OkOnly, Nothing)
             End If
@@ -221,6 +230,7 @@ Public Class clsLayer
             Dim sLayer As String = Path.GetFileNameWithoutExtension(sLayerName)
             ' now create the layer (polygon geometry)
             _hLayer = _hDS.CreateLayer(sLayer, outSpatialRef, outGeometryType, Nothing)
+            _isResultSet = False
             ' The layer name is the file name without extension, e.g. out\roads.shp gives roads.
             ' It is read back because getDataType queries by this name.
             _layerName = _hLayer.GetName()
@@ -299,6 +309,7 @@ Public Class clsLayer
             Dim sLayer As String = Path.GetFileNameWithoutExtension(sLayerName)
             ' now create the layer (polygon geometry)
             _hLayer = _hDS.CreateLayer(sLayer, outSpatialRef, outGeometryType, Nothing)
+            _isResultSet = False
             _layerName = _hLayer.GetName()
 
             ' now also create the field definition in the attribute table
@@ -321,6 +332,7 @@ Public Class clsLayer
 
             ' The loop ends when GetNextFeature returns Nothing. Each feature is cloned before
             ' being passed to CreateFeature.
+            inLayer.hLayer.ResetReading()
             feature = inLayer.hLayer.GetNextFeature()
             Do While Not feature Is Nothing
                 _hLayer.CreateFeature(feature.Clone)
@@ -409,7 +421,7 @@ Public Class clsLayer
                     pFeatureMin = pResult.GetNextFeature
                     iLongMin = pFeatureMin.GetFieldAsInteger(0)
                     pFeatureMin.Dispose()
-                    pResult.Dispose()
+                    _hDS.ReleaseResultSet(pResult)
 
                     Dim iLongMax As Integer
                     sSql = "SELECT MAX(" & quoteName(sValueField) & ") AS minLong FROM " & quoteName(_layerName)
@@ -418,11 +430,11 @@ Public Class clsLayer
                     pFeatureMax = pResult.GetNextFeature
                     iLongMax = pFeatureMax.GetFieldAsInteger(0)
                     pFeatureMax.Dispose()
-                    pResult.Dispose()
+                    _hDS.ReleaseResultSet(pResult)
 
-                    ' Int16 is chosen when the minimum is below 32767 and the maximum above
-                    ' -32768, e.g. min 0 and max 500 give Int16, while min 40000 gives Int32.
-                    If iLongMin < Int16.MaxValue And iLongMax > Int16.MinValue Then
+                    ' Int16 is chosen when the minimum and the maximum both lie within the Int16
+                    ' range, e.g. min 0 and max 500 give Int16, while min 40000 gives Int32.
+                    If iLongMin >= Int16.MinValue And iLongMax <= Int16.MaxValue Then
                         iRes = OSGeo.GDAL.DataType.GDT_Int16
                     Else
                         iRes = OSGeo.GDAL.DataType.GDT_Int32
@@ -557,8 +569,12 @@ Public Class clsLayer
             _hLayer.SyncToDisk()
 
             ' clean up the memory that was needed and used
-            _hLayer.Dispose()
-            ' The layer is disposed before the data source it belongs to, after SyncToDisk has
+            If _isResultSet Then
+                _hDS.ReleaseResultSet(_hLayer)
+            Else
+                _hLayer.Dispose()
+            End If
+            ' The layer is released before the data source it belongs to, after SyncToDisk has
             ' flushed pending writes.
             _hDS.Dispose()
 
