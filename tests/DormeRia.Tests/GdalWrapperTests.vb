@@ -51,7 +51,7 @@ Public Class GdalWrapperTests
         Assert.True(back.readBlock(1, 1, 2, 2, 0, got))
         Assert.Equal(block, got)
         Dim mn, mx, mean, sd As Double
-        Assert.True(back.getStatValues(mn, mx, mean, sd, 1))
+        Assert.True(back.getStatValues(mn, mx, mean, sd, 0))
         Assert.Equal(70.0, mx)
     End Sub
 

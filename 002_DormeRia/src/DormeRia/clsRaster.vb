@@ -289,6 +289,7 @@ Public Class clsRaster
             _yMin = _yMax - _sizeY * _cellSize
             _dataset = myDriver.Create(sRaster, _sizeX, _sizeY, numBands, dType, Nothing)
             Dim mapCoorRes As CPLErr = _dataset.SetGeoTransform(_geoTransform)
+            Dim projRes As CPLErr = _dataset.SetProjection(_dataProj)
             _bandList = New List(Of clsBand)
             For iBand = 0 To _numBands - 1
                 _bandList.Add(New clsBand(_dataset.GetRasterBand(iBand + 1), dNoData))
@@ -579,6 +580,7 @@ Public Class clsRaster
                 tmpBand = fromRaster.dataset.GetRasterBand(iBand + 1)
                 tmpBand.GetNoDataValue(noData, dummy)
                 rasBand = _dataset.GetRasterBand(iBand + 1)
+                cpe = rasBand.SetNoDataValue(noData)
                 _bandList.Add(New clsBand(rasBand))
             Next iBand
             createFromRaster11 = True
@@ -2149,8 +2151,8 @@ Public Class clsRaster
         Dim cpe As CPLErr
 
         Try
-            iBand = _dataset.GetRasterBand(1)
-            ' Exact statistics from band 1.
+            iBand = _dataset.GetRasterBand(bandNo + 1)
+            ' Exact statistics from band bandNo, counted from 0 as in bandList.
             cpe = iBand.ComputeStatistics(False, minVal, maxVal, meanVal, stdevVal, Nothing, String.Empty)
             getStatValues = True
         Catch ex As Exception
