@@ -119,10 +119,9 @@ Namespace DormeRia
 
               lenArray += 18
 
-              ' A point is kept only if x and y are both nonzero and its type is not -1. This
-              ' drops the (0, 0, -1) separators that createPolygons writes, and also any point
-              ' lying on an axis.
-              If x <> 0 And y <> 0 And pType <> -1 Then
+              ' A point is kept only if its type is not -1. This drops the (0, 0, -1) separators
+              ' that createPolygons writes.
+              If pType <> -1 Then
                 spList.Add(New clsTopPnt(x, y, pType))
               End If
             Next
@@ -785,6 +784,9 @@ Namespace DormeRia
       Dim ct As Long
 
       Try
+        If Not frmProg Is Nothing Then
+          showProgress = True
+        End If
 
         ' Only outer rings (orientation -1) become polygons.
         For Each rP As clsTopRing In _pList
