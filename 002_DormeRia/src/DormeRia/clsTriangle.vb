@@ -86,7 +86,7 @@ Public Class clsTriangle
             Dim Ay As Double
             Ax = vList(_he.EndVertex - 1).x
             Ay = vList(_he.EndVertex - 1).y
-            Dim cX As Double
+            Dim cX As Double = Double.PositiveInfinity
             Dim cY As Double
             getCenter(vList, cX, cY)
             Dim dX As Double = cX - Ax
