@@ -90,8 +90,8 @@ Public Class frmRun
             minRange = minR
             maxRange = maxR
             stepValue = iStep
-            ' curPosition is set to minRange even though the bar shows curPos.
-            curPosition = minRange
+            ' curPosition is set to curPos, the position the bar shows.
+            curPosition = curPos
             DescriptionLabel.Text = desc
             ProgressLabel.Text = mess
             ProgressBarControl.Minimum = minR
