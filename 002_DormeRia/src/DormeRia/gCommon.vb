@@ -92,10 +92,10 @@ Public Module gCommon
 
             'check if extents have been defined
             Dim extent As clsExtent = Nothing
-            ' An explicit extent is built only when all four bounds are non-zero. A single bound
-            ' of exactly 0, for instance xmin = 0 on a grid that starts at the origin, discards
-            ' all four, and extent stays Nothing for createFromLayer.
-            If (extXmin <> 0 And extXmax <> 0 And extYmin <> 0 And extYmax <> 0) Then
+            ' An explicit extent is built unless all four bounds are zero. A single bound of
+            ' exactly 0, for instance xmin = 0 on a grid that starts at the origin, is kept;
+            ' only when all four are 0 does extent stay Nothing for createFromLayer.
+            If (extXmin <> 0 Or extXmax <> 0 Or extYmin <> 0 Or extYmax <> 0) Then
                 extent = New clsExtent(extXmin, extXmax, extYmin, extYmax)
             End If
 
@@ -133,6 +133,15 @@ Public Module gCommon
             bOK = VectorToRasterConverter.ETR_FeaturesToRaster(oLayerMain, oRasterOut, bThick, pfrmRun)
 
             If Not bOK Then
+                oLayerMain.finalise()
+                If Not oRasterOut Is Nothing Then
+                    oRasterOut.SaveStatistics()
+                    oRasterOut.deleteRaster()
+                End If
+                If bP Then
+                    pfrmRun.Close()
+                    pfrmRun.Dispose()
+                End If
                 giFeaturesToRaster = 1000099
                 Exit Function
             End If
@@ -1223,6 +1232,10 @@ Public Module gCommon
 
             'clean up 
             Dim bFree1 As Boolean = rsIn.CloseDataset()
+
+            If Not rsInB Is Nothing Then
+                rsInB.CloseDataset()
+            End If
 
             If bOK Then
                 Dim bFree As Boolean = rsOut.SaveStatistics()
@@ -2403,7 +2416,7 @@ Public Module gCommon
             ' 50..100; the same rule applies to y.
             Dim newExtent As clsExtent = New clsExtent(System.Math.Max(rsIn.xMin, envXMin), System.Math.Min(rsIn.xMax, envXMax), System.Math.Max(rsIn.yMin, envYMin), System.Math.Min(rsIn.yMax, envYMax))
 
-            If newExtent Is Nothing Then
+            If newExtent.xMin >= newExtent.xMax OrElse newExtent.yMin >= newExtent.yMax Then
                 Utilities.ETR_WriteLogEntry(ResourceStrings.GetString(2379), ResourceStrings.GetString(2528), False)
 
                 giRasterClipWithEnvelope = 1000099
@@ -4130,6 +4143,12 @@ Public Module gCommon
             bOK = ContourGenerator.ETR_RasterToContours(rasterHelper, lyrOut, baseC, contInt, iSmooth, bZ, pfrmRun)
 
             If Not bOK Then
+                myRasterCopy.CloseDataset()
+                lyrOut.finalise()
+                If bP Then
+                    pfrmRun.Close()
+                    pfrmRun.Dispose()
+                End If
                 giRasterToContours = 1000099
                 Exit Function
             End If
@@ -4319,6 +4338,11 @@ Public Module gCommon
             Dim myTin As TinSurface = New TinSurface()
             ' readTin fills myTin and its bounds, which set the output extent below.
             bOK = myTin.readTin(sInTinName, pfrmRun)
+
+            If Not bOK Then
+                giTinToRaster = 1000099
+                Exit Function
+            End If
 
             Dim dXMin As Double = myTin.xMin
             Dim dXMax As Double = myTin.xMax
