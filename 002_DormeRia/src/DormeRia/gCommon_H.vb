@@ -200,6 +200,12 @@ Public Module gCommon_H
 
             ' A False result from the tool returns 1000099 at once.
             If bRet = False Then
+                If rOut.CloseDataset() = False Then
+                End If
+                If bP = True Then
+                    frmProg.Close()
+                    frmProg.Dispose()
+                End If
                 giFillDepressions = 1000099
                 Exit Function
             End If
@@ -778,6 +784,12 @@ Public Module gCommon_H
                 Dim sNewMaskName As String = sFolder + "/" + sRasName
                 rRasterTemp = New clsRaster()
                 If rRasterTemp.copyFromRaster(sNewMaskName, rRaster) = False Then
+                    If bP = True Then
+                        frmProg.Close()
+                        frmProg.Dispose()
+                    End If
+                    giExtractOutlets = 1000099
+                    Exit Function
                 End If
                 Call RasterAlgorithms.ETR_Test(rRasterTemp)
                 rRasterTemp.SaveStatistics()
@@ -1598,6 +1610,7 @@ Public Module gCommon_H
         ' their path is empty, and they are passed to the tool that way.
         Dim lyroutStream As clsLayer = Nothing
         Dim lyroutNode As clsLayer = Nothing
+        Dim rRasterTemp As clsRaster = Nothing
 
         Try
 
@@ -1666,7 +1679,6 @@ Public Module gCommon_H
 
             'run the function
             Dim bDeleteTempRaster As Boolean = AppConfig.ETR_RemoveLayers(AppConfig.ETR_bDelGrids())
-            Dim rRasterTemp As clsRaster = Nothing
 
 
             ' This is the same temporary copy step as in giExtractOutlets. ETR_Test runs on the
@@ -1727,6 +1739,10 @@ Public Module gCommon_H
             Return 1000098
 
         Finally
+            If Not rRasterTemp Is Nothing Then
+                If rRasterTemp.deleteRaster() = False Then
+                End If
+            End If
             ' The progress window is closed here on every exit path, so the success path does not
             ' close it itself.
             If Not frmProg Is Nothing Then
