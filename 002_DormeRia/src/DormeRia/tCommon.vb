@@ -132,6 +132,8 @@ Public Module tCommon
             If oTin.readTin(sInTinFullName, oFrmRun) = True Then
                 iRet = oTin.wTriangles(triFileName, oFrmRun)
             Else
+                If bP = True Then oFrmRun.Close() : oFrmRun.Dispose()
+                bRet = oTin.releaseTIN()
                 tiESRITin2PolygonZTin = eRet.ETR_ErrorOther
                 Exit Function
             End If
@@ -172,6 +174,8 @@ Public Module tCommon
             Dim oTin As New TinSurface
             iRet = oTin.createNPoints(binFileName, dFuzzy, oFrmRun)
             If iRet < 0 Then iRet = oTin.writeTin(sOutTinName, oFrmRun)
+            If bP = True Then oFrmRun.Close() : oFrmRun.Dispose()
+            Call oTin.releaseTIN()
 
             tiPolygonZTin2ESRITin = iRet
         Catch ex As System.Exception
@@ -672,6 +676,8 @@ Public Module tCommon
             If bReadit = True Then
                 iRet = oTin.wNodes(outFileName, bNoFlat, bPeaks, oFrmRun)
             Else
+                If bP = True Then oFrmRun.Close() : oFrmRun.Dispose()
+                bRet = oTin.releaseTIN()
                 tiNodesFromESRITin = eRet.ETR_ErrorOther
                 Exit Function
             End If
@@ -716,6 +722,8 @@ Public Module tCommon
             If iRet < 0 Then
                 iRet = oTin.wNodes(outFileName, bNoFlat, bPeaks, oFrmRun)
             Else
+                If bP = True Then oFrmRun.Close() : oFrmRun.Dispose()
+                bRet = oTin.releaseTIN()
                 tiNodesFromPolygonZTin = eRet.ETR_ErrorOther
                 Exit Function
             End If
@@ -761,6 +769,8 @@ Public Module tCommon
             If bReadit = True Then
                 iRet = oTin.wNodes(outFileName, bPeaks, bNoFlat, oFrmRun)
             Else
+                If bP = True Then oFrmRun.Close() : oFrmRun.Dispose()
+                bRet = oTin.releaseTIN()
                 tiPeaksAndSinksFromESRITin = eRet.ETR_ErrorOther
                 Exit Function
             End If
@@ -807,6 +817,8 @@ Public Module tCommon
             If iRet < 0 Then
                 iRet = oTin.wNodes(outFileName, bPeaks, bNoFlat, oFrmRun)
             Else
+                If bP = True Then oFrmRun.Close() : oFrmRun.Dispose()
+                bRet = oTin.releaseTIN()
                 tiPeaksAndSinksFromPolygonZTin = eRet.ETR_ErrorOther
                 Exit Function
             End If
@@ -853,6 +865,8 @@ Public Module tCommon
             If bReadit = True Then
                 iRet = oTin.wEdges(outFileName, sOption, oFrmRun)
             Else
+                If bP = True Then oFrmRun.Close() : oFrmRun.Dispose()
+                bRet = oTin.releaseTIN()
                 tiEdgesFromESRITin = eRet.ETR_ErrorOther
                 Exit Function
             End If
@@ -897,6 +911,8 @@ Public Module tCommon
                 sOption = ResourceStrings.LRS(17766)
                 iRet = oTin.wEdges(outFileName, sOption, oFrmRun)
             Else
+                If bP = True Then oFrmRun.Close() : oFrmRun.Dispose()
+                bRet = oTin.releaseTIN()
                 tiEdgesFromPolygonZTin = eRet.ETR_ErrorOther
                 Exit Function
             End If
@@ -944,6 +960,9 @@ ByVal bP As Boolean, ByVal hW As Integer) As Integer
             ' work starts.
             bRet = oLayerOut.createFromLayer(sLayerOut, oLayer)
             If bRet = False Then
+                If oLayer.hLayer IsNot Nothing Then oLayer.hLayer.Dispose()
+                If oLayer.hDS IsNot Nothing Then oLayer.hDS.Dispose()
+                If bP = True Then oFrmRun.Close() : oFrmRun.Dispose()
                 tiFeaturesTo3DTin = eRet.ETR_ErrorLayerNotExist
                 Exit Function
             End If
@@ -954,6 +973,10 @@ ByVal bP As Boolean, ByVal hW As Integer) As Integer
             ' A failed surface read returns the same code as a missing layer, so a caller cannot
             ' tell the two failures apart.
             If bRet = False Then
+                oLayer.hLayer.Dispose() : oLayer.hDS.Dispose()
+                oLayerOut.hLayer.Dispose() : oLayerOut.hDS.Dispose()
+                If bP = True Then oFrmRun.Close() : oFrmRun.Dispose()
+                bRet = oTin.releaseTIN()
                 tiFeaturesTo3DTin = eRet.ETR_ErrorLayerNotExist
                 Exit Function
             End If
@@ -1032,10 +1055,19 @@ ByVal bP As Boolean, ByVal hW As Integer) As Integer
             If iRet < 0 Then
                 bRet = RasterAlgorithms.ETR_FeaturesTo3DTin(oLayer, oTin, oLayerOut, bVertex)
             Else
+                oLayer.hLayer.Dispose() : oLayer.hDS.Dispose()
+                oLayerOut.hLayer.Dispose() : oLayerOut.hDS.Dispose()
+                If bP = True Then oFrmRun.Close() : oFrmRun.Dispose()
+                bRet = oTin.releaseTIN()
                 tiFeaturesTo3DETTin = eRet.ETR_ErrorLayerNotExist
                 Exit Function
             End If
             If bRet = False Then
+                oLayer.hLayer.Dispose() : oLayer.hDS.Dispose()
+                Call oLayerOut.hLayer.SyncToDisk()
+                oLayerOut.hLayer.Dispose() : oLayerOut.hDS.Dispose()
+                If bP = True Then oFrmRun.Close() : oFrmRun.Dispose()
+                bRet = oTin.releaseTIN()
                 tiFeaturesTo3DETTin = eRet.ETR_ErrorLayerNotExist
                 Exit Function
             End If
