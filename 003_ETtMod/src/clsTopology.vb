@@ -106,9 +106,9 @@ Public Class clsTopology
                     yIn = bReader.ReadDouble
                     pType = bReader.ReadInt16
                     bytesRead += 18
-                    ' A point is kept only when x and y are both non-zero and pType is not -1. (0,
+                    ' A point is kept unless x and y are both zero and pType is -1. (0,
                     ' 0, -1) is the separator that createPolygons writes.
-                    If (Not xIn = 0) And (Not yIn = 0) And (Not pType = -1) Then
+                    If Not ((xIn = 0) And (yIn = 0) And (pType = -1)) Then
                         segPnts.Add(New clsTopPnt(xIn, yIn, pType))
                     End If
                 Next
@@ -735,7 +735,7 @@ Public Class clsTopology
         Dim notYetLeft As Boolean = False
         Dim outerRingCount As Integer
         outerRingCount = 0
-        ok = False
+        ok = Not frmProg Is Nothing
         Try
             For Each ring As clsTopRing In _pList
                 If ring.ringOrientation = -1 Then           ' outer ring
