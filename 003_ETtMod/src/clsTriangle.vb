@@ -59,13 +59,14 @@ Public Class clsTriangle
             centerX = xO
             centerY = yO
         Catch ex As Exception
+            Throw
 
         End Try
     End Sub
     'Get the radius of the circumcircle
     Public Function getRadius(ByRef vList As List(Of clsVertex)) As Double
         Try
-            Dim xCen As Double, yCen As Double
+            Dim xCen As Double = Double.PositiveInfinity, yCen As Double = Double.PositiveInfinity
             Dim x1 As Double, y1 As Double
             Dim rad As Double
             Dim term As Double
@@ -78,12 +79,13 @@ Public Class clsTriangle
             rad = Math.Sqrt(rad)
             Return rad
         Catch ex As Exception
+            Throw
 
         End Try
     End Function
     'Get the maximum side length of a given triangle
     Public Function getMaxSideLength(ByRef vList As List(Of clsVertex)) As Double
-        ' No Try here, unlike getCenter and getRadius: a bad vertex index or a missing half edge
+        ' No Try here; as in getCenter and getRadius, a bad vertex index or a missing half edge
         ' throws to the caller.
         Dim x1 As Double, y1 As Double, x2 As Double, y2 As Double, x3 As Double, y3 As Double
         Dim s1 As Double, s2 As Double, s3 As Double
