@@ -213,6 +213,8 @@ Public Module tCommon
             If bl Then
                 numb = thisTin.wTriangles(triFileName, theForm)
             Else
+                If bP Then theForm.Close() : theForm.Dispose()
+                pb = thisTin.releaseTIN
                 ' A failed read returns 1000098 straight away through errexit. Everything from
                 ' here to the end of the Try is skipped.
                 tiESRITin2PolygonZTin = 1000098
@@ -238,6 +240,7 @@ errexit:
                     ByVal dFuzzy As Double, ByVal bP As Boolean, ByVal hW As Integer) As Integer
         Dim thisTin As clsTin
         Dim numb As Integer
+        Dim pb As Boolean
         Dim myX As Integer
         Dim myY As Integer
         Dim theForm As frmRun = Nothing
@@ -260,6 +263,11 @@ errexit:
                 'PURPOSE: If (createNPoints) is successful...
                 numb = thisTin.writeTin(sOutTinName, theForm)
             End If
+            If bP Then
+                theForm.Close()
+                theForm.Dispose()
+            End If
+            pb = thisTin.releaseTIN
             tiPolygonZTin2ESRITin = numb
         Catch Ex As Exception
             ET_WriteLogEntry(Ex.Message, "", False)
@@ -785,6 +793,8 @@ errexit:
                 'PURPOSE: If file read is successful...
                 numb = thisTin.wNodes(outFileName, bPeak, bNoFlat, theForm)
             Else
+                If bP Then theForm.Close() : theForm.Dispose()
+                pb = thisTin.releaseTIN
                 tiNodesFromESRITin = 1000098
                 GoTo errexit
             End If
@@ -835,6 +845,8 @@ errexit:
             If numb < 0 Then
                 numb = thisTin.wNodes(outFileName, bPeak, bNoFlat, theForm)
             Else
+                If bP Then theForm.Close() : theForm.Dispose()
+                pb = thisTin.releaseTIN
                 tiNodesFromPolygonZTin = 1000098
                 GoTo errexit
             End If
@@ -883,6 +895,8 @@ errexit:
             If bl = True Then
                 numb = thisTin.wNodes(outFileName, bPeak, bNoFlat, theForm)
             Else
+                If bP Then theForm.Close() : theForm.Dispose()
+                pb = thisTin.releaseTIN
                 tiPeaksAndSinksFromESRITin = 1000098
                 GoTo errexit
             End If
@@ -931,6 +945,8 @@ errexit:
             If numb < 0 Then
                 numb = thisTin.wNodes(outFileName, bPeak, bNoFlat, theForm)
             Else
+                If bP Then theForm.Close() : theForm.Dispose()
+                pb = thisTin.releaseTIN
                 tiPeaksAndSinksFromPolygonZTin = 1000098
                 GoTo errexit
             End If
@@ -976,6 +992,8 @@ errexit:
             If bl Then
                 numb = thisTin.wEdges(outFileName, sOption, theForm)
             Else
+                If bP Then theForm.Close() : theForm.Dispose()
+                pb = thisTin.releaseTIN
                 tiEdgesFromESRITin = 1000098
                 GoTo errexit
             End If
@@ -1026,6 +1044,8 @@ errexit:
                 sOption = ""
                 numb = thisTin.wEdges(outFileName, sOption, theForm)
             Else
+                If bP Then theForm.Close() : theForm.Dispose()
+                pb = thisTin.releaseTIN
                 tiEdgesFromPolygonZTin = 1000098
                 GoTo errexit
             End If
