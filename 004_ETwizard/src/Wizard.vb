@@ -51,10 +51,10 @@ Partial Public Class Wizard
         Set(ByVal Value As Integer)
             m_lStartItem = Value
 
-            ' The value is clamped to 0..Pages.Count, so with 3 pages a value of 7 becomes 3 and
+            ' The value is clamped to 0..Pages.Count - 1, so with 3 pages a value of 7 becomes 2 and
             ' -2 becomes 0; the current page then jumps to the start page.
             If m_lStartItem >= Pages.Count Then
-                m_lStartItem = Pages.Count
+                m_lStartItem = Pages.Count - 1
             End If
 
             If m_lStartItem < 0 Then

@@ -52,6 +52,10 @@ Public Class WizardTests
         Assert.False(wiz.cmdBack.Enabled)
         wiz.cmdBack.PerformClick()
         Assert.Same(pages(1), wiz.CurrentPage)
+
+        ' A start index past the last page starts on the last page.
+        wiz.StartItemIndex = 7
+        Assert.Same(pages(2), wiz.CurrentPage)
     End Sub
 
     <Fact>
