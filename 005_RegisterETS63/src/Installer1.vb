@@ -75,9 +75,13 @@ Imports System.IO
 
         If (System.IO.File.Exists(inComFile)) Then
             regFlags = "/p:" & "Desktop" & " /s " & Chr(34) & inComFile & Chr(34)
-            ' Process.Start does not wait, so setup continues before registration finishes and
-            ' ignores its exit code.
-            Process.Start(ESRIRegAsm, regFlags)
+            ' Setup waits for registration to finish and fails if the tool reports an error.
+            Using regProcess As Process = Process.Start(ESRIRegAsm, regFlags)
+                regProcess.WaitForExit()
+                If regProcess.ExitCode <> 0 Then
+                    Throw New InstallException("ESRIRegAsm exited with code " & regProcess.ExitCode & " for " & inComFilename)
+                End If
+            End Using
         Else
             ' A missing file only shows a message and installation still succeeds.
             MsgBox("File not found " & inComFilename)
@@ -116,7 +120,9 @@ Imports System.IO
         If (System.IO.File.Exists(inComFile)) Then
             ' This is the Install command plus /u, so both must name the same product and file.
             regFlags = "/p:" & "Desktop" & " /s /u " & Chr(34) & inComFile & Chr(34)
-            Process.Start(ESRIRegAsm, regFlags)
+            Using unregProcess As Process = Process.Start(ESRIRegAsm, regFlags)
+                unregProcess.WaitForExit()
+            End Using
         Else
             MsgBox("File not found " & inComFilename)
         End If

@@ -45,7 +45,7 @@ Public Class InstallerTests
         End Try
     End Sub
 
-    ' The installer starts the tool without waiting for it: wait (up to 30 s) for its log lines.
+    ' Reads the tool's log lines, waiting up to 30 s for n of them.
     Private Function WaitForLines(ByVal sLog As String, ByVal n As Integer) As String()
         Dim lines As String() = {}
         For i As Integer = 1 To 300
