@@ -13,11 +13,11 @@ Module Utils
     Friend Function ET_GetArcGISInstallDir() As String
         Dim rv As Object
         ' Install and Uninstall compare against this exact "xxx" to pick the fallback tool path.
-        ' It is returned only when the registry read throws.
+        ' It is returned when the registry read throws or finds no value.
         Dim sV As String = "xxx"
         Try
             rv = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\ESRI\ArcGIS", "InstallDir", Nothing)
-            sV = CStr(rv)
+            If rv IsNot Nothing Then sV = CStr(rv)
             Return sV
         Catch ex As Exception
             Return "xxx"
