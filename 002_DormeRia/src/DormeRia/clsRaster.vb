@@ -1534,7 +1534,7 @@ Public Class clsRaster
                 ' exact multiple of the block height, the final block has zero rows. A sizeX above
                 ' 4194304 makes rowsPerRBR 0, the integer division throws, and the function
                 ' returns False.
-                rowsPerRBR = 4194304 \ _sizeX
+                rowsPerRBR = Utilities.BufferLimit \ _sizeX
                 lastBlock = _sizeY \ rowsPerRBR
                 blockCount = 0
                 For iBlock = 0 To lastBlock
@@ -1655,7 +1655,7 @@ Public Class clsRaster
             ' fillValue stays 0.0 when bZeroData is True. Otherwise each polygon's rangeValue
             ' replaces it.
             fillValue = 0.0#
-            rowsPerRBR = (4194304 \ _sizeX)
+            rowsPerRBR = (Utilities.BufferLimit \ _sizeX)
             lastBlock = _sizeY \ rowsPerRBR
             blockCount = 0
             For iBlock = 0 To lastBlock
@@ -1795,7 +1795,7 @@ Public Class clsRaster
                 Next iBand
             Else
                 cellCount = 0
-                rowsPerRBR = 4194304 \ _sizeX
+                rowsPerRBR = Utilities.BufferLimit \ _sizeX
                 lastBlock = _sizeY \ rowsPerRBR
 
                 For iBlock = 0 To lastBlock Step 1

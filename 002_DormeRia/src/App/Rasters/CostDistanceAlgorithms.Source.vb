@@ -385,9 +385,9 @@ cont3:
             ' A width of 3000 gives 1398 rows per step and strips of 1399 rows. A width or height
             ' above 4194304 gives a zero step, the integer division throws, and the Catch returns
             ' False.
-            Dim inc As Integer = 4194304 \ iWidth
+            Dim inc As Integer = BufferLimit \ iWidth
             Dim intBlocksY As Integer = iHeight \ inc + 1
-            Dim inc2 As Integer = 4194304 \ iHeight
+            Dim inc2 As Integer = BufferLimit \ iHeight
             Dim intBlocksX As Integer = iWidth \ inc2 + 1
 
             Dim flgChange As Boolean = False
@@ -1077,9 +1077,9 @@ cont3:
 
             ' The strip arithmetic matches ETR_CostDistanceSInc. A width or height above 4194304
             ' gives a zero step, and the division throws into the Catch.
-            Dim inc As Integer = 4194304 \ iWidth
+            Dim inc As Integer = BufferLimit \ iWidth
             Dim intBlocksY As Integer = iHeight \ inc + 1
-            Dim inc2 As Integer = 4194304 \ iHeight
+            Dim inc2 As Integer = BufferLimit \ iHeight
             Dim intBlocksX As Integer = iWidth \ inc2 + 1
             Dim flagChanged As Boolean = False
             Dim pos As Integer = 0

@@ -426,11 +426,11 @@ cont:
             ' width of 3000 gives inc 1398 and strips of 1399 × 3000 = 4,197,000 cells. A height
             ' of 5000 then gives intBlocksY = 5000 \ 1398 + 1 = 4. A width above 4194304 makes inc
             ' 0, the next line's integer division throws, and the Catch returns False.
-            Dim inc As Integer = 4194304 \ iWidth
+            Dim inc As Integer = BufferLimit \ iWidth
             Dim intBlocksY As Integer = iHeight \ inc + 1
             ' inc2 is the same step in columns for vertical strips of full height. A height above
             ' 4194304 makes it 0 and throws the same way.
-            Dim inc2 As Integer = 4194304 \ iHeight
+            Dim inc2 As Integer = BufferLimit \ iHeight
             Dim intBlocksX As Integer = iWidth \ inc2 + 1
 
             Dim flgChange As Boolean = False
@@ -1121,9 +1121,9 @@ cont:
 
             Dim dCell As Double = distRaster.cellSize
 
-            Dim inc As Integer = 4194304 \ iWidth
+            Dim inc As Integer = BufferLimit \ iWidth
             Dim intBlocksY As Integer = iHeight \ inc + 1
-            Dim inc2 As Integer = 4194304 \ iHeight
+            Dim inc2 As Integer = BufferLimit \ iHeight
             Dim intBlocksX As Integer = iWidth \ inc2 + 1
             Dim flagChanged As Boolean = False
             Dim pos As Integer = 0

@@ -119,7 +119,7 @@ Module D8Flow
 
                 ' Rows per strip so a strip holds about 4194304 cells; e.g. 10000 columns give 419
                 ' rows.
-                bandMaxLines = 4194304 \ nXSize
+                bandMaxLines = BufferLimit \ nXSize
                 nBlocksNumberY = CInt(nYSize \ bandMaxLines)
                 nAreaY = 0
                 ' The inclusive bound adds the last, partial strip; e.g. 1000 rows at 419 per
@@ -508,7 +508,7 @@ Module D8Flow
                 Dim addFirstLine As Integer
                 Dim addLastLine As Integer
 
-                bandMaxLines = 4194304 \ nXSize
+                bandMaxLines = BufferLimit \ nXSize
                 nBlocksNumberY = CInt(nYSize \ bandMaxLines)
 
 

@@ -170,7 +170,7 @@ Module DinfFlowTools
                 ' Each block holds about 4194304 cells plus its two padding rows. For example, nX
                 ' = 3000 gives 1398 rows per block. The loop runs to lngNumBlocks inclusive so
                 ' that the final partial block is covered.
-                lngBlockSize = 4194304 \ nX
+                lngBlockSize = BufferLimit \ nX
                 lngNumBlocks = nY \ lngBlockSize
                 lngBlockCounter = 0
 
@@ -678,7 +678,7 @@ Module DinfFlowTools
                 ' arrays below hold only one block at a time.
                 bTooSmall = dsInfRaster.createFromRaster(strGRIDPath, inRaster, 1, infNoDataVal, dt_dsInfRaster)
 
-                NumBlocks = 4194304 \ nX   'the number of rows per block
+                NumBlocks = BufferLimit \ nX   'the number of rows per block
                 outGridSize = nY \ NumBlocks
 
                 'first pass: count the inflows of each cell
@@ -1312,7 +1312,7 @@ Module DinfFlowTools
                 infNoDataVal = -2.1474836E+09F
                 bTooSmall = dsInfRaster.createFromRaster(strGRIDPath, dirInfRaster, 1, infNoDataVal, dt_dsInfRaster)
 
-                NumBlocks = 4194304 \ nX   'the number of rows per block
+                NumBlocks = BufferLimit \ nX   'the number of rows per block
                 outGridSize = nY \ NumBlocks
 
                 'first pass: count the inflows of each cell

@@ -635,7 +635,7 @@ Partial Module RasterAlgorithms
             ' Blocks hold about 4194304 cells of whole rows. With sx = 2000 that is 2097 rows, and
             ' the + 1 in blockIndex covers the leftover rows. If sx is above 4194304, blockHeight
             ' is 0 and the division throws, so the function returns False.
-            blockHeight = 4194304 \ sx
+            blockHeight = BufferLimit \ sx
             blockIndex = (sy \ blockHeight) + 1
 
             bHoleCreated = False
@@ -862,7 +862,7 @@ Partial Module RasterAlgorithms
                 ReDim a(0)
                 ' Blocks hold about 4194304 cells. Running 0 To blockIndex gives sy \ blockHeight
                 ' + 1 blocks, which covers the leftover rows.
-                blockHeight = 4194304 \ sx
+                blockHeight = BufferLimit \ sx
 
                 blockIndex = sy \ blockHeight
                 blockCount = 0
@@ -1037,10 +1037,10 @@ Partial Module RasterAlgorithms
             ' Each array holds about 2097152 cells, so with sx = 1000 a row block is 2097 rows.
             ' Column blocks are sized the same way from sy. A side longer than 2097152 makes a
             ' block size 0, and the division throws and ends in False.
-            blockHeight = 4194304 \ (sx * 2)
+            blockHeight = BufferLimit \ (sx * 2)
             blockIndex = (sy \ blockHeight) + 1
 
-            BlockWidth = 4194304 \ (sy * 2)
+            BlockWidth = BufferLimit \ (sy * 2)
             blockWidthInd = (sx \ BlockWidth) + 1
 
             bPosUpdated = False
@@ -1494,10 +1494,10 @@ Partial Module RasterAlgorithms
 
             ' Blocks here hold about 4194304 cells per array, twice those of ETR_CostDASource.
             ' With sx = 1000 a row block is 4194 rows.
-            blockHeight = 4194304 \ sx
+            blockHeight = BufferLimit \ sx
             blockIndex = (sy \ blockHeight) + 1
 
-            BlockWidth = 4194304 \ sy
+            BlockWidth = BufferLimit \ sy
             blockWidthInd = (sx \ BlockWidth) + 1
 
             bPosUpdated = False

@@ -138,7 +138,7 @@ L06:
                 ' Rows per strip are set so a strip holds about 4194304 cells; for example, 10000
                 ' columns give 419 rows. The loop runs to nY \ nYBlockSize inclusive, so a last
                 ' partial strip is covered.
-                nYBlockSize = 4194304 \ nX
+                nYBlockSize = BufferLimit \ nX
                 nBlocksToWriteTot = nY \ nYBlockSize
                 nBlocksWrittenTot = 0
                 For blockNum As Integer = 0 To nBlocksToWriteTot
@@ -394,7 +394,7 @@ L06:
 
                 ' Strip sizing and halo rows follow ETR_NoFlowAreas. Here the halo keeps a seam
                 ' cell from being mistaken for a grid edge and kept at its elevation as an outlet.
-                nYBlockSize = 4194304 \ nX
+                nYBlockSize = BufferLimit \ nX
                 nBlocksToWriteTot = nY \ nYBlockSize
                 nBlocksWrittenTot = 0
 
@@ -1079,10 +1079,10 @@ L06:
                 ' Rows per strip are set so one strip holds about 4194304 cells; for example,
                 ' 10000 columns give 419 rows. The strip loops run to the quotient inclusive, so a
                 ' last, partly filled strip is also processed.
-                nBlockRows = 4194304 \ nX
+                nBlockRows = BufferLimit \ nX
                 nRowBlocks = nY \ nBlockRows
                 ' Column strips use the same cell budget: full height times nBlockCols columns.
-                nBlockCols = 4194304 \ nY
+                nBlockCols = BufferLimit \ nY
                 nColBlocks = nX \ nBlockCols
 
                 ' Unlike the whole-grid loop, there is no exit between passes, and only the flag

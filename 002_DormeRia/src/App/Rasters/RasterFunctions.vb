@@ -711,7 +711,7 @@ Partial Module RasterFunctions
             Dim current As Single
 
             '--- avoid single line exceeds buffer size
-            readLines = 4194304 \ (blockW * 2)
+            readLines = BufferLimit \ (blockW * 2)
             If readLines = 0 Then readLines = 1
 
             ' Compute buffer lines

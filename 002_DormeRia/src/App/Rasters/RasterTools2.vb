@@ -87,7 +87,7 @@ Namespace App.Rasters
                     writeGrid = New Single(0) {0}
                     ' Rows per strip, so that one strip holds about 4,194,304 cells. For example,
                     ' 10,000 columns give 419 rows per strip.
-                    nBlockSize = 4194304 \ numCols          ' 4 Mb blocks
+                    nBlockSize = BufferLimit \ numCols          ' 4 Mb blocks
                     ' The loop runs from 0 to nTotYsize inclusive, so there are nTotYsize + 1
                     ' passes and the last pass takes the remainder. For example, 1,000 rows at 419
                     ' rows per strip give passes at rows 0, 419 and 838, and the last pass has 162
@@ -248,7 +248,7 @@ Namespace App.Rasters
                     writeGrid = New Single(0) {0}
                     ' About 4,194,304 cells per strip. For example, 8,000 columns give 524 rows
                     ' per strip, and nTotYsize + 1 passes cover the raster.
-                    nBlockSize = 4194304 \ numCols
+                    nBlockSize = BufferLimit \ numCols
                     nTotYsize = numRows \ nBlockSize
                     rowOff = 0
                     For nYCount = 0 To nTotYsize
@@ -397,7 +397,7 @@ Namespace App.Rasters
                     writeGrid = New Single(0) {0}
                     ' Same strip height as the other terrain tools: 4,194,304 cells divided by the
                     ' column count.
-                    nBlockSize = 4194304 \ numCols
+                    nBlockSize = BufferLimit \ numCols
                     nTotYsize = numRows \ nBlockSize
                     rowOff = 0
                     For nYCount = 0 To nTotYsize
@@ -541,7 +541,7 @@ Namespace App.Rasters
                     writeGrid = New Single(0) {0}
                     ' Same strip height as the other terrain tools: 4,194,304 cells divided by the
                     ' column count.
-                    nBlockSize = 4194304 \ numCols
+                    nBlockSize = BufferLimit \ numCols
                     nTotYsize = numRows \ nBlockSize
                     rowOff = 0
                     For nYCount = 0 To nTotYsize
@@ -789,7 +789,7 @@ Namespace App.Rasters
                     writeGrid = New Single(0) {0}
                     ' About 4,194,304 cells per strip. For example, 2,048 columns give 2,048 rows
                     ' per strip.
-                    nBlockSize = 4194304 \ numCols
+                    nBlockSize = BufferLimit \ numCols
                     nTotYsize = numRows \ nBlockSize
                     rowOff = 0
                     For nYCount = 0 To nTotYsize
@@ -933,7 +933,7 @@ Namespace App.Rasters
                     ' read the grid in by block lines and write by block too
                     readGrid = New Single(0) {0}
                     writeGrid = New Single(0) {0}
-                    nBlockSize = 4194304 \ numCols
+                    nBlockSize = BufferLimit \ numCols
                     nTotYsize = numRows \ nBlockSize
                     ' allow for outer cells in smoother
                     Select Case filterSize
@@ -1098,7 +1098,7 @@ Namespace App.Rasters
                     ' read the grid in by block lines and write by block too
                     readGrid = New Single(0) {0}
                     writeGrid = New Single(0) {0}
-                    nBlockSize = 4194304 \ numCols
+                    nBlockSize = BufferLimit \ numCols
                     nTotYsize = numRows \ nBlockSize
                     rowOff = 0
                     For nYCount = 0 To nTotYsize
@@ -2201,7 +2201,7 @@ Namespace App.Rasters
                 ' set up based on read/write block size desired
                 numCols = inRaster.sizeX
                 numRows = inRaster.sizeY
-                blockCountX = 4194304 \ numCols
+                blockCountX = BufferLimit \ numCols
                 maxBlockY = numRows \ blockCountX
                 inBand = inRaster.bandList(0).band
                 difBand = difRaster.bandList(0).band
@@ -2328,7 +2328,7 @@ Namespace App.Rasters
                 numRows = finalRaster.sizeY
                 ' About 4,194,304 cells per strip. The loop runs to maxBlockY inclusive, so the
                 ' last strip takes the remainder.
-                blockCountX = 4194304 \ numCols
+                blockCountX = BufferLimit \ numCols
                 maxBlockY = numRows \ blockCountX
                 inBand = aboveRaster.bandList(0).band
                 belowBand = belowRaster.bandList(0).band
@@ -2472,7 +2472,7 @@ Namespace App.Rasters
                 Else
                     ' Fallback when the full Int16 grid cannot be allocated. It writes strips of
                     ' about 4,194,304 cells from the in-memory mask.
-                    blockCountX = 4194304 \ numCols          ' 4 Mb blocks
+                    blockCountX = BufferLimit \ numCols          ' 4 Mb blocks
                     maxBlockY = numRows \ blockCountX
                     rowCount = 0
                     For rowOff = 0 To maxBlockY
@@ -2617,7 +2617,7 @@ Namespace App.Rasters
                 okay = outRaster.createFromRaster(sRasterPath, inRaster, 1, outNoData, lyrDataType)
                 ' About 4,194,304 cells per strip. The loop runs to numFullInts inclusive, so the
                 ' last strip takes the remainder.
-                runIntCount = 4194304 \ numCols
+                runIntCount = BufferLimit \ numCols
                 numFullInts = numRows \ runIntCount
                 ' read in as much as possible and write as you go along
                 stepCount = 0
@@ -2717,7 +2717,7 @@ Namespace App.Rasters
                 lyrDataType = OSGeo.GDAL.DataType.GDT_Float32
                 outNoData = -3.4028234663852886E+38
                 okay = outRaster.createFromRaster(sRasterPath, inRaster, 1, outNoData, lyrDataType)
-                runCount = 4194304 \ numCols
+                runCount = BufferLimit \ numCols
                 numFullInts = numRows \ runCount
                 ' read in as much as possible and write as you go along
                 stepCount = 0
@@ -2813,7 +2813,7 @@ Namespace App.Rasters
                 noDataValue2 = divRaster.bandList(0).noDataValue
                 ' About 4,194,304 cells per strip. The loop runs to numloops inclusive, so the
                 ' last strip takes the remainder.
-                numFullInts = 4194304 \ numCols
+                numFullInts = BufferLimit \ numCols
                 numloops = numRows \ numFullInts
                 stepCount = 0
                 For yOff = 0 To numloops
@@ -2905,7 +2905,7 @@ Namespace App.Rasters
                 noDataValue = inRaster.bandList(0).noDataValue
                 ' About 4,194,304 cells per strip. The loop runs to numloops inclusive, so the
                 ' last strip takes the remainder.
-                numFullInts = 4194304 \ numCols
+                numFullInts = BufferLimit \ numCols
                 numloops = numRows \ numFullInts
                 ' read the grid in by block lines
                 stepCount = 0

@@ -1285,7 +1285,7 @@ Partial Module VectorToRasterConverter
                 Dim rowsY As Integer = outRaster.sizeY
                 Dim dCellXY As Double = outRaster.cellSize
                 'find max blocks based on width passed in
-                Dim maxBlocks As Integer = 4194304 \ columnsX
+                Dim maxBlocks As Integer = BufferLimit \ columnsX
                 'find number of Y blocks
                 nYBlocks = rowsY \ maxBlocks
                 ' These are the column and row of outRaster's top-left cell within inRaster, with
@@ -1445,7 +1445,7 @@ Partial Module VectorToRasterConverter
                 Dim rowsY As Integer = outRaster.sizeY
                 Dim dCellXY As Double = outRaster.cellSize
                 'find max blocks based on width passed in
-                Dim maxBlocks As Integer = 4194304 \ columnsX
+                Dim maxBlocks As Integer = BufferLimit \ columnsX
                 'find number of Y blocks
                 nYBlocks = rowsY \ maxBlocks
                 ' The offsets are worked out as in ETR_EraseRasterPg: floored column and row of
@@ -1574,7 +1574,7 @@ Partial Module VectorToRasterConverter
             Dim iHeight As Integer = outRaster.sizeY
             Dim dCellXY As Double = outRaster.cellSize
             ' The block size is the same as in ETR_EraseRasterPg, at 4,194,304 values per block.
-            Dim maxBlocks As Integer = 4194304 \ iWidth
+            Dim maxBlocks As Integer = BufferLimit \ iWidth
             nYBlocks = iHeight \ maxBlocks
 
             Dim xOffset As Integer = CInt(Math.Floor((outRaster.xMin - inRaster.xMin) / dCellXY))

@@ -97,7 +97,7 @@ Module RasterResampler
             '
             '   limit each block to 4194304 cells to ensure no
             '   allocation errors for large grids
-            blockHeight = 4194304 \ outBlockWidth
+            blockHeight = BufferLimit \ outBlockWidth
             '   calculate the number of blocks to iterate through
             blockCounter = outBlockHeight \ blockHeight
             numDone = 0
