@@ -97,7 +97,7 @@ Public Class HydroFlowTests
 
         ' A west-running row longer than the recursion limit: the chain from the east end stops
         ' at the limit, and a repeated scan carries it on to column 0.
-        Dim n As Integer = Utilities.RetryDelayMs + 100
+        Dim n As Integer = Utilities.MaxRecursionDepth + 100
         Dim west As clsRaster = SurfaceData.Grid(dir, "west", SurfaceData.Make(1, n, Function(r, c) If(c > 0, 270, 0)))
         Dim accW As clsRaster = SurfaceData.OutGrid(dir, "accw", west, Single.MinValue)
         Assert.True(DinfFlowTools.ETR_FlowAccDinf(west, accW, Nothing))

@@ -937,15 +937,15 @@ Module DinfFlowTools
         Try
 
             'limit the recursion depth
-            If Utilities.StatusCode > Utilities.RetryDelayMs Then
+            If Utilities.RecursionDepth > Utilities.MaxRecursionDepth Then
                 ' Returning here leaves the cell unmarked with its count still 0, so a repeated
                 ' pass can start it again.
                 ETR_CellDinfAcc = False
                 Exit Function
             End If
-            ' Utilities.StatusCode counts the nested calls of both recursive functions and is
+            ' Utilities.RecursionDepth counts the nested calls of both recursive functions and is
             ' lowered again before a normal return.
-            Utilities.StatusCode = Utilities.StatusCode + 1
+            Utilities.RecursionDepth = Utilities.RecursionDepth + 1
 
             lngCellLocation = col + (row * blockW)
 
@@ -1074,7 +1074,7 @@ Module DinfFlowTools
                 End If
             End If
 
-            Utilities.StatusCode = Utilities.StatusCode - 1
+            Utilities.RecursionDepth = Utilities.RecursionDepth - 1
             ETR_CellDinfAcc = bResult
 
         Catch ex As Exception
@@ -1571,11 +1571,11 @@ Module DinfFlowTools
         Try
 
             'limit the recursion depth
-            If Utilities.StatusCode > Utilities.RetryDelayMs Then
+            If Utilities.RecursionDepth > Utilities.MaxRecursionDepth Then
                 ETR_CellDinfAccM = False
                 Exit Function
             End If
-            Utilities.StatusCode = Utilities.StatusCode + 1
+            Utilities.RecursionDepth = Utilities.RecursionDepth + 1
 
             lngCellLocation = col + (row * blockW)
 
@@ -1822,7 +1822,7 @@ Module DinfFlowTools
                 End If
             End If 'Threshhold check end
 
-            Utilities.StatusCode = Utilities.StatusCode - 1
+            Utilities.RecursionDepth = Utilities.RecursionDepth - 1
             ETR_CellDinfAccM = bResult
 
         Catch ex As Exception

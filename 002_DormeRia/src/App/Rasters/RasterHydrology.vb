@@ -480,8 +480,8 @@ Partial Module RasterHydrology
                     bOK = RasterUtilities.ETR_RedimInteger(aOrder, blockX, blockY)
                 End If
             End If
-            ' StatusCode starts at 0 so the recursion depth limit applies to this run alone.
-            Utilities.StatusCode = 0
+            ' RecursionDepth starts at 0 so the recursion depth limit applies to this run alone.
+            Utilities.RecursionDepth = 0
             '
             If bOK Then
                 '
@@ -669,11 +669,11 @@ Partial Module RasterHydrology
         result = False
         Try
             'check the recursion limit
-            If Utilities.StatusCode > Utilities.RetryDelayMs Then
+            If Utilities.RecursionDepth > Utilities.MaxRecursionDepth Then
                 Return False
             End If
             'add one to the recursion
-            Utilities.StatusCode = Utilities.StatusCode + 1
+            Utilities.RecursionDepth = Utilities.RecursionDepth + 1
             i = col + row * blockW
             Dim pointer As Integer
             Dim nextorder As Integer
@@ -707,7 +707,7 @@ Partial Module RasterHydrology
                                             ' orderNodata) defers this cell, and the cell stays
                                             ' unassigned for a later sweep.
                                             If orderGrid(k + l * blockW) = CInt(orderNodata) Then
-                                                Utilities.StatusCode = Utilities.StatusCode - 1
+                                                Utilities.RecursionDepth = Utilities.RecursionDepth - 1
                                                 Return False
                                             End If
                                             If j = 0 Then
@@ -757,7 +757,7 @@ Partial Module RasterHydrology
                         If direc <> CInt(dirNodata) Then
                             Dim comp As Integer = CInt(Log(direc) / LN2)
                             If comp > 7 Then
-                                Utilities.StatusCode = Utilities.StatusCode - 1
+                                Utilities.RecursionDepth = Utilities.RecursionDepth - 1
                                 Return False
                             End If
                             k = col + DX(comp)
@@ -784,7 +784,7 @@ Partial Module RasterHydrology
                     result = True
                 End If
             End If
-            Utilities.StatusCode = Utilities.StatusCode - 1
+            Utilities.RecursionDepth = Utilities.RecursionDepth - 1
             Return result
 
         Catch ex As Exception
@@ -831,7 +831,7 @@ Partial Module RasterHydrology
                 System.Windows.Forms.Application.DoEvents()
             End If
             '
-            Utilities.StatusCode = 0
+            Utilities.RecursionDepth = 0
             '
             'get the raster size
             Dim blockX As Integer = streamRaster.sizeX
@@ -1026,11 +1026,11 @@ Partial Module RasterHydrology
         result = False
         Dim direc As Integer
         Try
-            If Utilities.StatusCode > Utilities.RetryDelayMs Then
+            If Utilities.RecursionDepth > Utilities.MaxRecursionDepth Then
                 Return False
             End If
             'add one to the recursion
-            Utilities.StatusCode = Utilities.StatusCode + 1
+            Utilities.RecursionDepth = Utilities.RecursionDepth + 1
             '
             i = col + row * blockW
             Dim pointer As Integer
@@ -1079,7 +1079,7 @@ Partial Module RasterHydrology
                         linkID = linkID + 1
                         k = linkID
                     ElseIf k = 0 Then
-                        Utilities.StatusCode = Utilities.StatusCode - 1
+                        Utilities.RecursionDepth = Utilities.RecursionDepth - 1
                         Return False
                     End If
 
@@ -1102,7 +1102,7 @@ Partial Module RasterHydrology
                             ' Values whose rounded base-2 log is above 7 have no table entry, so
                             ' the walk ends here.
                             If result2 > 7 Then
-                                Utilities.StatusCode = Utilities.StatusCode - 1
+                                Utilities.RecursionDepth = Utilities.RecursionDepth - 1
                                 Return False
                             End If
                             Dim col_next As Integer = col + DX(result2)
@@ -1125,7 +1125,7 @@ Partial Module RasterHydrology
                 End If
             End If
             '
-            Utilities.StatusCode = Utilities.StatusCode - 1
+            Utilities.RecursionDepth = Utilities.RecursionDepth - 1
             Return result
         Catch ex As Exception
             Return False
@@ -2475,9 +2475,9 @@ Partial Module RasterHydrology
             If bOK Then
                 bOK = RasterUtilities.ETR_RedimInteger(flowOut, blockX, blockY)
             End If
-            ' StatusCode starts at 0 so the depth limit in ETR_ParticleD8 applies to this run
+            ' RecursionDepth starts at 0 so the depth limit in ETR_ParticleD8 applies to this run
             ' alone.
-            Utilities.StatusCode = 0
+            Utilities.RecursionDepth = 0
             If bOK Then
                 '
                 'read the direction band
@@ -2493,7 +2493,7 @@ Partial Module RasterHydrology
                 End If
                 '
                 lCellCount = 0
-                Utilities.StatusCode = 0
+                Utilities.RecursionDepth = 0
                 Do
                     ' Sweeps repeat until one fills nothing. A walk cut off by the depth limit
                     ' resumes in the next sweep from the last cell it filled.
@@ -2834,7 +2834,7 @@ Partial Module RasterHydrology
                 End If
 
                 lCellCount = 0
-                Utilities.StatusCode = 0
+                Utilities.RecursionDepth = 0
                 Do
                     updateCount = 0
                     iPass = iPass + 1
@@ -2936,7 +2936,7 @@ Partial Module RasterHydrology
                             Return False
                         End If
                         ' The depth count restarts for each block.
-                        Utilities.StatusCode = 0
+                        Utilities.RecursionDepth = 0
                         '
                         'for each row in the block
                         For iRow As Integer = 0 To nRows - 1
@@ -3069,11 +3069,11 @@ Partial Module RasterHydrology
         Dim j As Integer
         '
         Try
-            If Utilities.StatusCode > Utilities.RetryDelayMs Then
+            If Utilities.RecursionDepth > Utilities.MaxRecursionDepth Then
                 Return False
             End If
             'add one to the counter
-            Utilities.StatusCode = Utilities.StatusCode + 1
+            Utilities.RecursionDepth = Utilities.RecursionDepth + 1
             'get the cellID
             i = col + row * blockW
             'get the basin ID of this cell
@@ -3115,10 +3115,10 @@ Partial Module RasterHydrology
             Next m
             '
             'see if we have a new pointer high level
-            If Utilities.StatusCode > basinPointerCount Then
-                basinPointerCount = Utilities.StatusCode
+            If Utilities.RecursionDepth > basinPointerCount Then
+                basinPointerCount = Utilities.RecursionDepth
             End If
-            Utilities.StatusCode = Utilities.StatusCode - 1
+            Utilities.RecursionDepth = Utilities.RecursionDepth - 1
             '
             Return result
         Catch ex As Exception
@@ -3150,11 +3150,11 @@ Partial Module RasterHydrology
 
         Try
             'Check for fatal recursion
-            If Utilities.StatusCode > Utilities.RetryDelayMs Then
+            If Utilities.RecursionDepth > Utilities.MaxRecursionDepth Then
                 Return False
             End If
             'add one to the counter
-            Utilities.StatusCode = Utilities.StatusCode + 1
+            Utilities.RecursionDepth = Utilities.RecursionDepth + 1
             'get the cellID
             index = col + row * blockW
             Dim direc As Integer
@@ -3185,14 +3185,14 @@ Partial Module RasterHydrology
                                 'go to the next pixel
                                 result = ETR_ParticleD8(dirGrid, particleGrid, i, j, blockW, blockH, dirNoData, particleNodata, updateCount)
                             Else
-                                Utilities.StatusCode = Utilities.StatusCode - 1
+                                Utilities.RecursionDepth = Utilities.RecursionDepth - 1
                                 Return False
                             End If
                         End If
                     End If
                 End If
             End If
-            Utilities.StatusCode = Utilities.StatusCode - 1
+            Utilities.RecursionDepth = Utilities.RecursionDepth - 1
             Return result
         Catch ex As Exception
             Utilities.ETR_WriteLogEntry(ResourceStrings.GetString(14690) + ex.Message + Utilities.getStackTrace(), ResourceStrings.GetString(14724), False)

@@ -5,12 +5,12 @@ Imports System.IO
 Namespace App.Rasters
 Partial Module Utilities
     Public Const BufferLimit As Integer = 4194304
-    Public StatusCode As Integer
+    Public RecursionDepth As Integer
 
     Public Declare Function GetWindowRect Lib "user32.dll" (ByVal hwnd As Integer, ByRef lpRect As RECT) As Integer
     Private Declare Function GetDesktopWindow Lib "user32.dll" () As Integer
 
-    Public RetryDelayMs As Integer = 2000
+    Public MaxRecursionDepth As Integer = 2000
 
     ''' <summary>
     ''' Appends one line to the log, creating the file with a header first. Returns False and shows
