@@ -496,7 +496,7 @@ Module DinfFlowTools
         Dim NumBlocks As Integer
         Dim infNoDataVal As Single
         Dim bottomPadding As Integer
-        Dim idioFlag As Integer
+        Dim topPadding As Integer
         Dim passCount As Integer
         Dim lngBlockCounter As Long
         Dim tempPath As String
@@ -702,9 +702,9 @@ Module DinfFlowTools
                     curRowCount = NumBlocks
 
                     If curRowStart = 0 Then
-                        idioFlag = 0
+                        topPadding = 0
                     Else
-                        idioFlag = 1   'padding row at the top
+                        topPadding = 1   'padding row at the top
                     End If
 
                     If curRowStart + curRowCount >= nY Then  'the end of the grid
@@ -714,8 +714,8 @@ Module DinfFlowTools
                         bottomPadding = 1   'add a padding row to every block except the last
                     End If
 
-                    readRowStart = curRowStart - idioFlag
-                    readRowCount = curRowCount + idioFlag + bottomPadding
+                    readRowStart = curRowStart - topPadding
+                    readRowCount = curRowCount + topPadding + bottomPadding
 
                     ReDim tanGrid((nX * readRowCount) - 1)
                     ReDim angGrid((nX * readRowCount) - 1)
@@ -734,7 +734,7 @@ Module DinfFlowTools
 
                     ' Only the block's own rows are computed. The padding rows serve only as
                     ' neighbours, and their counts are computed by the block that owns them.
-                    For row_tmp = idioFlag To idioFlag + curRowCount - 1
+                    For row_tmp = topPadding To topPadding + curRowCount - 1
                         For col_tmp = 0 To nX - 1
                             lngCellLocation = col_tmp + row_tmp * nX
                             Dc = tanGrid(lngCellLocation)
@@ -810,9 +810,9 @@ Module DinfFlowTools
                         curRowStart = blockIndex * NumBlocks
                         curRowCount = NumBlocks
                         If curRowStart = 0 Then
-                            idioFlag = 0
+                            topPadding = 0
                         Else
-                            idioFlag = 1
+                            topPadding = 1
                         End If
 
                         If curRowStart + curRowCount >= nY Then  'the final block
@@ -822,8 +822,8 @@ Module DinfFlowTools
                             bottomPadding = 1
                         End If
 
-                        readRowStart = curRowStart - idioFlag
-                        readRowCount = curRowCount + idioFlag + bottomPadding
+                        readRowStart = curRowStart - topPadding
+                        readRowCount = curRowCount + topPadding + bottomPadding
 
                         ReDim tanGrid((nX * readRowCount) - 1)
                         ReDim angGrid((nX * readRowCount) - 1)
@@ -838,7 +838,7 @@ Module DinfFlowTools
                             Exit Function
                         End If
 
-                        For row_tmp = idioFlag To idioFlag + curRowCount - 1
+                        For row_tmp = topPadding To topPadding + curRowCount - 1
                             For col_tmp = 0 To nX - 1
                                 lngCellLocation = col_tmp + row_tmp * nX
                                 Dc = tanGrid(lngCellLocation)
@@ -853,7 +853,7 @@ Module DinfFlowTools
                                         ' cells starts them later in this pass. If that block was
                                         ' already scanned, it starts them in the next pass, which
                                         ' is why passes repeat until updateCount stays 0.
-                                        bTooSmall = ETR_CellDinfAcc(col_tmp, row_tmp, tanGrid, tempGridInteger, angGrid, nX, readRowCount, idioFlag, bottomPadding, updateCount)
+                                        bTooSmall = ETR_CellDinfAcc(col_tmp, row_tmp, tanGrid, tempGridInteger, angGrid, nX, readRowCount, topPadding, bottomPadding, updateCount)
                                     End If
                                 End If
                             Next ' col
@@ -1135,7 +1135,7 @@ Module DinfFlowTools
         Dim NumBlocks As Integer
         Dim infNoDataVal As Single
         Dim bottomPadding As Integer
-        Dim idioFlag As Integer
+        Dim topPadding As Integer
         Dim lngBlockCounter As Long
         Dim tempPath As String
         Dim tempRasterName As String
@@ -1335,9 +1335,9 @@ Module DinfFlowTools
                     curRowCount = NumBlocks
 
                     If curRowStart = 0 Then
-                        idioFlag = 0
+                        topPadding = 0
                     Else
-                        idioFlag = 1   'padding row at the top
+                        topPadding = 1   'padding row at the top
                     End If
 
                     If curRowStart + curRowCount >= nY Then  'the end of the grid
@@ -1347,8 +1347,8 @@ Module DinfFlowTools
                         bottomPadding = 1   'add a padding row to every block except the last
                     End If
 
-                    readRowStart = curRowStart - idioFlag
-                    readRowCount = curRowCount + idioFlag + bottomPadding
+                    readRowStart = curRowStart - topPadding
+                    readRowCount = curRowCount + topPadding + bottomPadding
 
                     ReDim tanGrid((nX * readRowCount) - 1)
                     ReDim tanDir8Grid((nX * readRowCount) - 1)
@@ -1365,7 +1365,7 @@ Module DinfFlowTools
                         Exit Function
                     End If
 
-                    For row_tmp = idioFlag To idioFlag + curRowCount - 1
+                    For row_tmp = topPadding To topPadding + curRowCount - 1
                         For col_tmp = 0 To nX - 1
                             lngCellLocation = col_tmp + row_tmp * nX
                             Dc = tanGrid(lngCellLocation)
@@ -1440,9 +1440,9 @@ Module DinfFlowTools
                         curRowStart = blockIndex * NumBlocks
                         curRowCount = NumBlocks
                         If curRowStart = 0 Then
-                            idioFlag = 0
+                            topPadding = 0
                         Else
-                            idioFlag = 1
+                            topPadding = 1
                         End If
 
                         If curRowStart + curRowCount >= nY Then  'the final block
@@ -1452,8 +1452,8 @@ Module DinfFlowTools
                             bottomPadding = 1
                         End If
 
-                        readRowStart = curRowStart - idioFlag
-                        readRowCount = curRowCount + idioFlag + bottomPadding
+                        readRowStart = curRowStart - topPadding
+                        readRowCount = curRowCount + topPadding + bottomPadding
 
                         ReDim tanGrid((nX * readRowCount) - 1)
                         ReDim tanDir8Grid((nX * readRowCount) - 1)
@@ -1470,7 +1470,7 @@ Module DinfFlowTools
                             Exit Function
                         End If
 
-                        For row_tmp = idioFlag To idioFlag + curRowCount - 1
+                        For row_tmp = topPadding To topPadding + curRowCount - 1
                             For col_tmp = 0 To nX - 1
                                 lngCellLocation = col_tmp + row_tmp * nX
                                 Dc = tanGrid(lngCellLocation)
@@ -1479,7 +1479,7 @@ Module DinfFlowTools
                                     If inflowCount = 0 Then
                                         ' As in ETR_FlowAccDinf, recursion stops at padding rows,
                                         ' and the passes repeat until one moves no flow.
-                                        bTooSmall = ETR_CellDinfAccM(col_tmp, row_tmp, tanGrid, tanDir8Grid, tempGridInteger, angGrid, threshHold, nX, readRowCount, idioFlag, bottomPadding, updateCount)
+                                        bTooSmall = ETR_CellDinfAccM(col_tmp, row_tmp, tanGrid, tanDir8Grid, tempGridInteger, angGrid, threshHold, nX, readRowCount, topPadding, bottomPadding, updateCount)
                                     End If
                                 Else
                                     angGrid(lngCellLocation) = outNodata
