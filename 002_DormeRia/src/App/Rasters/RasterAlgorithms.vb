@@ -2434,7 +2434,7 @@ NextRow:
 
                 Do Until inPtFeat Is Nothing
                     inGeom = inPtFeat.GetGeometryRef
-                    newGeom = ea(inGeom, inTin, bVertex)
+                    newGeom = ETR_DrapeGeometryOnTin(inGeom, inTin, bVertex)
                     ' CreateFeature receives the input feature itself, with its geometry replaced.
                     Dim rFeat = inPtFeat.SetGeometry(newGeom)
                     Dim rlayer = outLayer.hLayer.CreateFeature(inPtFeat)
@@ -2447,7 +2447,7 @@ NextRow:
                 Do Until inMptFeat Is Nothing
 
                     inGeom = inMptFeat.GetGeometryRef
-                    newGeom = ea(inGeom, inTin, bVertex)
+                    newGeom = ETR_DrapeGeometryOnTin(inGeom, inTin, bVertex)
 
                     Dim rFeat = inMptFeat.SetGeometry(newGeom)
                     Dim rlayer = outLayer.hLayer.CreateFeature(inMptFeat)
@@ -2462,7 +2462,7 @@ NextRow:
                 Do Until inLineFeat Is Nothing
 
                     inGeom = inLineFeat.GetGeometryRef
-                    newGeom = ea(inGeom, inTin, bVertex)
+                    newGeom = ETR_DrapeGeometryOnTin(inGeom, inTin, bVertex)
 
                     Dim rFeat = inLineFeat.SetGeometry(newGeom)
                     Dim rlayer = outLayer.hLayer.CreateFeature(inLineFeat)
@@ -2504,20 +2504,20 @@ NextRow:
                                     ipGeom = iGeom.GetGeometryRef(ring)
                                     ringType = ipGeom.GetGeometryType
                                     If ringType = OSGeo.OGR.wkbGeometryType.wkbLineString Or polyType = OSGeo.OGR.wkbGeometryType.wkbLineString25D Then
-                                        newGeom = ea(ipGeom, inTin, bVertex)
+                                        newGeom = ETR_DrapeGeometryOnTin(ipGeom, inTin, bVertex)
                                         polyGeom.AddGeometry(newGeom)
                                     End If
 
                                 Next
 
                             End If
-                            newGeom = ea(iGeom, inTin, bVertex)
+                            newGeom = ETR_DrapeGeometryOnTin(iGeom, inTin, bVertex)
                             addResult = polyGeom.AddGeometry(newGeom)
 
                         ElseIf polyType = OSGeo.OGR.wkbGeometryType.wkbLineString Or polyType = OSGeo.OGR.wkbGeometryType.wkbLineString25D Then
                             ' OGR reports rings as linestrings, so a plain polygon's rings are
                             ' handled here.
-                            newGeom = ea(iGeom, inTin, bVertex)
+                            newGeom = ETR_DrapeGeometryOnTin(iGeom, inTin, bVertex)
                             addResult = polyGeom.AddGeometry(newGeom)
 
                         End If

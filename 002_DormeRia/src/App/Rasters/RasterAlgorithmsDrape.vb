@@ -6,7 +6,7 @@ Partial Module RasterAlgorithms
     ''' vertices get a z; otherwise a vertex is also added where a segment crosses a triangle side.
     ''' Vertices off the tin keep their z.
     ''' </summary>
-    Function ea(ByVal geom As OSGeo.OGR.Geometry, ByRef tin As DormeRia.TinSurface, ByVal bVertex As Boolean) As OSGeo.OGR.Geometry
+    Function ETR_DrapeGeometryOnTin(ByVal geom As OSGeo.OGR.Geometry, ByRef tin As DormeRia.TinSurface, ByVal bVertex As Boolean) As OSGeo.OGR.Geometry
         Dim gType As OSGeo.OGR.wkbGeometryType = geom.GetGeometryType
         ' GDAL reports a ring as a line string, its name tells it apart; a linear ring has no 25D
         ' type, its points get z all the same
@@ -18,7 +18,7 @@ Partial Module RasterAlgorithms
         Dim newGeom As New OSGeo.OGR.Geometry(gType)
         If geom.GetGeometryCount > 0 Then
             For i As Integer = 0 To geom.GetGeometryCount - 1
-                newGeom.AddGeometry(ea(geom.GetGeometryRef(i), tin, bVertex))
+                newGeom.AddGeometry(ETR_DrapeGeometryOnTin(geom.GetGeometryRef(i), tin, bVertex))
             Next
             Return newGeom
         End If
