@@ -231,7 +231,7 @@ Public Class clsRaster
                 createRaster = True
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8172), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8172), False)
             createRaster = False
         End Try
     End Function
@@ -296,7 +296,7 @@ Public Class clsRaster
             Next iBand
             createRaster = True
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8172), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8172), False)
             createRaster = False
         End Try
     End Function
@@ -389,7 +389,7 @@ Public Class clsRaster
             Next iBand
             createFromLayer = True
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8197), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8197), False)
             createFromLayer = False
         End Try
     End Function
@@ -444,7 +444,7 @@ Public Class clsRaster
             Next iBand
             createFromRaster = True
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8228), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8228), False)
             createFromRaster = False
         End Try
     End Function
@@ -515,7 +515,7 @@ Public Class clsRaster
             Next iBand
             createFromRaster = True
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8228), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8228), False)
             createFromRaster = False
         End Try
     End Function
@@ -585,7 +585,7 @@ Public Class clsRaster
             Next iBand
             createFromRaster11 = True
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8228), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8228), False)
             createFromRaster11 = False
         End Try
     End Function
@@ -643,7 +643,7 @@ Public Class clsRaster
             Next iBand
             createFromRaster = True
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8228), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8228), False)
             createFromRaster = False
         End Try
     End Function
@@ -732,7 +732,7 @@ Public Class clsRaster
             Next iBand
             createFromRaster = True
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8228), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8228), False)
             createFromRaster = False
         End Try
     End Function
@@ -788,7 +788,7 @@ Public Class clsRaster
             Next iBand
             createFromRasterEmpty = True
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8261), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8261), False)
             createFromRasterEmpty = False
         End Try
     End Function
@@ -837,7 +837,7 @@ Public Class clsRaster
             Next iBand
             createFromRasterMask = True
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8261), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8261), False)
             createFromRasterMask = False
         End Try
     End Function
@@ -922,7 +922,7 @@ Public Class clsRaster
             End If
             copyFromRaster = bResult
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8304), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8304), False)
             copyFromRaster = False
         End Try
     End Function
@@ -945,7 +945,7 @@ Public Class clsRaster
                 WriteFloatBlock = False
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8333), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8333), False)
             WriteFloatBlock = False
         End Try
     End Function
@@ -967,7 +967,7 @@ Public Class clsRaster
                 WriteIntBlock = False
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8333), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8333), False)
             WriteIntBlock = False
         End Try
     End Function
@@ -989,7 +989,7 @@ Public Class clsRaster
                 WriteShortBlock = False
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8333), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8333), False)
             WriteShortBlock = False
         End Try
     End Function
@@ -1009,7 +1009,7 @@ Public Class clsRaster
             Try
                 cpe = iBand.ComputeStatistics(False, dMin, dMax, dMean, dStdDev, Nothing, String.Empty)
             Catch ex As Exception
-                Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8356), False)
+                Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8356), False)
                 SaveStatistics = False
                 Exit Function
             End Try
@@ -1019,7 +1019,7 @@ Public Class clsRaster
             _dataset.Dispose()
             SaveStatistics = True
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8425), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8425), False)
             SaveStatistics = False
         End Try
     End Function
@@ -1039,7 +1039,7 @@ Public Class clsRaster
             _dataset.FlushCache()
             UpdateStatistics = True
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8454), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8454), False)
             UpdateStatistics = False
         End Try
     End Function
@@ -1095,7 +1095,7 @@ Public Class clsRaster
             ' Only the result of the last row's write is returned.
             ReplaceMatchingCells = bResult
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8489), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8489), False)
             ReplaceMatchingCells = False
         End Try
     End Function
@@ -1131,7 +1131,7 @@ Public Class clsRaster
             Next iRow
             ReplaceNoData = bResult
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8510), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8510), False)
             ReplaceNoData = False
         End Try
     End Function
@@ -1156,7 +1156,7 @@ Public Class clsRaster
             If (frmR Is Nothing = False) Then
                 ' Utilities.bh fills iStart and iIter, and those two values set the step size of
                 ' the bar.
-                Call Utilities.bh(100, iStart, iIter)
+                Call Utilities.ETR_InitSteps(100, iStart, iIter)
                 frmR.initStep(ResourceStrings.fa(7417), ResourceStrings.fa(7182), 0, iStart, iIter)
                 frmR.Show()
                 System.Windows.Forms.Application.DoEvents()
@@ -1289,7 +1289,7 @@ Public Class clsRaster
             End If
             FillAllCells = bResult
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8510), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8510), False)
             FillAllCells = False
         End Try
     End Function
@@ -1314,7 +1314,7 @@ Public Class clsRaster
 
         Try
             If (frmR Is Nothing = False) Then
-                Call Utilities.bh(100, iStart, iIterate)
+                Call Utilities.ETR_InitSteps(100, iStart, iIterate)
                 frmR.initStep(ResourceStrings.fa(7417), ResourceStrings.fa(7182), 0, iStart, iIterate)
                 frmR.Show()
                 System.Windows.Forms.Application.DoEvents()
@@ -1407,7 +1407,7 @@ Public Class clsRaster
             End If
             FillRandom = bResult
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8533), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8533), False)
             FillRandom = False
         End Try
     End Function
@@ -1432,7 +1432,7 @@ Public Class clsRaster
 
         Try
             If (frmR Is Nothing = False) Then
-                Call Utilities.bh(100, iStart, iIter)
+                Call Utilities.ETR_InitSteps(100, iStart, iIter)
                 frmR.initBar(ResourceStrings.fa(7182), 0, iStart, iIter)
             End If
             If (_rasDataType = DataType.GDT_Int16) Then
@@ -1624,7 +1624,7 @@ Public Class clsRaster
             End If
             RasterizePoints = bResult
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8581), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8581), False)
             RasterizePoints = False
         End Try
     End Function
@@ -1649,7 +1649,7 @@ Public Class clsRaster
 
         Try
             If (frmR Is Nothing = False) Then
-                Call Utilities.bh(100, iStart, iIter)
+                Call Utilities.ETR_InitSteps(100, iStart, iIter)
                 frmR.initBar(ResourceStrings.fa(7182), 0, iStart, iIter)
             End If
             ' fillValue stays 0.0 when bZeroData is True. Otherwise each polygon's rangeValue
@@ -1712,7 +1712,7 @@ Public Class clsRaster
             Next iBlock
             RasterizePolygons = bResult
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8602), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8602), False)
             RasterizePolygons = False
         End Try
     End Function
@@ -1743,7 +1743,7 @@ Public Class clsRaster
                 bProgress = True
             End If
             If (bProgress = True) Then
-                Call Utilities.bh(100, iStart, iIter)
+                Call Utilities.ETR_InitSteps(100, iStart, iIter)
                 frmR.initStep(ResourceStrings.fa(7417), ResourceStrings.fa(7182), 0, iStart, iIter)
                 frmR.Show()
                 System.Windows.Forms.Application.DoEvents()
@@ -1848,7 +1848,7 @@ Public Class clsRaster
             End If
             RasterizePolygonsFull = bResult
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8633), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8633), False)
             RasterizePolygonsFull = False
         End Try
     End Function
@@ -1872,7 +1872,7 @@ Public Class clsRaster
                 readBlock = False
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8670), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8670), False)
             readBlock = False
         End Try
     End Function
@@ -1894,7 +1894,7 @@ Public Class clsRaster
                 readBlock = False
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8670), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8670), False)
             readBlock = False
         End Try
     End Function
@@ -1916,7 +1916,7 @@ Public Class clsRaster
                 readBlock = False
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8670), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8670), False)
             readBlock = False
         End Try
     End Function
@@ -1938,7 +1938,7 @@ Public Class clsRaster
                 readBlock = False
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8670), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8670), False)
             readBlock = False
         End Try
     End Function
@@ -1960,7 +1960,7 @@ Public Class clsRaster
                 readBlock = False
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8670), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8670), False)
             readBlock = False
         End Try
     End Function
@@ -1983,7 +1983,7 @@ Public Class clsRaster
                 writeBlock = False
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8689), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8689), False)
             writeBlock = False
         End Try
     End Function
@@ -2006,7 +2006,7 @@ Public Class clsRaster
                 writeBlock = False
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8689), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8689), False)
             writeBlock = False
         End Try
     End Function
@@ -2026,7 +2026,7 @@ Public Class clsRaster
                 writeBlock = False
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8689), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8689), False)
             writeBlock = False
         End Try
     End Function
@@ -2046,7 +2046,7 @@ Public Class clsRaster
                 writeBlock = False
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8689), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8689), False)
             writeBlock = False
         End Try
     End Function
@@ -2066,7 +2066,7 @@ Public Class clsRaster
                 writeBlock = False
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8689), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8689), False)
             writeBlock = False
         End Try
     End Function
@@ -2084,7 +2084,7 @@ Public Class clsRaster
                 getColumn = 0
             End If
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8710), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8710), False)
             getColumn = 0
         End Try
     End Function
@@ -2108,7 +2108,7 @@ Public Class clsRaster
             End If
             getRow = iRowNumber
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8729), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8729), False)
             getRow = 0
         End Try
     End Function
@@ -2125,7 +2125,7 @@ Public Class clsRaster
             cpe = iBand.ComputeStatistics(False, dMin, dMax, dMean, dStdDev, Nothing, String.Empty)
             getMaxValue = dMax
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8742), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8742), False)
             getMaxValue = 0.0
         End Try
     End Function
@@ -2141,7 +2141,7 @@ Public Class clsRaster
             cpe = iBand.ComputeStatistics(False, dMin, dMax, dMean, dStdDev, Nothing, String.Empty)
             getMinValue = dMin
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8765), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8765), False)
             getMinValue = 0.0
         End Try
     End Function
@@ -2156,7 +2156,7 @@ Public Class clsRaster
             cpe = iBand.ComputeStatistics(False, minVal, maxVal, meanVal, stdevVal, Nothing, String.Empty)
             getStatValues = True
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8788), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8788), False)
             getStatValues = False
         End Try
     End Function
@@ -2169,7 +2169,7 @@ Public Class clsRaster
             Dim newExtent As New clsExtent(_xMin, _xMax, _yMin, _yMax)
             getExtent = newExtent
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8815), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8815), False)
             getExtent = Nothing
         End Try
     End Function
@@ -2198,7 +2198,7 @@ Public Class clsRaster
 
             getDriverNameByExt = sTmp
         Catch ex As Exception
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8920), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8920), False)
             getDriverNameByExt = String.Empty
         End Try
     End Function
@@ -2227,7 +2227,7 @@ Public Class clsRaster
             deleteRaster = True
         Catch ex As Exception
             ' Any driver failure to delete is logged and returns False.
-            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.bm(), ResourceStrings.fa(8947), False)
+            Utilities.ETR_WriteLogEntry(ex.Message & Utilities.GetErrorDetails(), ResourceStrings.fa(8947), False)
             deleteRaster = False
         End Try
     End Function

@@ -60,13 +60,6 @@ Partial Module Utilities
     ''' <summary>
     ''' Same as ETR_InitSteps.
     ''' </summary>
-    Public Sub bh(ByVal iTotal As Integer, ByRef iMax As Integer, ByRef iStep As Integer)
-        ETR_InitSteps(iTotal, iMax, iStep)
-    End Sub
-
-    ''' <summary>
-    ''' Same as ETR_InitSteps.
-    ''' </summary>
     Public Sub getStep(ByVal iTotal As Integer, ByRef iMax As Integer, ByRef iStep As Integer)
         ETR_InitSteps(iTotal, iMax, iStep)
     End Sub
@@ -131,20 +124,6 @@ Partial Module Utilities
     ''' Same as GetErrorDetails.
     ''' </summary>
     Public Function logSubLine() As String
-        Return GetErrorDetails()
-    End Function
-
-    ''' <summary>
-    ''' Same as GetErrorDetails.
-    ''' </summary>
-    Public Function NewLine() As String
-        Return GetErrorDetails()
-    End Function
-
-    ''' <summary>
-    ''' Same as GetErrorDetails.
-    ''' </summary>
-    Public Function bm() As String
         Return GetErrorDetails()
     End Function
 

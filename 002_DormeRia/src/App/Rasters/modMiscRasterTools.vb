@@ -314,7 +314,7 @@ Module RasterUtilities
                 ETR_DoesRasterExist = True
             End If
         Catch
-            ETR_WriteLogEntry(Err.Description & Utilities.NewLine(), "ETR_DoesRASTERExist", False)
+            ETR_WriteLogEntry(Err.Description & Utilities.GetErrorDetails(), "ETR_DoesRASTERExist", False)
             ' Errors and unknown types report True, so a caller searching for a free name treats
             ' the name as taken.
             ETR_DoesRasterExist = True
@@ -573,7 +573,7 @@ Module RasterUtilities
             Dim sProcName As String, bShowUser As Boolean
             sProcName = "ETR_AngleRadDeg"
             bShowUser = False
-            ETR_WriteLogEntry(e.Message & Utilities.NewLine(), sProcName, bShowUser)
+            ETR_WriteLogEntry(e.Message & Utilities.GetErrorDetails(), sProcName, bShowUser)
             Return (0)
         End Try
         Return dResult
