@@ -138,7 +138,7 @@ Public Class TinSurface
             Dim seen As New HashSet(Of Long)
             For Each t As Integer() In ds.Triangles
                 For e As Integer = 0 To 2
-                    If t(3 + e) > 0 AndAlso seen.Add(uk(t(e), t((e + 1) Mod 3))) Then _cons.Add({t(e), t((e + 1) Mod 3), t(3 + e)})
+                    If t(3 + e) > 0 AndAlso seen.Add(UndirectedEdgeKey(t(e), t((e + 1) Mod 3))) Then _cons.Add({t(e), t((e + 1) Mod 3), t(3 + e)})
                 Next
             Next
             Return triangulate(frmProg) < 0
@@ -159,7 +159,7 @@ Public Class TinSurface
             Next
             For Each t As clsTriangle In _tri
                 Dim h As clsHEdge = t.HalfEdge
-                ds.Triangles.Add({S(h) - 1, h.EndVertex - 1, h.nextHE.EndVertex - 1, h.edgeType, h.nextHE.edgeType, h.nextHE.nextHE.edgeType})
+                ds.Triangles.Add({StartNode(h) - 1, h.EndVertex - 1, h.nextHE.EndVertex - 1, h.edgeType, h.nextHE.edgeType, h.nextHE.nextHE.edgeType})
             Next
             ds.Save(tinPath)
             Return -1
@@ -252,10 +252,10 @@ Public Class TinSurface
                     If stopped(frmProg, i, _tri.Count) Then Return 1000001
                     Dim h As clsHEdge = _tri(i).HalfEdge
                     For k As Integer = 0 To 2
-                        If (h.twinHE.triangle Is Nothing OrElse S(h) < h.EndVertex) AndAlso (only = 0 OrElse h.edgeType = only) Then
+                        If (h.twinHE.triangle Is Nothing OrElse StartNode(h) < h.EndVertex) AndAlso (only = 0 OrElse h.edgeType = only) Then
                             id += 1
                             w.WriteLine(id)
-                            For Each n As Integer In {S(h), h.EndVertex}
+                            For Each n As Integer In {StartNode(h), h.EndVertex}
                                 w.WriteLine(String.Join(",", num(_v(n - 1).x), num(_v(n - 1).y), num(_v(n - 1).z)))
                             Next
                             w.WriteLine("END")
@@ -410,7 +410,7 @@ Public Class TinSurface
                 Dim h As clsHEdge = t.HalfEdge
                 For k As Integer = 0 To 2
                     If seen.Add(h) AndAlso seen.Add(h.twinHE) Then
-                        Dim a As clsVertex = _v(S(h) - 1), b As clsVertex = _v(h.EndVertex - 1)
+                        Dim a As clsVertex = _v(StartNode(h) - 1), b As clsVertex = _v(h.EndVertex - 1)
                         Dim d As Double = (x2 - x1) * (b.y - a.y) - (y2 - y1) * (b.x - a.x)
                         If d <> 0 Then
                             Dim r As Double = ((a.x - x1) * (b.y - a.y) - (a.y - y1) * (b.x - a.x)) / d
@@ -561,11 +561,11 @@ Public Class TinSurface
     Private Function Y(ByVal w As Integer) As Double
         Return If(w < 3, _sy(w), _v(w - 3).y)
     End Function
-    Private Shared Function ek(ByVal a As Integer, ByVal b As Integer) As Long
+    Private Shared Function EdgeKey(ByVal a As Integer, ByVal b As Integer) As Long
         Return (CLng(a) << 32) Or CLng(b)
     End Function
-    Private Shared Function uk(ByVal a As Integer, ByVal b As Integer) As Long
-        Return ek(Math.Min(a, b), Math.Max(a, b))
+    Private Shared Function UndirectedEdgeKey(ByVal a As Integer, ByVal b As Integer) As Long
+        Return EdgeKey(Math.Min(a, b), Math.Max(a, b))
     End Function
     ''' <summary>
     ''' 1 when p lies left of a->b, -1 right, 0 on the line.
@@ -577,7 +577,7 @@ Public Class TinSurface
     Private Sub addT(ByVal a As Integer, ByVal b As Integer, ByVal c As Integer)
         _last = _wt.Count
         _wt.Add({a, b, c})
-        _em(ek(a, b)) = _last : _em(ek(b, c)) = _last : _em(ek(c, a)) = _last
+        _em(EdgeKey(a, b)) = _last : _em(EdgeKey(b, c)) = _last : _em(EdgeKey(c, a)) = _last
         _vt(a) = _last : _vt(b) = _last : _vt(c) = _last
     End Sub
 
@@ -601,8 +601,8 @@ Public Class TinSurface
             Dim moved As Boolean = False
             For e As Integer = 0 To 2
                 Dim a As Integer = _wt(k)(e), b As Integer = _wt(k)((e + 1) Mod 3)
-                If orient(a, b, p) < 0 AndAlso _em.ContainsKey(ek(b, a)) Then
-                    k = _em(ek(b, a)) : moved = True : Exit For
+                If orient(a, b, p) < 0 AndAlso _em.ContainsKey(EdgeKey(b, a)) Then
+                    k = _em(EdgeKey(b, a)) : moved = True : Exit For
                 End If
             Next
             If Not moved Then Return k
@@ -624,7 +624,7 @@ Public Class TinSurface
             Dim t As Integer() = _wt(stk.Pop())
             For e As Integer = 0 To 2
                 Dim nb As Integer
-                If _em.TryGetValue(ek(t((e + 1) Mod 3), t(e)), nb) AndAlso Not cav.Contains(nb) AndAlso inCircle(_wt(nb)(0), _wt(nb)(1), _wt(nb)(2), p) Then
+                If _em.TryGetValue(EdgeKey(t((e + 1) Mod 3), t(e)), nb) AndAlso Not cav.Contains(nb) AndAlso inCircle(_wt(nb)(0), _wt(nb)(1), _wt(nb)(2), p) Then
                     cav.Add(nb) : stk.Push(nb)
                 End If
             Next
@@ -634,7 +634,7 @@ Public Class TinSurface
             Dim t As Integer() = _wt(k)
             For e As Integer = 0 To 2
                 Dim nb As Integer
-                If Not _em.TryGetValue(ek(t((e + 1) Mod 3), t(e)), nb) OrElse Not cav.Contains(nb) Then bnd.Add({t(e), t((e + 1) Mod 3)})
+                If Not _em.TryGetValue(EdgeKey(t((e + 1) Mod 3), t(e)), nb) OrElse Not cav.Contains(nb) Then bnd.Add({t(e), t((e + 1) Mod 3)})
             Next
         Next
         removeT(cav)
@@ -646,7 +646,7 @@ Public Class TinSurface
     Private Sub removeT(ByVal lst As IEnumerable(Of Integer))
         For Each k As Integer In lst
             Dim t As Integer() = _wt(k)
-            _em.Remove(ek(t(0), t(1))) : _em.Remove(ek(t(1), t(2))) : _em.Remove(ek(t(2), t(0)))
+            _em.Remove(EdgeKey(t(0), t(1))) : _em.Remove(EdgeKey(t(1), t(2))) : _em.Remove(EdgeKey(t(2), t(0)))
             _wt(k) = Nothing
         Next
     End Sub
@@ -656,8 +656,8 @@ Public Class TinSurface
     ''' either side are triangulated again (constrained Delaunay). A node on the way splits it.
     ''' </summary>
     Private Sub force(ByVal a As Integer, ByVal b As Integer, ByVal typ As Integer)
-        If _em.ContainsKey(ek(a, b)) OrElse _em.ContainsKey(ek(b, a)) Then
-            _ct(uk(a, b)) = typ
+        If _em.ContainsKey(EdgeKey(a, b)) OrElse _em.ContainsKey(EdgeKey(b, a)) Then
+            _ct(UndirectedEdgeKey(a, b)) = typ
             Return
         End If
         ' the triangle (a, u, v) around a that a-b leaves through its side u-v
@@ -668,20 +668,20 @@ Public Class TinSurface
             u = t((i + 1) Mod 3) : v = t((i + 2) Mod 3)
             For Each w As Integer In {u, v}
                 If orient(a, b, w) = 0 AndAlso (X(w) - X(a)) * (X(b) - X(a)) + (Y(w) - Y(a)) * (Y(b) - Y(a)) > 0 Then
-                    _ct(uk(a, w)) = typ
+                    _ct(UndirectedEdgeKey(a, w)) = typ
                     force(w, b, typ)
                     Return
                 End If
             Next
             If orient(a, b, u) < 0 AndAlso orient(a, b, v) > 0 Then Exit Do
-            k = _em(ek(a, v))
+            k = _em(EdgeKey(a, v))
         Loop
         ' walk along a-b collecting the crossed triangles and the nodes right and left of it
         Dim gone As New List(Of Integer) From {k}
         Dim right As New List(Of Integer) From {u}, left As New List(Of Integer) From {v}
         Dim c As Integer = b
         Do
-            k = _em(ek(v, u))
+            k = _em(EdgeKey(v, u))
             gone.Add(k)
             Dim t As Integer() = _wt(k)
             Dim w As Integer = t((Array.IndexOf(t, v) + 2) Mod 3)
@@ -700,7 +700,7 @@ Public Class TinSurface
         fill(a, c, right)
         left.Reverse()
         fill(c, a, left)
-        _ct(uk(a, c)) = typ
+        _ct(UndirectedEdgeKey(a, c)) = typ
         If c <> b Then force(c, b, typ)
     End Sub
 
@@ -732,8 +732,8 @@ Public Class TinSurface
                 Dim a As Integer = w(e), b As Integer = w((e + 1) Mod 3), typ As Integer = 0
                 hs(e) = New clsHEdge(a - 2, b - 2)
                 hs(e).triangle = t
-                If _ct.TryGetValue(uk(a, b), typ) Then hs(e).edgeType = typ
-                he(ek(a, b)) = hs(e)
+                If _ct.TryGetValue(UndirectedEdgeKey(a, b), typ) Then hs(e).edgeType = typ
+                he(EdgeKey(a, b)) = hs(e)
             Next
             hs(0).nextHE = hs(1) : hs(1).nextHE = hs(2) : hs(2).nextHE = hs(0)
             t.HalfEdge = hs(0)
@@ -742,7 +742,7 @@ Public Class TinSurface
         For Each kv As KeyValuePair(Of Long, clsHEdge) In he.ToArray()
             Dim a As Integer = CInt(kv.Key >> 32), b As Integer = CInt(kv.Key And &HFFFFFFFFL)
             Dim tw As clsHEdge = Nothing
-            If Not he.TryGetValue(ek(b, a), tw) Then
+            If Not he.TryGetValue(EdgeKey(b, a), tw) Then
                 ' hull side: its twin has no triangle
                 tw = New clsHEdge(b - 2, a - 2)
                 tw.edgeType = kv.Value.edgeType
@@ -756,8 +756,8 @@ Public Class TinSurface
         _yMin = _v.Min(Function(v) v.y) : _yMax = _v.Max(Function(v) v.y)
         For Each t As clsTriangle In _tri
             Dim h As clsHEdge = t.HalfEdge
-            Dim cx As Double = (_v(h.EndVertex - 1).x + _v(h.nextHE.EndVertex - 1).x + _v(S(h) - 1).x) / 3
-            Dim cy As Double = (_v(h.EndVertex - 1).y + _v(h.nextHE.EndVertex - 1).y + _v(S(h) - 1).y) / 3
+            Dim cx As Double = (_v(h.EndVertex - 1).x + _v(h.nextHE.EndVertex - 1).x + _v(StartNode(h) - 1).x) / 3
+            Dim cy As Double = (_v(h.EndVertex - 1).y + _v(h.nextHE.EndVertex - 1).y + _v(StartNode(h) - 1).y) / 3
             For Each poly As List(Of List(Of Double())) In _polys
                 Dim bIn As Boolean = False
                 For Each ring As List(Of Double()) In poly
@@ -772,7 +772,7 @@ Public Class TinSurface
     ''' <summary>
     ''' Start node (from 1) of a half-edge.
     ''' </summary>
-    Private Shared Function S(ByVal h As clsHEdge) As Integer
+    Private Shared Function StartNode(ByVal h As clsHEdge) As Integer
         Return h.nextHE.nextHE.EndVertex
     End Function
 
@@ -787,7 +787,7 @@ Public Class TinSurface
         For Each t As clsTriangle In _tri
             Dim h As clsHEdge = t.HalfEdge
             For k As Integer = 0 To 2
-                If Not nb(S(h)).Contains(h.EndVertex) Then nb(S(h)).Add(h.EndVertex) : nb(h.EndVertex).Add(S(h))
+                If Not nb(StartNode(h)).Contains(h.EndVertex) Then nb(StartNode(h)).Add(h.EndVertex) : nb(h.EndVertex).Add(StartNode(h))
                 h = h.nextHE
             Next
         Next
@@ -850,7 +850,7 @@ Public Class TinSurface
                         Dim c As clsHEdge = h
                         Do
                             done.Add(c)
-                            ring.Add(New Double() {_v(S(c) - 1).x, _v(S(c) - 1).y})
+                            ring.Add(New Double() {_v(StartNode(c) - 1).x, _v(StartNode(c) - 1).y})
                             c = c.nextHE
                             While Not edgeOf(c, r)
                                 c = c.twinHE.nextHE
@@ -935,8 +935,8 @@ Public Class TinSurface
                 For k As Integer = 0 To 2
                     Dim nt As clsTriangle = h.twinHE.triangle
                     If nt IsNot Nothing AndAlso _in.Contains(nt) = bIn AndAlso h.edgeType <> 1 AndAlso h.edgeLength(_v) <= dMax Then
-                        Dim key As Long = uk(S(h), h.EndVertex)
-                        If Not mid.ContainsKey(key) Then mid.Add(key, addPt((_v(S(h) - 1).x + _v(h.EndVertex - 1).x) / 2, (_v(S(h) - 1).y + _v(h.EndVertex - 1).y) / 2))
+                        Dim key As Long = UndirectedEdgeKey(StartNode(h), h.EndVertex)
+                        If Not mid.ContainsKey(key) Then mid.Add(key, addPt((_v(StartNode(h) - 1).x + _v(h.EndVertex - 1).x) / 2, (_v(StartNode(h) - 1).y + _v(h.EndVertex - 1).y) / 2))
                         ends.Add(mid(key))
                     End If
                     h = h.nextHE
@@ -957,15 +957,15 @@ Public Class TinSurface
                 For n As Integer = 0 To pts.Count - 1
                     If pass = 0 AndAlso adj(n).Count = 2 Then Continue For
                     For Each m As Integer In adj(n)
-                        If used.Contains(uk(n, m)) Then Continue For
+                        If used.Contains(UndirectedEdgeKey(n, m)) Then Continue For
                         Dim ln As New List(Of Integer) From {n}
                         Dim p As Integer = n, q As Integer = m
                         Do
-                            used.Add(uk(p, q)) : ln.Add(q)
+                            used.Add(UndirectedEdgeKey(p, q)) : ln.Add(q)
                             If adj(q).Count <> 2 Then Exit Do
                             Dim nx As Integer = If(adj(q)(0) = p, adj(q)(1), adj(q)(0))
                             p = q : q = nx
-                        Loop Until used.Contains(uk(p, q))
+                        Loop Until used.Contains(UndirectedEdgeKey(p, q))
                         Dim len As Double = 0
                         For k As Integer = 1 To ln.Count - 1
                             len += Math.Sqrt((pts(ln(k))(0) - pts(ln(k - 1))(0)) ^ 2 + (pts(ln(k))(1) - pts(ln(k - 1))(1)) ^ 2)
@@ -999,8 +999,8 @@ Public Class TinSurface
             _gs = Math.Max(Math.Max(_xMax - _xMin, _yMax - _yMin), 1) / Math.Max(1, Math.Sqrt(_tri.Count))
             For Each t As clsTriangle In _tri
                 Dim h As clsHEdge = t.HalfEdge
-                Dim xs As Double() = {_v(h.EndVertex - 1).x, _v(h.nextHE.EndVertex - 1).x, _v(S(h) - 1).x}
-                Dim ys As Double() = {_v(h.EndVertex - 1).y, _v(h.nextHE.EndVertex - 1).y, _v(S(h) - 1).y}
+                Dim xs As Double() = {_v(h.EndVertex - 1).x, _v(h.nextHE.EndVertex - 1).x, _v(StartNode(h) - 1).x}
+                Dim ys As Double() = {_v(h.EndVertex - 1).y, _v(h.nextHE.EndVertex - 1).y, _v(StartNode(h) - 1).y}
                 For Each key As Long In cellsOf(xs.Min, ys.Min, xs.Max, ys.Max)
                     If Not _g.ContainsKey(key) Then _g.Add(key, New List(Of clsTriangle))
                     _g(key).Add(t)
@@ -1013,7 +1013,7 @@ Public Class TinSurface
             Dim h As clsHEdge = t.HalfEdge
             Dim bIn As Boolean = True
             For k As Integer = 0 To 2
-                Dim a As clsVertex = _v(S(h) - 1), b As clsVertex = _v(h.EndVertex - 1)
+                Dim a As clsVertex = _v(StartNode(h) - 1), b As clsVertex = _v(h.EndVertex - 1)
                 If Algorithms.detSign(b.x - a.x, b.y - a.y, px - b.x, py - b.y) < 0 Then bIn = False
                 h = h.nextHE
             Next
@@ -1037,7 +1037,7 @@ Public Class TinSurface
     ''' </summary>
     Private Function zAt(ByVal t As clsTriangle, ByVal px As Double, ByVal py As Double) As Single
         Dim h As clsHEdge = t.HalfEdge
-        Dim a As clsVertex = _v(S(h) - 1), b As clsVertex = _v(h.EndVertex - 1), c As clsVertex = _v(h.nextHE.EndVertex - 1)
+        Dim a As clsVertex = _v(StartNode(h) - 1), b As clsVertex = _v(h.EndVertex - 1), c As clsVertex = _v(h.nextHE.EndVertex - 1)
         Dim d As Double = (b.x - a.x) * (c.y - a.y) - (c.x - a.x) * (b.y - a.y)
         Dim u As Double = ((px - a.x) * (c.y - a.y) - (c.x - a.x) * (py - a.y)) / d
         Dim w As Double = ((b.x - a.x) * (py - a.y) - (px - a.x) * (b.y - a.y)) / d
