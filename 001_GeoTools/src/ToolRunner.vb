@@ -98,7 +98,7 @@ Module ToolRunner
                 End If
 
                 'From Features to 3D Tin
-            Case lsp.etFeaturesTo3DETTin
+            Case lsp.etFeaturesTo3DTin
                 If lstInputs.Length = 4 Then
                     iRet = DormeRia.tCommon.tiFeaturesTo3DTin(lstInputs(0), lstInputs(1), lstInputs(2), CBool(lstInputs(3)), True, gLoadToArc)
                 Else
@@ -106,7 +106,7 @@ Module ToolRunner
                 End If
 
                 'From Features to 3DETTin
-            Case lsp.etFeaturesTo3DTin
+            Case lsp.etFeaturesTo3DETTin
                 If lstInputs.Length = 5 Then
                     iRet = DormeRia.tCommon.tiFeaturesTo3DETTin(lstInputs(0), lstInputs(1), lstInputs(2), CBool(lstInputs(3)), ParseDouble(lstInputs(4)), True, gLoadToArc)
                 Else

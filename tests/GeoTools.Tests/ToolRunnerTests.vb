@@ -35,6 +35,16 @@ Public Class ToolRunnerTests
     End Sub
 
     <Fact>
+    Public Sub FeaturesTo3DETTinToolDrapesOnTheTinOfAPointFile()
+        Dim sDir As String = TestData.NewTempDir()
+        Dim sPoints As String = TestData.WritePointBin(IO.Path.Combine(sDir, "pts.bin"), New Double(,) {{100, 100, 1}, {110, 100, 1}, {110, 110, 1}, {100, 110, 1}, {105, 105, 5}}, True)
+        Dim sLayer As String = TestData.WritePointShapefile(IO.Path.Combine(sDir, "p.shp"), New Double(,) {{105, 105}})
+        Dim sOut As String = IO.Path.Combine(sDir, "p3d.shp")
+        Assert.Equal(ExitStatus(-1), RunGeoTools(CStr(lsp.etFeaturesTo3DETTin), sLayer & "," & sPoints & "," & sOut & ",True,0", "False", "0"))
+        Assert.True(IO.File.Exists(sOut))
+    End Sub
+
+    <Fact>
     Public Sub WrongArgumentCountExitsWith1000099()
         Assert.Equal(ExitStatus(1000099), RunGeoTools(CStr(lsp.etEsriPT2ASCII), "a,b,1", "False"))
     End Sub
