@@ -8,9 +8,7 @@ Public Class SurfaceStatsTests
 
     ''' <summary>
     ''' Runs an engine that adds statistics fields to a layer the test wrote and returns the field
-    ''' values of its first feature. The fields are named prefix + SITE, MEAN, STDEV, MEDIAN, MIN,
-    ''' MAX, RANGE, VAR, CV and hold, in that order, the cell value, count, sum, minimum,
-    ''' maximum, range, mean, median and standard deviation.
+    ''' values of its first feature.
     ''' </summary>
     Private Shared Function Stats(ByVal path As String, ByVal engine As Func(Of clsRaster, clsLayer, Boolean)) As Double()
         Dim lyr As clsLayer = SurfaceData.Layer(path)
@@ -19,12 +17,25 @@ Public Class SurfaceStatsTests
         Return SurfaceData.Features(path)(0).Item2
     End Function
 
+    ''' <summary>
+    ''' The values of the named fields of the layer file (a missing name fails the test).
+    ''' </summary>
+    Private Shared Function Named(ByVal path As String, ByVal values As Double(), ParamArray names() As String) As Double()
+        Dim ds As OSGeo.OGR.DataSource = OSGeo.OGR.Ogr.Open(path, 0)
+        Try
+            Dim defn As OSGeo.OGR.FeatureDefn = ds.GetLayerByIndex(0).GetLayerDefn()
+            Return names.Select(Function(n) values(defn.GetFieldIndex(n))).ToArray()
+        Finally
+            ds.Dispose()
+        End Try
+    End Function
+
     <Fact>
     Public Sub PointStatistics_SquareKernelAroundTheMiddleCell()
         Dim pts As String = TestData.WritePointShapefile(IO.Path.Combine(TestData.NewTempDir(), "p.shp"), New Double(,) {{15, 15}}, "ID:I", New Double(,) {{1}})
 
         Dim v As Double() = Stats(pts, Function(r, l) RasterTools2.ETR_PointStatistics(r, l, "square", 3, "P_", Nothing))
-        Assert.Equal(New Double() {5, 9, 45, 1, 9, 8, 5, 5}, v.Skip(1).Take(8).ToArray())
+        Assert.Equal(New Double() {5, 9, 45, 1, 9, 8, 5, 5}, Named(pts, v, "P_SITE", "P_COUNT", "P_SUM", "P_MIN", "P_MAX", "P_RANGE", "P_MEAN", "P_MEDIAN"))
     End Sub
 
     <Fact>
@@ -33,7 +44,7 @@ Public Class SurfaceStatsTests
 
         ' Cells 1, 2, 4, 5, 7, 8: count 6, sum 27, min 1, max 8, range 7, mean 4.5, median 4.5.
         Dim v As Double() = Stats(poly, Function(r, l) RasterTools2.ETR_ZonalStatistics(r, l, "Z_", Nothing))
-        Assert.Equal(New Double() {6, 27, 1, 8, 7, 4.5, 4.5}, v.Skip(1).Take(7).ToArray())
+        Assert.Equal(New Double() {6, 27, 1, 8, 7, 4.5, 4.5}, Named(poly, v, "Z_COUNT", "Z_SUM", "Z_MIN", "Z_MAX", "Z_RANGE", "Z_MEAN", "Z_MEDIAN"))
     End Sub
 
     <Fact>

@@ -1233,17 +1233,17 @@ Namespace App.Rasters
                 ' nGridBuf is the kernel half-width in cells. For example, a size of 5 gives 2.
                 nGridBuf = iFilterSize \ 2
                 sSite = sPrefix & "SITE"
-                sCount = sPrefix & "MEAN"
-                sSum = sPrefix & "STDEV"
-                sMin = sPrefix & "MEDIAN"
-                sMax = sPrefix & "MIN"
-                sRange = sPrefix & "MAX"
-                sMean = sPrefix & "RANGE"
-                sMedian = sPrefix & "VAR"
-                sStdDev = sPrefix & "CV"
-                sMajor = sPrefix & "SUM"
-                sMinor = sPrefix & "MAJORITY"
-                sVariety = sPrefix & "MINORITY"
+                sCount = sPrefix & "COUNT"
+                sSum = sPrefix & "SUM"
+                sMin = sPrefix & "MIN"
+                sMax = sPrefix & "MAX"
+                sRange = sPrefix & "RANGE"
+                sMean = sPrefix & "MEAN"
+                sMedian = sPrefix & "MEDIAN"
+                sStdDev = sPrefix & "STDEV"
+                sMajor = sPrefix & "MAJORITY"
+                sMinor = sPrefix & "MINORITY"
+                sVariety = sPrefix & "VARIETY"
                 bIsInt = False
                 ' In GDAL's DataType enumeration, codes 1 to 5 are Byte, UInt16, Int16, UInt32 and
                 ' Int32. Only these integer rasters get the three extra integer fields.
@@ -1559,17 +1559,17 @@ Namespace App.Rasters
                 dataType = inRaster.rasDataType
                 noDataValue = inRaster.bandList(0).noDataValue
                 sSite = sPrefix & "SITE"
-                sCount = sPrefix & "MEAN"
-                sSum = sPrefix & "STDEV"
-                sMin = sPrefix & "MEDIAN"
-                sMax = sPrefix & "MIN"
-                sRange = sPrefix & "MAX"
-                sMean = sPrefix & "RANGE"
-                sMedian = sPrefix & "VAR"
-                sStdDev = sPrefix & "CV"
-                sMajor = sPrefix & "SUM"
-                sMinor = sPrefix & "MAJORITY"
-                sVariety = sPrefix & "MINORITY"
+                sCount = sPrefix & "COUNT"
+                sSum = sPrefix & "SUM"
+                sMin = sPrefix & "MIN"
+                sMax = sPrefix & "MAX"
+                sRange = sPrefix & "RANGE"
+                sMean = sPrefix & "MEAN"
+                sMedian = sPrefix & "MEDIAN"
+                sStdDev = sPrefix & "STDEV"
+                sMajor = sPrefix & "MAJORITY"
+                sMinor = sPrefix & "MINORITY"
+                sVariety = sPrefix & "VARIETY"
                 bIsInt = False
                 ' GDAL DataType codes 1 to 5 are the integer types Byte to Int32. Only these get
                 ' the integer fields.
