@@ -171,7 +171,7 @@ Public Class SurfaceContourViewshedTests
     End Sub
 
     <Fact>
-    Public Sub Contours_IntervalNotPositiveOrNoLevelInRange_ReturnsFalse()
+    Public Sub Contours_NoLevelInRangeOrARefusedWrite_ReturnsFalse()
         Dim dir As String = TestData.NewTempDir()
         Dim dem As clsRaster = SurfaceData.Grid(dir, "dem", SurfaceData.Make(3, 4, Function(r, c) 10 * c))
         Dim lyr As clsLayer = SurfaceData.Layer(ContourLayer(dir))
@@ -179,6 +179,9 @@ Public Class SurfaceContourViewshedTests
         Assert.False(ContourGenerator.ETR_RasterToContours(dem, lyr, 5, 0, 0, False, Nothing))
         ' Interval 100 from base 50 has no level within 0..30.
         Assert.False(ContourGenerator.ETR_RasterToContours(dem, lyr, 50, 100, 0, False, Nothing))
+        ' A point layer refuses a level's collection of segments.
+        Dim shp As String = TestData.WritePointShapefile(IO.Path.Combine(dir, "cont.shp"), New Double(,) {}, "HEIGHT:R")
+        Assert.False(ContourGenerator.ETR_RasterToContours(dem, SurfaceData.Layer(shp), 5, 10, 0, False, Nothing))
     End Sub
 
     <Fact>

@@ -110,7 +110,11 @@ Partial Module ContourGenerator
                 ' The buffer and the read both span nRows + 1 rows, matching the nRows + 1 entries
                 ' in pY.
                 ok = RasterUtilities.ETR_RedimSingle(pData, cols, nRows + 1)
-                ok = inRaster.readBlock(0, startRow, cols, nRows + 1, pData)
+                If ok Then ok = inRaster.readBlock(0, startRow, cols, nRows + 1, pData)
+                If Not ok Then
+                    ETR_RasterToContours = False
+                    Exit Function
+                End If
                 pY = New Double(nRows) {}
                 For w = 0 To nRows
                     ' Row-centre y values run down from the top, so yMax 500, cell size 10 and
@@ -122,6 +126,10 @@ Partial Module ContourGenerator
                 pSegments = buildSegments(pData, pX, pY, pLevels)
                 'write the completed segments to the file on disk
                 ok = writeSegments(outLayer, pSegments, iSmooth, bZ, cSize)
+                If Not ok Then
+                    ETR_RasterToContours = False
+                    Exit Function
+                End If
                 pSegments.Clear()
                 ' Syncing after each block pushes that block's features to disk before the next
                 ' read.
