@@ -118,7 +118,7 @@ Namespace App.Rasters
                         End If
                         ' The last strip is cut to the rows that remain and has no row below it.
                         ' Every other strip borrows one row from the next strip.
-                        If blockYoff + nLinesThisPass > numRows Then
+                        If blockYoff + nLinesThisPass >= numRows Then
                             nLinesThisPass = numRows - blockYoff
                             bottomBuf = 0
                         Else
@@ -272,7 +272,7 @@ Namespace App.Rasters
                         Else
                             topBuf = 1
                         End If
-                        If blockYoff + nLinesThisPass > numRows Then
+                        If blockYoff + nLinesThisPass >= numRows Then
                             nLinesThisPass = numRows - blockYoff
                             bottomBuf = 0
                         Else
@@ -419,7 +419,7 @@ Namespace App.Rasters
                         Else
                             topBuf = 1
                         End If
-                        If blockYoff + nLinesThisPass > numRows Then
+                        If blockYoff + nLinesThisPass >= numRows Then
                             nLinesThisPass = numRows - blockYoff
                             bottomBuf = 0
                         Else
@@ -563,7 +563,7 @@ Namespace App.Rasters
                         Else
                             topBuf = 1
                         End If
-                        If blockYoff + nLinesThisPass > numRows Then
+                        If blockYoff + nLinesThisPass >= numRows Then
                             nLinesThisPass = numRows - blockYoff
                             bottomBuf = 0
                         Else
@@ -811,7 +811,7 @@ Namespace App.Rasters
                         Else
                             topBuf = 1
                         End If
-                        If blockYoff + nLinesThisPass > numRows Then
+                        If blockYoff + nLinesThisPass >= numRows Then
                             nLinesThisPass = numRows - blockYoff
                             bottomBuf = 0
                         Else
@@ -963,11 +963,11 @@ Namespace App.Rasters
                             ' A 5x5 filter reads two rows above every strip except the first.
                             topBuf = yInc
                         End If
-                        If blockYoff + nLinesThisPass > numRows Then
+                        If blockYoff + nLinesThisPass >= numRows Then
                             nLinesThisPass = numRows - blockYoff
                             bottomBuf = 0
                         Else
-                            bottomBuf = yInc
+                            bottomBuf = Math.Min(yInc, numRows - blockYoff - nLinesThisPass)
                         End If
                         ' For example, a 5x5 filter on the strip at row 419 starts reading at row
                         ' 417.
