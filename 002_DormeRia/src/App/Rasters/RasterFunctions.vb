@@ -731,6 +731,7 @@ Partial Module RasterFunctions
 
                 ' read required data from new raster manager
                 OK = inRaster.readBlock(xOffset, yOffset + currentLine, blockW, readLinePos, inData)
+                If Not OK Then Return Nothing
                 For Each x As clsRange In lineRangesList
                     y = x.y
                     ' Each range row is used only in the band that contains it, so every range is

@@ -2097,6 +2097,7 @@ Namespace App.Rasters
                 okay = newRaster2.createFromRaster(sPath1, inRaster, 1, layNoData, layType)
                 If Not okay Then Return False
                 okay = ETR_FeaturesToRaster(inLayer, newRaster2, False, frmProg)
+                If Not okay Then Return False
                 If Not frmProg Is Nothing Then
                     frmProg.initOne("Creating difference raster ...", "Running Focal Function", 0, 5, 1, 2)
                 End If
@@ -2116,12 +2117,14 @@ Namespace App.Rasters
                 cutRaster = New clsRaster()
                 ' Cut and fill share izone, so fill zone numbers continue after the cut zones.
                 okay = ETR_DefineRegions(diffRaster, cutRaster, sPath3, "BEFORE", izone, frmProg)
+                If Not okay Then Return False
                 ' Statistics are refreshed on each zone raster.
                 cutRaster.UpdateStatistics()
                 sTmp = ETR_GetTempRasterName(".img", "")
                 Dim sPath4 As String = sTmpDir & "\" & sTmp
                 fillRaster = New clsRaster()
                 okay = ETR_DefineRegions(diffRaster, fillRaster, sPath4, "AFTER", izone, frmProg)
+                If Not okay Then Return False
                 fillRaster.UpdateStatistics()
                 ' merge the cut and fill results
                 If Not frmProg Is Nothing Then
@@ -2130,7 +2133,9 @@ Namespace App.Rasters
                 outRaster = New clsRaster()
                 ' The final raster must exist before the merge writes into it.
                 okay = outRaster.createFromRaster(sRasterOut, inRaster, 1, outNoData, outDType)
+                If Not okay Then Return False
                 okay = ETR_MergeRasters(cutRaster, fillRaster, outRaster, frmProg)
+                If Not okay Then Return False
                 ' build the attribute table for the output raster
                 If Not frmProg Is Nothing Then
                     frmProg.initOne("Creating attribute table for output raster ...", "Running Focal Function", 0, 5, 1, 5)

@@ -622,6 +622,9 @@ Partial Module VectorToRasterConverter
                     bResult = outRaster.UpdateStatistics
 
                 End If
+                If Not bResult Then
+                    Return False
+                End If
                 Dim tDir As String = Utilities.GetTempFolder()
                 Dim sTempName As String = RasterUtilities.ETR_GetTempRasterName(ResourceStrings.GetString(4208), "")
                 Dim sTempRast As String = tDir & ResourceStrings.GetString(4235) & sTempName
