@@ -5,6 +5,11 @@
 ''' </summary>
 Public Class ToolRunnerTests
 
+    ''' <summary>
+    ''' A 10 x 10 square at z 1 with a peak of 5 in its centre.
+    ''' </summary>
+    Private Shared ReadOnly SquareWithPeak As Double(,) = New Double(,) {{100, 100, 1}, {110, 100, 1}, {110, 110, 1}, {100, 110, 1}, {105, 105, 5}}
+
     Private Shared Function ExitStatus(ByVal iCode As Integer) As Integer
         Return iCode And &HFF
     End Function
@@ -28,7 +33,7 @@ Public Class ToolRunnerTests
     <Fact>
     Public Sub PolygonZTinToolWritesTrianglesAndExitsWithOK()
         Dim sDir As String = TestData.NewTempDir()
-        Dim sPoints As String = TestData.WritePointBin(IO.Path.Combine(sDir, "pts.bin"), New Double(,) {{100, 100, 1}, {110, 100, 1}, {110, 110, 1}, {100, 110, 1}, {105, 105, 5}}, True)
+        Dim sPoints As String = TestData.WritePointBin(IO.Path.Combine(sDir, "pts.bin"), SquareWithPeak, True)
         Dim sOut As String = IO.Path.Combine(sDir, "tri.bin")
         Assert.Equal(ExitStatus(-1), RunGeoTools(CStr(lsp.etEsriPT2ASCII), sPoints & "," & sOut & ",0.0", "False", "0"))
         Assert.Equal(4, TestData.ReadLineBin(sOut, True).Count)
@@ -37,7 +42,7 @@ Public Class ToolRunnerTests
     <Fact>
     Public Sub FeaturesTo3DETTinToolDrapesOnTheTinOfAPointFile()
         Dim sDir As String = TestData.NewTempDir()
-        Dim sPoints As String = TestData.WritePointBin(IO.Path.Combine(sDir, "pts.bin"), New Double(,) {{100, 100, 1}, {110, 100, 1}, {110, 110, 1}, {100, 110, 1}, {105, 105, 5}}, True)
+        Dim sPoints As String = TestData.WritePointBin(IO.Path.Combine(sDir, "pts.bin"), SquareWithPeak, True)
         Dim sLayer As String = TestData.WritePointShapefile(IO.Path.Combine(sDir, "p.shp"), New Double(,) {{105, 105}})
         Dim sOut As String = IO.Path.Combine(sDir, "p3d.shp")
         Assert.Equal(ExitStatus(-1), RunGeoTools(CStr(lsp.etFeaturesTo3DETTin), sLayer & "," & sPoints & "," & sOut & ",True,0", "False", "0"))
